@@ -32,8 +32,8 @@ Public Class Concordance
             Me.Height = 750
         Else
             Me.Text = "Concordance"
-            Me.Height = Solnorix.DGV.Height
-            Me.Width = Solnorix.DGV.Width
+            Me.Height = Solnorix.MainGrid.Height
+            Me.Width = Solnorix.MainGrid.Width
         End If
         ConcordanceState.blockEvents = False
     End Sub

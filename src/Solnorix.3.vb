@@ -600,7 +600,7 @@ Partial Public Class Solnorix
         setFindIcon(findWholeIcon, findWW(fnNb))
         z = avgWidth - reZoom(4)
         setCtrl(searchIcon, z, zs, -21, baseline, "⇄", "Find-replace (Ctrl+H)", 0)
-        searchIcon.Font = New Font(uiFontName, uiFontSize * 1.5, FontStyle.Regular)
+        searchIcon.Font = New Font(uiFontName, CSng(uiFontSize * 1.5), FontStyle.Regular)
         searchIcon.Visible = False
         searchIcon.ForeColor = UItextColor
 

@@ -51,7 +51,7 @@ Partial Public Module catTool
             Exit Sub
         End If
 
-        With Solnorix.DGV
+        With Solnorix.MainGrid
 
                 cbSrcText = .Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value.ToString
                 cbTgtText = .Rows(fnPtr(fnNb, 0)).Cells(gridTargetIdx).Value.ToString

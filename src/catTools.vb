@@ -248,8 +248,8 @@ Partial Public Module catTool
                     End If
 
                     If fnPtr(fnNb, 10) = 0 Then
-                        If catShowNumbers Then tmpVal = Solnorix.DGV.Columns(0).Width Else tmpVal = 0
-                        .Left = Solnorix.DGV.Left + tmpVal + 3
+                        If catShowNumbers Then tmpVal = Solnorix.MainGrid.Columns(0).Width Else tmpVal = 0
+                        .Left = Solnorix.MainGrid.Left + tmpVal + 3
                         maxBoxRight = Solnorix.WebBrowserTarget.Width - 8
                         If acDoubleHeight > 1 Then Solnorix.DataGridView1.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.True
                     Else
