@@ -1,0 +1,121 @@
+Imports System.Threading
+
+' Runs test code on the one UI thread that the program's default form instances live on, and answers the
+' program's modal dialogs as a user would, by clicking their buttons.
+Public Module UiThread
+    Private host As Control
+    Private dialogTimer As Windows.Forms.Timer
+    Private ReadOnly answers As New Queue(Of String)
+    ''' <summary>The texts of the dialogs shown so far (title and message), newest last.</summary>
+    Public ReadOnly DialogTexts As New List(Of String)
+    ''' <summary>The folder the program keeps its settings in during the test run.</summary>
+    Public SettingsDir As String
+
+    ''' <summary>Runs the action on the UI thread and rethrows what it throws.</summary>
+    Public Sub Run(ByVal action As Action)
+        If host Is Nothing Then StartThread()
+        Dim failure As Exception = Nothing
+        host.Invoke(Sub()
+                        Try
+                            action()
+                        Catch ex As Exception
+                            failure = ex
+                        End Try
+                    End Sub)
+        If failure IsNot Nothing Then Throw New Exception(failure.ToString(), failure)
+    End Sub
+
+    ''' <summary>The next modal dialogs are answered with these buttons, in order ("&amp;" and case ignored).</summary>
+    Public Sub Answer(ByVal ParamArray buttonTexts() As String)
+        SyncLock answers
+            For Each b In buttonTexts
+                answers.Enqueue(b)
+            Next
+        End SyncLock
+    End Sub
+
+    ''' <summary>The program's main form: its default instance, as the program's own code reaches it.</summary>
+    Public ReadOnly Property Main As Solnorix
+        Get
+            Return Global.PlusTools.My.MyProject.Forms.Solnorix
+        End Get
+    End Property
+
+    ''' <summary>Starts the program's main form with the settings folder as it is, as the program's start does.</summary>
+    Public Sub StartProgram()
+        Run(Sub()
+                Main.Show()
+                Application.DoEvents()
+            End Sub)
+    End Sub
+
+    ''' <summary>Closes the main form as the user does, so that the next StartProgram is a new start.</summary>
+    Public Sub CloseProgram()
+        Run(Sub()
+                Main.Close()
+                Application.DoEvents()
+                Global.PlusTools.My.MyProject.Forms.Solnorix = Nothing
+            End Sub)
+    End Sub
+
+    ''' <summary>Lets the UI thread process its messages and timers for a while.</summary>
+    Public Sub Pump(Optional ByVal milliseconds As Integer = 300)
+        Dim sw = Stopwatch.StartNew()
+        While sw.ElapsedMilliseconds < milliseconds
+            Run(Sub() Application.DoEvents())
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    Private Sub StartThread()
+        SettingsDir = Path.Combine(Path.GetTempPath(), "pt-tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(SettingsDir)
+        applicationDir = SettingsDir
+        Dim ready As New ManualResetEvent(False)
+        Dim t As New Thread(Sub()
+                                host = New Control()
+                                host.CreateControl()
+                                dialogTimer = New Windows.Forms.Timer With {.Interval = 150}
+                                AddHandler dialogTimer.Tick, AddressOf AnswerDialogs
+                                dialogTimer.Start()
+                                ready.Set()
+                                Application.Run()
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        ready.WaitOne()
+    End Sub
+
+    ' A modal dialog of the program gets the queued answer, or else its accept button, as Enter would.
+    Private Sub AnswerDialogs(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+            If Not f.Modal OrElse Not f.Visible Then Continue For
+            Dim buttons = AllControls(f).OfType(Of Button)().Where(Function(b) b.Visible).ToList()
+            If buttons.Count = 0 Then Continue For
+            DialogTexts.Add(f.Text & " | " & String.Join(" | ", AllControls(f).OfType(Of Label)().Where(Function(l) l.Visible).Select(Function(l) l.Text)))
+            Dim wanted As String = Nothing
+            SyncLock answers
+                If answers.Count > 0 Then wanted = answers.Dequeue()
+            End SyncLock
+            Dim target As Button = Nothing
+            If wanted IsNot Nothing Then
+                target = buttons.FirstOrDefault(Function(b) String.Equals(b.Text.Replace("&", "").Trim(), wanted, StringComparison.OrdinalIgnoreCase))
+            ElseIf TypeOf f.AcceptButton Is Button Then
+                target = CType(f.AcceptButton, Button)
+            End If
+            If target Is Nothing Then target = buttons(0)
+            target.PerformClick()
+            Exit For
+        Next
+    End Sub
+
+    Private Iterator Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+        For Each c As Control In parent.Controls
+            Yield c
+            For Each inner In AllControls(c)
+                Yield inner
+            Next
+        Next
+    End Function
+End Module
