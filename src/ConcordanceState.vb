@@ -481,7 +481,7 @@ Public Module ConcordanceState
     Public filterTestPos As System.Drawing.Point
     Public iniSourceStopWords As String = ""
     Public iniTargetStopWords As String = ""
-    Public timeNow As New System.Diagnostics.Stopwatch()
+    Public timeNow As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
     Public iniSourceAbbreviations As String = ""
     Public iniTargetAbbreviations As String = ""
     Public hl As System.Drawing.Size
