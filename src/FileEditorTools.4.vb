@@ -347,6 +347,8 @@ Partial Module FileEditorTools
         trimWhiteSpaces(firstLine, "")
         truncateStr(firstLine, vbLf, CompareMethod.Binary, 0)
         truncateStr(firstLine, vbCr, CompareMethod.Binary, 0)
+        ' A file without a header line keeps its first entry.
+        If InStr(firstLine, vbTab & "%") + InStr(firstLine, vbTab & "!") = 0 Then Exit Sub
         ' headerEnd is the last character of the first line; the new header has to fit in exactly
         ' that span.
         headerEnd = InStr(dataBlock, firstLine) + firstLine.Length - 1

@@ -147,7 +147,7 @@ Partial Public Module FileEditorTools
                 flObject(fnNb).bRead.BaseStream.Seek(filePos * 2, SeekOrigin.Begin)
             Else
                 If Not flObject(fnNb).bUnicode = 3 Then 'UTF-8 read by byte in next line
-                    flObject(fnNb).bRead.BaseStream.Seek(filePos, SeekOrigin.Begin) ' reposition at beginning of file, any case
+                    flObject(fnNb).bRead.BaseStream.Seek(startingAt, SeekOrigin.Begin) ' single-byte text: the block starts at startingAt
                 End If
             End If
             If flObject(fnNb).bUnicode = 3 Then ' could be for the whole bunch below ... when tidied up

@@ -157,21 +157,24 @@ Partial Public Module FileEditorTools
             Exit Sub
         End If
         Dim zgSymbolic As String() = New String(zg.Length - 1) {}
-        prepForAlign(targetAsSeenInBrowser, zg, zgSymbolic)
+        prepForAlign(targetAsSeenInBrowser, zg.Clone, zgSymbolic)
+        zh = Split(sourceAsSeenInBrowser, vbCr) : zg = Split(targetAsSeenInBrowser, vbCr)
 
         Dim i, j, k, t, m, n As Integer
         Dim tmpo As Integer
         Dim accept As Boolean
+        fnPtr(fnNb, 6) = 0 : Dim tmText As String = makeTXTheader() & vbCrLf
         i = 0 : j = 0
-        While (i > 0)
+        While (i >= 0)
             If i > zaSymbolic.Length - 2 Then
-                Exit Sub
+                Exit While
             End If
             If j > zgSymbolic.Length - 2 Then
-                Exit Sub
+                Exit While
             End If
             m = Len(zh(i))
             n = Len(zg(j))
+            k = 0 : accept = True
             ' The length comparisons apply only when both paragraphs exceed 24 characters. A pair
             ' counts as similar when one length lies between half and double the other; for
             ' example m = 100 and n = 40 fails because 100 > 80.
@@ -182,26 +185,35 @@ Partial Public Module FileEditorTools
                     t = Len(zh(i + 1))
                     tmpo = Len(zg(j + 1))
                     If (t < n * 2 And t > n / 2) Then
-                        accept = True
+                        accept = True : k = 1
                     End If
                 End If
                 If Not accept Then
                     If (m < tmpo * 2 And m > tmpo / 2) Then
-                        accept = True
+                        accept = True : k = 2
                     End If
                 End If
                 If Not accept Then
                     If (m < (n + tmpo - 1) * 2 And m > (n + tmpo + 1) / 2) Then
-                        accept = True
+                        accept = True : k = 3
                     End If
                 End If
                 If Not accept Then
                     If (m + t + 1 < n * 2 And m + t + 1 > n / 2) Then
-                        accept = True
+                        accept = True : k = 4
                     End If
                 End If
             End If
+            ' k: 0 pairs i and j, 1 skips source i, 2 skips target j, 3 pairs i with j+j+1, 4 i+i+1 with j.
+            If zaSymbolic(i) Is Nothing Then k = 1 Else If zgSymbolic(j) Is Nothing Then k = 2
+            If k = 0 Or k > 2 Then tmText &= Solnorix.createNewEntryWFC(fileUserNameIni, zh(i) & If(k = 4, " " & zh(i + 1), ""), zg(j) & If(k = 3, " " & zg(j + 1), ""))
+            i += Choose(k + 1, 1, 1, 0, 1, 2) : j += Choose(k + 1, 1, 0, 1, 2, 1)
         End While
+        ' The last paragraphs of both texts, when neither is empty, make one unit.
+        m = Len(Join(zh.Skip(i).ToArray, "").Trim) : n = Len(Join(zg.Skip(j).ToArray, "").Trim)
+        If m > 1 And n > 1 Then tmText &= Solnorix.createNewEntryWFC(fileUserNameIni, Join(zh.Skip(i).ToArray, " ").Trim, Join(zg.Skip(j).ToArray, " ").Trim)
+        writeStringIntoFile(fileName(fnNb, 0), tmText) : zh = {fileName(fnNb, 0)} : fileName(fnNb, 0) = ""
+        If WfMessageBox("The aligned TM was written to~~" & zh(0) & "~~Do you want to open it in a new tab?", MsgBoxStyle.YesNo, "PlusTools Aligner") = MsgBoxResult.Yes Then Solnorix.processDragDrop()
     End Sub
 
     ''' <summary>

@@ -411,10 +411,10 @@ Partial Public Class Solnorix
             ' 21 above.
             If fnPtr(fnNb, 4) = 0 Or fnPtr(fnNb, 3) = 5 Then        '*** adjust widths manually for "Grid 1 column" mode and xlf
                 If Not firstTime And xCol(fnNb, chrNr2) > 1 And xCol(fnNb, chrNr2) < 1000 Then       ' tu column width setting is already in the file
-                    MainGrid.Columns(chrNr2).Width = (xCol(fnNb, chrNr2) * scaleFac)
+                    MainGrid.Columns(chrNr2).Width = Math.Max(xCol(fnNb, chrNr2) * scaleFac, MainGrid.Columns(chrNr2).MinimumWidth)
                 Else
                     xCol(fnNb, chrNr2) = (MainGrid.Width * Val(tuFields(chrNr + 1)) * scaleFac)      ' use proportional column widths
-                    MainGrid.Columns(chrNr2).Width = xCol(fnNb, chrNr2)
+                    MainGrid.Columns(chrNr2).Width = Math.Max(xCol(fnNb, chrNr2), MainGrid.Columns(chrNr2).MinimumWidth)
                 End If
             End If
             chrNr2 += 1

@@ -280,7 +280,7 @@ Partial Public Class Solnorix
         ' end instead of having the tail rewritten.
         If flObject(fnNb).bFileLenChars > 20000000 Or _
            thePtr < 10 Then
-            thePtr = flObject(fnNb).bFileLenChars + 1
+            thePtr = flObject(fnNb).bFileLenChars - flObject(fnNb).bBomSize \ If(flObject(fnNb).bUnicode Mod 2 = 0, 2, 1)
             dPtr = thePtr
             writeBinaryText(dPtr, newEntry, False)
         Else

@@ -444,7 +444,7 @@ Partial Public Class Solnorix
         blockEvents = False
     End Sub
 
-    Private Sub DGV_Click(sender As Object, e As EventArgs)
+    Private Sub DGV_Click(sender As Object, e As EventArgs) Handles MainGrid.Click
         If MainGrid.CurrentCell Is Nothing Or isGridBusy Or blockEvents Then Exit Sub
         If finalizeCell(True) Then Exit Sub
         If MainGrid.CurrentCell.RowIndex > -1 Then fnPtr(fnNb, 0) = MainGrid.CurrentCell.RowIndex

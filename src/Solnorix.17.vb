@@ -7,7 +7,7 @@ Partial Public Class Solnorix
     ''' Grid key handler. Plain keys are handled in the first branch, and Ctrl or Alt
     ''' combinations in the second. Most paths clear blockEvents before leaving.
     ''' </summary>
-    Sub DGV_KeyDown(sender As Object, e As KeyEventArgs)
+    Sub DGV_KeyDown(sender As Object, e As KeyEventArgs) Handles MainGrid.KeyDown
         ' This returns early only when vbBusy, blockEvents and isPcom are all set.
         If vbBusy And blockEvents And isPcom Then Exit Sub
         ' Copied and merged from Form_KeyDown

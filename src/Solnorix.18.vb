@@ -461,11 +461,11 @@ Partial Public Class Solnorix
             If isDebugger Then MsgBox("focus problem")
         End Try
     End Sub
-    Private Sub button1_enter(sender As Object, e As EventArgs)
+    Private Sub button1_enter(sender As Object, e As EventArgs) Handles Button1.Enter
         Call setActiveControl()
     End Sub
 
-    Private Sub DGV_KeyUp(sender As Object, e As KeyEventArgs)
+    Private Sub DGV_KeyUp(sender As Object, e As KeyEventArgs) Handles MainGrid.KeyUp
         isGridKeyDown = False
         If Not gridEditBox.Visible Then
             Call updateStatusBar()
@@ -475,7 +475,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub DGV_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs)
+    Private Sub DGV_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles MainGrid.MouseWheel
         ' function modified 26/02/14  script fails if cursor is on the first row of a wrapped cell and the user scroll up (e.delta < 0)
         ' This was a major bug: big cells at the top half of the screen would not scroll down. 0702/2014
         ' In this contest, the correct code pointer for scrolling up is the 1st row - 1
@@ -511,7 +511,7 @@ Partial Public Class Solnorix
         End If
         blockEvents = False
     End Sub
-    Private Sub dataGridView1_ColumnWidthChanged(sender As Object, e As DataGridViewColumnEventArgs)
+    Private Sub dataGridView1_ColumnWidthChanged(sender As Object, e As DataGridViewColumnEventArgs) Handles MainGrid.ColumnWidthChanged
         ' Resizing cells! message
         If blockEvents = True Or MainGrid.Visible = False Then Exit Sub
         showHelp(2, "Column resizing", "To reset column widths, right-click a column header.", MsgBoxStyle.OkOnly, "")

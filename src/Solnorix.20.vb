@@ -75,7 +75,7 @@ Partial Public Class Solnorix
         Return False
     End Function
 
-    Private Sub searchBox_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub searchBox_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles searchBox.KeyUp
         Dim doFind = 0
         Dim s As String = ""
         HideModeless()
@@ -161,7 +161,7 @@ Partial Public Class Solnorix
             If isEnter Then .BringToFront()
         End With
     End Sub
-    Private Sub tabXMouseEnter(sender As Object, e As EventArgs)
+    Private Sub tabXMouseEnter(sender As Object, e As EventArgs) Handles tabX0.MouseEnter, tabX1.MouseEnter, tabX2.MouseEnter, tabX3.MouseEnter, tabX4.MouseEnter
         ' If label IS tabX, fade it in. If it's a "tabLabel" label, reveal its "tabX"
         If isFormMouseDown Then
             'this happens sometimes when the user drags label from tab bar to moves pane
@@ -180,7 +180,7 @@ Partial Public Class Solnorix
         End With
     End Sub
 
-    Private Sub tabXMouseLeave(sender As Object, e As EventArgs)
+    Private Sub tabXMouseLeave(sender As Object, e As EventArgs) Handles tabX0.MouseLeave, tabX1.MouseLeave, tabX2.MouseLeave, tabX3.MouseLeave, tabX4.MouseLeave
         ' If label is tabX, fade it out. Else reset its associated tabX
         If isFormMouseDown Then
             'this happens sometimes when the user drags label from tab bar to moves pane
@@ -198,7 +198,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub tabLabelMouseEnter(sender As Object, e As EventArgs)
+    Private Sub tabLabelMouseEnter(sender As Object, e As EventArgs) Handles tabLabel0.MouseEnter, tabLabel1.MouseEnter, tabLabel2.MouseEnter, tabLabel3.MouseEnter, tabLabel4.MouseEnter
         Dim myLabel As Label
         myLabel = CType(sender, Label)
         If isFormMouseDown Then
@@ -234,7 +234,7 @@ Partial Public Class Solnorix
                 myLabel.Image = My.Resources.Resources.wf
         End Select
     End Sub
-    Private Sub tabLabelMouseLeave(sender As Object, e As EventArgs)
+    Private Sub tabLabelMouseLeave(sender As Object, e As EventArgs) Handles tabLabel0.MouseLeave, tabLabel1.MouseLeave, tabLabel2.MouseLeave, tabLabel3.MouseLeave, tabLabel4.MouseLeave
         ' If label is tabX, fade it out. Else reset its associated tabX
 
         With CType(sender, Label)
@@ -247,11 +247,11 @@ Partial Public Class Solnorix
             End If
         End With
     End Sub
-    Private Sub iconMin_Click(sender As Object, e As EventArgs)
+    Private Sub iconMin_Click(sender As Object, e As EventArgs) Handles iconMin.Click
         HideModeless()
         Me.WindowState = FormWindowState.Minimized
     End Sub
-    Private Sub iconMax_Click(sender As Object, e As EventArgs)
+    Private Sub iconMax_Click(sender As Object, e As EventArgs) Handles iconMax.Click
 
         HideModeless()
         ' tabXEnter ignores calls while blockEvents is set, so tab hover effects stay off during
@@ -308,7 +308,7 @@ Partial Public Class Solnorix
         blockEvents = False
         suspendDisplay = False
     End Sub
-    Private Sub iconCloseClick(sender As Object, e As EventArgs)
+    Private Sub iconCloseClick(sender As Object, e As EventArgs) Handles iconClose.Click
         HideModeless()
         ' Tab numbers above 4 are reset to 0 before closeAll.
         If fnNb > 4 Then fnNb = 0
@@ -322,15 +322,15 @@ Partial Public Class Solnorix
             'do nothing
         End Try
     End Sub
-    Private Sub iconCloseMouseEnter(sender As Object, e As EventArgs)
+    Private Sub iconCloseMouseEnter(sender As Object, e As EventArgs) Handles iconClose.MouseEnter
         iconClose.BackColor = System.Drawing.Color.Red
     End Sub
-    Private Sub iconMouseEnter(sender As Object, e As EventArgs)
+    Private Sub iconMouseEnter(sender As Object, e As EventArgs) Handles iconMin.MouseEnter, iconMax.MouseEnter
         With CType(sender, Label)
             .BackColor = tabSeps.BackColor
         End With
     End Sub
-    Private Sub iconMouseLeave(sender As Object, e As EventArgs)
+    Private Sub iconMouseLeave(sender As Object, e As EventArgs) Handles iconMin.MouseLeave, iconMax.MouseLeave, iconClose.MouseLeave
         With CType(sender, Label)
             .BackColor = idleTabBackColor
         End With
@@ -397,7 +397,7 @@ Partial Public Class Solnorix
         filterOffset = 0
     End Sub
 
-    Private Sub addressBox_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub addressBox_KeyUp(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles addressBox.KeyUp
         If e.KeyCode = Keys.Tab Then
             e.SuppressKeyPress = True
             Exit Sub
@@ -456,7 +456,7 @@ Partial Public Class Solnorix
         Return ""
     End Function
 
-    Private Sub iconBrowse_Click(sender As Object, e As EventArgs)
+    Private Sub iconBrowse_Click(sender As Object, e As EventArgs) Handles iconBrowse.Click
 
         Dim mynewFile As String = ""
         closeBinaryFile()
@@ -610,7 +610,7 @@ Partial Public Class Solnorix
         doNotOpenFile()
 
     End Sub
-    Private Sub addressBox_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub addressBox_MouseUp(sender As Object, e As MouseEventArgs) Handles addressBox.MouseUp
 
     End Sub
     Public Sub emptyWindow(ByVal notEmpty As Boolean)
@@ -650,7 +650,7 @@ Partial Public Class Solnorix
         blockEvents = oldblockEvents
     End Sub
 
-    Private Sub searchBox_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub searchBox_MouseUp(sender As Object, e As MouseEventArgs) Handles searchBox.MouseUp
         HideModeless()
         ' Selecting all lets typing replace the previous search.
         searchBox.SelectAll()

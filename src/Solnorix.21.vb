@@ -163,7 +163,7 @@ Partial Public Class Solnorix
         isGridKeyDown = saveIsGridKeyDown
     End Sub
 
-    Private Sub dataGridView2_CellClick(sender As System.Object, e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dataGridView2_CellClick(sender As System.Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView2.CellClick
         ' The click is ignored only when vbBusy, blockEvents and isPcom all hold.
         If vbBusy And blockEvents And isPcom Then Exit Sub
         Dim tempString = ""
@@ -348,7 +348,7 @@ Partial Public Class Solnorix
         writeStringIntoFile(fileName(fnNb, 0), localDocument)
     End Sub
 
-    Public Sub addressBox_Leave(sender As Object, e As System.EventArgs)
+    Public Sub addressBox_Leave(sender As Object, e As System.EventArgs) Handles addressBox.Leave
         ''Resets the link bar when leaving it without having used it
         If fnPtr(fnNb, 3) = EdTypes.wfSDLXLIFF Then
             Exit Sub
@@ -363,7 +363,7 @@ Partial Public Class Solnorix
         setAddressBar(True)
     End Sub
 
-    Public Sub addressBox_MouseLeave(sender As Object, e As System.EventArgs)
+    Public Sub addressBox_MouseLeave(sender As Object, e As System.EventArgs) Handles addressBox.MouseLeave
         ' A focused address box keeps its focus colours, and only an unfocused one reverts on
         ' mouse leave.
         If Not Me.ActiveControl.Name = "addressBox" Then
@@ -374,7 +374,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub searchBox_Leave(sender As Object, e As System.EventArgs)
+    Private Sub searchBox_Leave(sender As Object, e As System.EventArgs) Handles searchBox.Leave
         ''TAKES OUT WHAT IS IN THE SEARCHBOX WHEN OUT OF FOCUS
         If MainGrid.Rows.Count > 0 Then
             searchBox.BackColor = selectedTabBackColor
@@ -387,7 +387,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub searchBox_Enter(sender As Object, e As System.EventArgs)
+    Private Sub searchBox_Enter(sender As Object, e As System.EventArgs) Handles searchBox.Enter
         ''PUTS WHAT WAS IN THE SEARCHBOX BACK
 
         If searchBox.Text = "" And findText(fnNb).Length > 0 Then
@@ -400,7 +400,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub searchBox_MouseLeave(sender As System.Object, e As System.EventArgs)
+    Private Sub searchBox_MouseLeave(sender As System.Object, e As System.EventArgs) Handles searchBox.MouseLeave
         Dim tb As TextBox = CType(sender, TextBox)
 
         If fnPtr(fnNb, 3) = EdTypes.wfSDLXLIFF Then
@@ -416,7 +416,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub addressBox_MouseEnter(sender As System.Object, e As System.EventArgs)
+    Private Sub addressBox_MouseEnter(sender As System.Object, e As System.EventArgs) Handles addressBox.MouseEnter
         If fnPtr(fnNb, 3) = EdTypes.wfSDLXLIFF Then
             Exit Sub
         End If
@@ -426,7 +426,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub searchBox_MouseEnter(sender As Object, e As System.EventArgs)
+    Private Sub searchBox_MouseEnter(sender As Object, e As System.EventArgs) Handles searchBox.MouseEnter
         If fnPtr(fnNb, 3) = EdTypes.wfSDLXLIFF Then
             Exit Sub
         End If

@@ -10,7 +10,7 @@ Imports Microsoft.VisualBasic.FileIO
 Partial Public Class Solnorix
     Inherits System.Windows.Forms.Form
 
-    Private Sub dataGridView2_CellMouseEnter(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dataGridView2_CellMouseEnter(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView2.CellMouseEnter
         Dim myGrid As DataGridView
         ' Hover help works only while modeless form 1 or 2 is showing.
         If (modelessFormRunning <> 1 And modelessFormRunning <> 2) Or DataGridView2.Rows.Count < 1 Or e.RowIndex < 0 Then Exit Sub
@@ -57,7 +57,7 @@ Partial Public Class Solnorix
         blockEvents = False
     End Sub
 
-    Private Sub dataGridView2_CellMouseLeave(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dataGridView2_CellMouseLeave(sender As Object, e As System.Windows.Forms.DataGridViewCellEventArgs) Handles DataGridView2.CellMouseLeave
         Dim myGrid As DataGridView
         If DataGridView2.Rows.Count < 1 Or e.RowIndex < 0 Then Exit Sub
         myGrid = DataGridView2
@@ -69,22 +69,22 @@ Partial Public Class Solnorix
         ToolStripStatusLabel1.Text = ""
     End Sub
 
-    Private Sub hamburgerMenu_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub hamburgerMenu_MouseEnter(sender As Object, e As EventArgs) Handles iconHamburger.MouseEnter
         If modelessFormRunning <> 0 Then HideModeless()
         iconHamburger.BackColor = idleTabBackColor
     End Sub
 
-    Private Sub hamburgerMenu_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub hamburgerMenu_MouseLeave(sender As Object, e As EventArgs) Handles iconHamburger.MouseLeave
         iconHamburger.BackColor = selectedTabBackColor
     End Sub
 
-    Private Sub hamburgerMenu_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub hamburgerMenu_MouseUp(sender As Object, e As MouseEventArgs) Handles iconHamburger.MouseUp
         If vbBusy And blockEvents And isPcom Then Exit Sub
         showHideHamburgerMenu()
         blockEvents = False
     End Sub
 
-    Private Sub iconSearch_Click(sender As Object, e As EventArgs)
+    Private Sub iconSearch_Click(sender As Object, e As EventArgs) Handles searchIcon.Click
         Dim nb As Integer = 0
         Dim findSaved, replaceSaved As String
         findSaved = ""
@@ -159,7 +159,7 @@ Partial Public Class Solnorix
         displayEditorPage(True, False)
     End Sub
 
-    Private Sub dataGridView1_ColumnHeaderMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs)
+    Private Sub dataGridView1_ColumnHeaderMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles MainGrid.ColumnHeaderMouseClick
         If vbBusy And blockEvents And isPcom Then Exit Sub
         HideModeless()
         'equalize or reset columns
@@ -389,17 +389,17 @@ Partial Public Class Solnorix
         isGridKeyDown = savisGridKeyDown
     End Sub
 
-    Private Sub findNext_Click(sender As Object, e As EventArgs)
+    Private Sub findNext_Click(sender As Object, e As EventArgs) Handles findNextIcon.Click
         HideModeless()
         DGV_KeyDown(MainGrid, New KeyEventArgs(Keys.N Or Keys.Control))
     End Sub
 
-    Private Sub findPrev_Click(sender As Object, e As EventArgs)
+    Private Sub findPrev_Click(sender As Object, e As EventArgs) Handles findPrevIcon.Click
         HideModeless()
         DGV_KeyDown(MainGrid, New KeyEventArgs(Keys.P Or Keys.Control))
     End Sub
 
-    Private Sub findIcon_Click(sender As Object, e As EventArgs)
+    Private Sub findIcon_Click(sender As Object, e As EventArgs) Handles findCaseIcon.Click, findWholeIcon.Click
         Dim tempText As Label
         tempText = CType(sender, Label)
         HideModeless()
@@ -422,7 +422,7 @@ Partial Public Class Solnorix
         theLabel.Refresh()
     End Sub
 
-    Private Sub Control_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles Me.DragEnter
+    Private Sub Control_DragEnter(sender As Object, e As System.Windows.Forms.DragEventArgs) Handles Me.DragEnter, MainGrid.DragEnter, catLabelTestSize.DragEnter, ToolStripStatusLabel1.DragEnter, ToolStripStatusLabel2.DragEnter
         Activate()
         If WebBrowserSource.Visible Then WebBrowserSource.Visible = False
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then e.Effect = DragDropEffects.Copy
@@ -469,7 +469,7 @@ Partial Public Class Solnorix
         Next
     End Sub
 
-    Private Sub dataGridView2_Keydown(sender As Object, e As System.Windows.Forms.KeyEventArgs)
+    Private Sub dataGridView2_Keydown(sender As Object, e As System.Windows.Forms.KeyEventArgs) Handles DataGridView2.KeyDown
         If e.KeyCode = Keys.Enter And Not WebBrowserTarget.Visible Then
             e.SuppressKeyPress = True
             ' Enter acts as a click on column 1 of the current row, unless the target browser is
@@ -480,7 +480,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub filePropertiesIcon_Click(sender As Object, e As EventArgs)
+    Private Sub filePropertiesIcon_Click(sender As Object, e As EventArgs) Handles iconFileProperties.Click
         ' The same icon opens or closes the panel depending on whether mode 4 is active.
         showHideFileProperties(Not (modelessFormRunning = 4))
     End Sub
@@ -503,18 +503,18 @@ Partial Public Class Solnorix
         blockEvents = False
     End Sub
 
-    Private Sub hamburgerMenu_MouseClick(sender As Object, e As MouseEventArgs)
+    Private Sub hamburgerMenu_MouseClick(sender As Object, e As MouseEventArgs) Handles iconHamburger.MouseClick
         If DataGridView2.Visible Then
             If WebBrowserSource.Visible Then DataGridView2.Visible = False
         End If
         If modelessFormRunning <> 1 And modelessFormRunning <> 2 Then HideModeless()
     End Sub
 
-    Private Sub MouseDownOutside(sender As Object, e As MouseEventArgs)
+    Private Sub MouseDownOutside(sender As Object, e As MouseEventArgs) Handles Me.MouseDown
         HideModeless()
     End Sub
 
-    Private Sub MyScrollCursorMouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub MyScrollCursorMouseDown(sender As Object, e As MouseEventArgs) Handles myScrollCursor.MouseDown
         If WebBrowserSource.Visible Then Exit Sub
         HideModeless()
         isCursorMouseDown = True
@@ -534,7 +534,7 @@ Partial Public Class Solnorix
         LabelProgress.BackColor = idleTabBackColor
     End Sub
 
-    Private Sub myScrollCursor_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub myScrollCursor_MouseMove(sender As Object, e As MouseEventArgs) Handles myScrollCursor.MouseMove
         If WebBrowserSource.Visible Then Exit Sub
         Dim myCursor As Label = CType(sender, Label)
         If isCursorMouseDown Then
@@ -564,7 +564,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Private Sub myScrollCursorMouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub myScrollCursorMouseUp(sender As Object, e As MouseEventArgs) Handles myScrollCursor.MouseUp
         If WebBrowserSource.Visible Then Exit Sub
         If isCursorMouseDown Then
             isCursorMouseDown = False
@@ -574,7 +574,7 @@ Partial Public Class Solnorix
         setLabelProgress()
     End Sub
 
-    Private Sub DGV_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub DGV_MouseUp(sender As Object, e As MouseEventArgs) Handles MainGrid.MouseUp
         If blockEvents Then Exit Sub
         If MainGrid.CurrentCell Is Nothing Then Exit Sub
         If finalizeCell(False) Then Exit Sub   'added to handle clicking outside the editing square in translation mode

@@ -211,7 +211,7 @@ Partial Public Class Solnorix
 
     End Function
 
-    Private Sub Button1_click(sender As Object, e As EventArgs)
+    Private Sub Button1_click(sender As Object, e As EventArgs) Handles Button1.Click
 
         If finalizeCell(True) Then Exit Sub
         HideModeless()
@@ -234,7 +234,7 @@ Partial Public Class Solnorix
         redrawEditor()
     End Sub
 
-    Private Sub DataGridView1_Cell(sender As Object, e As DataGridViewCellPaintingEventArgs)
+    Private Sub DataGridView1_Cell(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles MainGrid.CellPainting
         Dim fnd As Integer
         Dim curText As String
         Dim j As Integer
@@ -467,14 +467,14 @@ paintThatCellsubBlock:
     ''' Stores the cursor-to-form offset so that dragging keeps the cursor at the same point on the
     ''' form. originalMouseOffset marks where the drag started.
     ''' </summary>
-    Private Sub tab_MouseDown(sender As Object, e As MouseEventArgs)
+    Private Sub tab_MouseDown(sender As Object, e As MouseEventArgs) Handles tabLabel0.MouseDown, tabLabel1.MouseDown, tabLabel2.MouseDown, tabLabel3.MouseDown, tabLabel4.MouseDown, tabBack.MouseDown
         mouseOffset.X = Windows.Forms.Cursor.Position.X - Location.X
         mouseOffset.Y = Windows.Forms.Cursor.Position.Y - Location.Y
         originalMouseOffset = Windows.Forms.Cursor.Position     ' in order to be able to identify the start position of the moving.
         isFormMouseDown = True
     End Sub
 
-    Private Sub tab_MouseMove(sender As Object, e As MouseEventArgs)
+    Private Sub tab_MouseMove(sender As Object, e As MouseEventArgs) Handles tabLabel0.MouseMove, tabLabel1.MouseMove, tabLabel2.MouseMove, tabLabel3.MouseMove, tabLabel4.MouseMove, tabBack.MouseMove
         If isFormMouseDown Then
             Left = Windows.Forms.Cursor.Position.X - mouseOffset.X
             Top = Windows.Forms.Cursor.Position.Y - mouseOffset.Y
@@ -507,7 +507,7 @@ paintThatCellsubBlock:
         Return False
     End Function
 
-    Private Sub tabX_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub tabX_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tabX0.MouseUp, tabX1.MouseUp, tabX2.MouseUp, tabX3.MouseUp, tabX4.MouseUp
         Dim lb As Label
         Dim tabLabelNumber As Integer
         Dim answerF As Integer
@@ -589,7 +589,7 @@ paintThatCellsubBlock:
         OpenAnyFile()
     End Sub
 
-    Private Sub tabBack_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub tabBack_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tabBack.MouseUp
         If isFormMouseDown Then
             If Not originalMouseOffset.X = -9999 Then
                 ' Any move of more than 2 px on either axis counts as a drag.
@@ -604,7 +604,7 @@ paintThatCellsubBlock:
         isFormMouseDown = False
     End Sub
 
-    Private Sub tabLabel_MouseUp(sender As Object, e As MouseEventArgs)
+    Private Sub tabLabel_MouseUp(sender As Object, e As MouseEventArgs) Handles tabLabel0.MouseUp, tabLabel1.MouseUp, tabLabel2.MouseUp, tabLabel3.MouseUp, tabLabel4.MouseUp
         Dim lb As Label
         Dim tabLabelNumber As Integer
         Dim aText As String
@@ -642,13 +642,13 @@ paintThatCellsubBlock:
         tabIndexChange(tabLabelNumber)
     End Sub
 
-    Private Sub DGV_DoubleClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub DGV_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles MainGrid.DoubleClick
         waitMilliSeconds(1, False)    'just a little wait in order to let MainGrid.hit() function work properly.
         If WebBrowserTarget.Visible Or gridEditBox.Visible Then Exit Sub
         enterCellEdit()
     End Sub
 
-    Private Sub DataGridView1_SelectionChanged(sender As Object, e As EventArgs)
+    Private Sub DataGridView1_SelectionChanged(sender As Object, e As EventArgs) Handles MainGrid.SelectionChanged
         If isGridKeyDown Then Exit Sub
         If isGridBusy Then Exit Sub
         ' A True blockEvents swallows exactly one selection event and is then cleared.

@@ -199,9 +199,9 @@ Partial Public Class Solnorix
 
                 k = fnNb : fnNb = 9
                 openBinaryFile(False)
-                ' totalLinesProcessed is the write offset in slot 9. It starts one past the
-                ' current length so appended lines follow the existing content.
-                totalLinesProcessed = flObject(9).bFileLenChars + 1
+                ' totalLinesProcessed is the write offset in slot 9. It starts at the current
+                ' length less the BOM, so appended lines follow the existing content.
+                totalLinesProcessed = flObject(9).bFileLenChars - flObject(9).bBomSize \ If(flObject(9).bUnicode Mod 2 = 0, 2, 1)
                 fnNb = k
                 writeBuilder = True
                 singleBlock = ""
@@ -355,8 +355,8 @@ Partial Public Class Solnorix
                 flObject(fnNb).bBlockPointer = editlineLong ' move pointer to the beginning of the new datablock
                 If fnPtr(fnNb, 3) <> 5 Then dataBlock = "" : readBinaryText(flObject(fnNb).bBlockPointer, True)
                 ' editlineLong becomes the file offset where the next block starts: block start +
-                ' characters read.
-                editlineLong = flObject(fnNb).bBlockPointer + dataBlock.Length
+                ' characters read (bytes in UTF-8, where offsets count bytes).
+                editlineLong = flObject(fnNb).bBlockPointer + dataBlock.Length + If(flObject(fnNb).bUnicode = 3, diffUTF16toUTF8(dataBlock), 0)
                 filterPointer = 1
 
                 utf8Delta = 0

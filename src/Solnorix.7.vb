@@ -191,7 +191,6 @@ skipDoRepNextLine:
                 fnPtr(9, 5) = 1
                 fnPtr(9, 6) = 1
                 strResult = makeTBXheader()
-                flObject(fnNb).bBlockPointer = gridHeaderSize
             Case 3 'Txt(value within attributes) From TMX or TBX
                 If getLanguages() = False Then
                     makeFileHeader = ""

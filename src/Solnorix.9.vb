@@ -220,6 +220,7 @@ Partial Public Class Solnorix
         ' Theme 0 example: <body style="background-color:#FFFFFF; color:#000000; font-size:14px;
         ' font-family:...;">.
         bodyHTML = bodyHTML + "; font-size:" + fs + "px; font-family:'Tahoma','Segoe UI','Geneva','Arial','Helvetica','Microsoft Sans Serif','Verdana';" + Chr(34) + ">" ' if these single quotes are missing, the font size of the entire grid becomes huge!
+        htmlHeader = catEditorHead
 
         setGridColorsAndFont(MainGrid)
         ' Shares the same Font instance as gridFont.

@@ -419,7 +419,7 @@ skipThis:
         If Not theDiv.Length = 1 Then
             myBrowser.Navigate("about:blank") : waitUntilWebbrowserLoaded(Solnorix.WebBrowserTarget)
             myBrowser.Tag = "X"
-            myBrowser.Document.OpenNew(False) : myBrowser.Document.Write(theText)
+            If myBrowser.Document IsNot Nothing Then myBrowser.Document.OpenNew(False) : myBrowser.Document.Write(theText)
         Else
             theDiv = grabTagWithAttribute(theText, "<div", " id=""seg""", False, 1)
             startMark = InStr(theText, theDiv)
@@ -472,7 +472,7 @@ skipThis:
             ' OpenNew replaces the document, so the source handlers are removed first. They are
             ' attached again below only if isHandleSource is then False.
             If isHandleSource Then If theBrowser.Name = "WebBrowserSource" Then Solnorix.removeWebBrowserHandlers("S")
-            theBrowser.Document.OpenNew(False) : theBrowser.Document.Write(theText)
+            If theBrowser.Document IsNot Nothing Then theBrowser.Document.OpenNew(False) : theBrowser.Document.Write(theText)
         Else
             theDiv = grabTagWithAttribute(theText, "<div", " id=""seg""", False, 1)
             startMark = InStr(theText, theDiv)

@@ -310,7 +310,7 @@ Public Class filterTest
             If yy > 0 Then
                 For xx = 0 To yy
                     getListViewGloAsString = getListViewGloAsString & .Items.Item(xx).Text & vbTab
-                    For aa As Integer = 0 To .Items.Item(xx).SubItems.Count - 1
+                    For aa As Integer = 1 To .Items.Item(xx).SubItems.Count - 1
                         getListViewGloAsString = getListViewGloAsString & .Items.Item(xx).SubItems.Item(aa).Text & vbTab
                     Next aa
                     getListViewGloAsString = getListViewGloAsString & vbCrLf

@@ -79,7 +79,7 @@ Partial Public Class Solnorix
         With DataGridView3
             .Rows.Clear()
             .Width = MainGrid.Width
-            .Rows.Add(Split("Ag-Wg", "-"))
+            .Rows.Add("Ag")
             .RowTemplate.Height = uiFontSize * 3
         End With
 
