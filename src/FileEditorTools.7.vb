@@ -334,7 +334,6 @@ exit1:
                 If InStr(httpTimer, Now.ToString("HH:mm").Substring(0, 4)) = 0 Then
                     httpTimer = Now.ToString("HH:mm").Substring(0, 4)
                     checkString = requestHttpAsync(fileURL & nowTime & "&cmd=43", "From:" & fileSessionId, False, "", mtChannel, False).Result
-                    checkString = getReplyFromHTTP()
                     ' A reply counts as healthy if it starts with 1, contains "000" or contains
                     ' "[". Otherwise the flags are cleared so the nested connectWFR can post its
                     ' own commands.

@@ -117,8 +117,9 @@ Public Module FileEngine
 
     ''' <summary>Writes an edited entry (thisEntry, was thisEntryBeforeEdit at thisPointerBeforeEdit) back.</summary>
     Public Sub afterEditEntry(ByVal fromCatEditor As Boolean)
-        Dim oldText, newText, tail As String
+        Dim oldText, newText As String, tail As String = ""
         Dim oldLen, newLen, tailLen, p As Long
+        Dim tailBytes() As Byte
         Dim i As Integer
         Dim unitSize As Integer = If(flObject(fnNb).bUnicode Mod 2 = 0, 2, 1)
 
@@ -145,19 +146,17 @@ Public Module FileEngine
         i = InStr(newText, ChrW(3)) : If i > 0 Then newText = Mid(newText, 1, i - 1)
         oldLen = unitLength(oldText) : newLen = unitLength(newText)
         p = thisPointerBeforeEdit
-        If newLen = oldLen Then
-            writeBinaryText(p, newText, False)
-        Else
-            ' The rest of the file moves by the length difference.
-            tailLen = (flObject(fnNb).bStream.Length - flObject(fnNb).bBomSize) \ unitSize - p - oldLen
-            tail = ""
-            If tailLen > 0 Then readBinaryTextRaw(p + oldLen, CInt(tailLen), tail)
-            writeBinaryText(p, newText, False)
-            p += newLen
-            writeBinaryText(p, tail, False)
-            If newLen < oldLen Then
-                flObject(fnNb).bStream.SetLength(flObject(fnNb).bBomSize + (p + unitLength(tail)) * unitSize)
-            End If
+        ' The rest of the file moves, as raw bytes, by the length difference.
+        tailLen = (flObject(fnNb).bStream.Length - flObject(fnNb).bBomSize) \ unitSize - p - oldLen
+        tailBytes = New Byte() {}
+        If newLen <> oldLen And tailLen > 0 Then readBinaryTextRaw(p + oldLen, CInt(tailLen), tail) : tailBytes = byteArray1
+        writeBinaryText(p, newText, False)
+        If newLen <> oldLen Then
+            With flObject(fnNb).bWrite
+                .BaseStream.Seek(flObject(fnNb).bBomSize + (p + newLen) * unitSize, IO.SeekOrigin.Begin)
+                .Write(tailBytes) : .Flush()
+                .BaseStream.SetLength(.BaseStream.Position)
+            End With
         End If
         RefreshLenOfFile()
         savedEOF = flObject(fnNb).bFileLenChars
@@ -227,28 +226,25 @@ Public Module FileEngine
     ''' <summary>Key of 8 characters (no space) for the current tuFields, in strBuild3, as the redundant filter compares TUs.</summary>
     Public Sub segmentSignature()
         Dim s As String = ""
-        Dim h As ULong = 14695981039346656037UL
-        Dim i As Integer
-
+        Dim b() As Byte
         If tuFields.Length > tuSourceIdx Then s = tuFields(tuSourceIdx)
         If redSourceTarget And tuFields.Length > tuTargetIdx Then s &= vbTab & tuFields(tuTargetIdx)
         If s Is Nothing Then s = ""
         If Not redCase Then s = s.ToLowerInvariant
         If Not redNumbers Then s = Regex.Replace(s, "[0-9]", "")
         s = Regex.Replace(s, "\s+", " ").Trim
-        For Each c As Char In s
-            h = (h Xor CULng(AscW(c))) * 1099511628211UL
-        Next
+        ' 48 bits of the MD5 of the compared text, 6 bits a character.
+        b = System.Security.Cryptography.MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(s))
         strBuild3.Length = 0
-        For i = 0 To 7
-            strBuild3.Append(ChrW(48 + CInt(h And 63UL)))
-            h >>= 6
+        For i As Integer = 0 To 7
+            strBuild3.Append(ChrW(48 + (b(i) And 63)))
         Next
     End Sub
 
     ''' <summary>
-    ''' True when the entry (tuFields split) passes the field filter of tab fnNb; on a whole block, with
-    ''' the fields set to 0, filterPointer goes to the first hit. Conditions c = fnNb and fnNb + 10: the
+    ''' True when the entry (tuFields split) passes the filter of tab fnNb: the concordance (type 2), a
+    ''' redundant key (3), a suspicious TU (7), or the field filter (1); on a whole block, with the
+    ''' fields set to 0, filterPointer goes to the first hit. Field conditions c = fnNb and fnNb + 10: the
     ''' text filterOperande(c) (findFilter(fnNb, 0) for the first when empty) in filterField(c) (0 the
     ''' whole entry, n the column n-1), filterOperator(c): 0 contains, 1 does not contain, 2 is, 3 starts
     ''' with, 4 ends with, 5 is greater than, 6 is less than.
@@ -258,6 +254,34 @@ Public Module FileEngine
         Dim txt, where As String
 
         If fromPos < 1 Then fromPos = 1
+        Select Case typeOfFilter(fnNb)
+            Case 2
+                ' Concordance words count as found as prefixes (over 7 characters less 3, 4 to 7 less 1);
+                ' concOccurs ranks the entry.
+                Dim words() As String = searchWords
+                If findConcExact(fnNb) Or InStr(findConc(fnNb), """") = 1 Then words = New String() {Trim(findConc(fnNb)).Trim(""""c)}
+                If words Is Nothing Then words = Split(Trim(findConc(fnNb)), " ")
+                txt = tuFields(tuSourceIdx) & vbTab & tuFields(tuTargetIdx)
+                concOccurs = 0
+                For Each w As String In words
+                    If InStr(w, " ") = 0 Then If w.Length > 7 Then w = Mid(w, 1, w.Length - 3) Else If w.Length > 3 Then w = Mid(w, 1, w.Length - 1)
+                    If w.Length > 0 AndAlso InStr(1, txt, w, CompareMethod.Text) > 0 And concOccurs < 9 Then concOccurs += 1
+                Next
+                Return concOccurs > 0
+            Case 3
+                ' A redundant entry's key is one of the 8-character records kept in redundantIndex.
+                segmentSignature()
+                txt = strBuild3.ToString
+                i = InStr(redundantIndex, txt)
+                While i > 0
+                    If (i - 1) Mod 8 = 0 Then Return True
+                    i = InStr(i + 1, redundantIndex, txt)
+                End While
+                Return False
+            Case 7
+                where = ""
+                Return isSuspiciousTU(theBlock, where, where)
+        End Select
         For c = fnNb To fnNb + 10 Step 10
             txt = filterOperande(c)
             If c = fnNb And Len(txt) < 1 Then txt = findFilter(fnNb, 0)
@@ -480,7 +504,6 @@ Partial Public Class Solnorix
         End While
         If found < nbrEntries Then Return False
         thisEntry = entry
-        linePtr(MainGrid.Rows.Count + 1, 0) = fileOffsetOf(fnPtr(fnNb, 9))
         Return True
     End Function
 
@@ -524,11 +547,21 @@ Partial Public Class Solnorix
     End Sub
 
     Sub scrollSmallDown()
+        Dim e As Integer
+        Dim ent As String = ""
         If MainGrid.Rows.Count < 1 Then Exit Sub
         If fnPtr(fnNb, 0) < MainGrid.Rows.Count - 1 Then
             fnPtr(fnNb, 0) += 1
         Else
             scrollPageOneLineDown()
+            ' The file offsets of the rows are taken again as a page display takes them.
+            For r As Integer = 0 To MainGrid.Rows.Count - 1
+                fnPtr(fnNb, 9) = CInt(linePtr(r, 1))
+                utf8Delta = 0
+                If flObject(fnNb).bUnicode = 3 Then utf8Delta = diffUTF16toUTF8(Mid(dataBlock, 1, fnPtr(fnNb, 9) - 1))
+                setStartEndOfEntry(e, ent)
+                linePtr(r, 0) = thisLinePtr
+            Next
         End If
         selectCell()
         updateStatusBar()
@@ -662,7 +695,7 @@ Partial Public Class Solnorix
         Return Mid(t, a, b - a)
     End Function
 
-    ''' <summary>In a sorted glossary, the offset (or filtered block position) of the first term at or after lowerKey; 0 if none.</summary>
+    ''' <summary>In a sorted glossary, the offset (or filtered block position) of the first term at or after lowerKey, 1 for the file's first byte; 0 if none.</summary>
     Public Function findLineInSortedFile(ByVal lowerKey As String) As Long
         Dim lo, hi, half As Long
         Dim t As String = ""
@@ -695,7 +728,7 @@ Partial Public Class Solnorix
         Do
             s = sortKeyAt(t, k, e)
             If s Is Nothing Then Return 0
-            If StrComp(s, lowerKey, CompareMethod.Text) >= 0 Then Return lo + unitLength(Mid(t, 1, e - 1))
+            If StrComp(s, lowerKey, CompareMethod.Text) >= 0 Then Return Math.Max(1, lo + unitLength(Mid(t, 1, e - 1)))
             k = InStr(e + 1, t, endEntryTag) + endEntryTag.Length
         Loop While k > endEntryTag.Length
         Return 0

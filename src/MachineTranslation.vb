@@ -22,7 +22,8 @@ Public Module MachineTranslation
         ' The definition is parsed again and the client rebuilt, so edited headers apply and an earlier
         ' failure (bStatus -2) does not swallow this reply.
         httpClientDispose(mtChannel)
-        flObject(mtChannel).bStatus = 0 : flObject(mtChannel).bDataReturn = Nothing : flObject(mtChannel).bPreviousHeader = ""
+        If flObject(mtChannel).bStatus = -2 Then flObject(mtChannel).bStatus = 0
+        flObject(mtChannel).bDataReturn = Nothing : flObject(mtChannel).bPreviousHeader = ""
         mtProperties(mtChannel).mtUrl = "" : mtProperties(mtChannel).mtName = ""
         mtProperties(22).mtUrl = "" : mtProperties(22).mtPost = "" : mtProperties(22).mtHeader = ""
         newTargetRaw = ""

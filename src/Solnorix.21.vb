@@ -49,11 +49,11 @@ Partial Public Class Solnorix
                 .Rows.Add(Split("☼,Settings,F4", ","))
                 ' A row whose ID cell holds a tab is a separator, and the loop below draws it 2
                 ' pixels high.
-                .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                .Rows.Add(Split("" & vbTab & ",,-", ","))
                 ' A name containing "://" is treated as a remote source, and any other name as a
                 ' local file.
                 If InStr(fileName(fnNb, 0), "://") = 0 Then ' regular file
-                    .Rows.Add(Split("" & vbTab & ",,,", ","))
+                    .Rows.Add(Split("" & vbTab & ",,", ","))
                     .Rows.Add(Split("↔,Column layout,F2", ","))
 
                     If FilterIsApplied(fnNb) > 0 Then
@@ -86,26 +86,26 @@ Partial Public Class Solnorix
                 End If
 
                 If FilterIsApplied(fnNb) > 0 Then
-                    .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                    .Rows.Add(Split("" & vbTab & ",,-", ","))
                     .Rows.Add(Split("+,Copy to clipboard,Ctrl+C", ","))
                     .Rows.Add(Split("X,Delete,Ctrl+Del", ","))
                 End If
                 .Rows.Add(Split("»,Paste from clipboard,Ctrl+V", ","))
 
                 If FilterIsApplied(fnNb) = 0 And fnPtr(fnNb, 5) = 0 And flObject(fnNb).bStatus <> 0 Then
-                    .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                    .Rows.Add(Split("" & vbTab & ",,-", ","))
                     If fnPtr(fnNb, 6) = False Then
                         .Rows.Add(Split("±,Append a TM,", ","))
                     Else
                         .Rows.Add(Split("±,Append a glossary,", ","))
                     End If
                 End If
-                .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                .Rows.Add(Split("" & vbTab & ",,-", ","))
 
 
             Else 'The files below display a smaller menu
                 .Rows.Add(Split("☼,Settings,F4", ","))
-                .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                .Rows.Add(Split("" & vbTab & ",,-", ","))
 
                 .Rows.Add(Split("»,Translate to fuzzy,Ctrl+" & altKey & "+Dn", ","))
                 .Rows.Add(Split("»,Analyze document,F5", ","))
@@ -113,7 +113,7 @@ Partial Public Class Solnorix
                 .Rows.Add(Split("»,Commit all segments,Ctrl+F3", ","))
                 .Rows.Add(Split("»,Run a QA check,Ctrl+Q", ","))
                 .Rows.Add(Split("»,Pretranslate,Ctrl+F5", ","))
-                .Rows.Add(Split("" & vbTab & ",,-,", ","))
+                .Rows.Add(Split("" & vbTab & ",,-", ","))
 
             End If
 

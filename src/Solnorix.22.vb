@@ -344,7 +344,7 @@ Partial Public Class Solnorix
                 tuFields(0) = ""
                 tuFields(1) = Mid(zh(j), 1, k - 1)
                 tuFields(2) = Mid(zh(j), k + 1)  'strip out the name component
-                myGridAux.Rows.Add(tuFields)
+                myGridAux.Rows.Add(tuFields(0), tuFields(1), tuFields(2))
                 If InStr(tuFields(1), "  ") = 0 _
                     And InStr(fileName(fnNb, 0), "://") = 0 Then _
                     myGridAux.Rows(i).DefaultCellStyle.Font = New Font(uiFontName, uiFontSize, FontStyle.Bold)

@@ -257,7 +257,7 @@ Partial Public Class Solnorix
 
         ' The order is background, then highlight rectangles, then PaintContent, so the text is
         ' drawn over the highlight. e.Handled stops the grid from repainting the cell over it.
-        e.PaintBackground(e.CellBounds, True)
+        e.Paint(e.CellBounds, DataGridViewPaintParts.Background Or DataGridViewPaintParts.SelectionBackground Or DataGridViewPaintParts.Border)
 
         ' With the multi-word filter (type 2) active, highlighting runs even when the find bar is
         ' hidden.

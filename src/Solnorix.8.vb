@@ -92,9 +92,9 @@ Partial Public Class Solnorix
             End If
 
             If fnPtr(fnNb, 6) = 1 Then
-                nbrColumns(fnNb) = 6
+                nbrColumns(fnNb) = 6 : tuSourceIdx = 0 : tuTargetIdx = 1
             Else
-                nbrColumns(fnNb) = 11
+                nbrColumns(fnNb) = 11 : tuSourceIdx = 4 : tuTargetIdx = 6
             End If
 
             theEOL = vbCrLf
@@ -587,7 +587,7 @@ Partial Public Class Solnorix
             End If
 
 ' Reached only for local files, by falling through or by the XLIFF jump. Names with "://" keep the
-' columns set above and never set tuSourceIdx or tuTargetIdx.
+' columns and fields set above.
 finishSetup:
             flObject(fnNb).bSrcLng = Mid(flObject(fnNb).bSourceLang, 1, 2)
             flObject(fnNb).bTrgLng = Mid(flObject(fnNb).bTargetLang, 1, 2)

@@ -731,7 +731,7 @@ Partial Class Solnorix
         'Column21
         '
         Me.Column21.HeaderText = "Column21"
-        Me.Column21.MinimumWidth = 10
+        Me.Column21.MinimumWidth = 2
         Me.Column21.Name = "Column21"
         Me.Column21.ReadOnly = True
         Me.Column21.Resizable = System.Windows.Forms.DataGridViewTriState.[False]

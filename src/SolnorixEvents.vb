@@ -231,7 +231,7 @@ Partial Public Class Solnorix
         If InStr(lb.Text, "click here to align") > 0 Then
             busformReturn = 0
             showFilterTest("align")
-            If busformReturn = 1 Then alignPastedTexts()
+            If busformReturn = 1 Then runAligner()
         ElseIf (lb Is ToolStripStatusLabel2 Or InStr(lb.Text, "Click here to open it") > 0) And fileExists(docx, False) Then
             Try
                 System.Diagnostics.Process.Start("explorer.exe", """" & docx & """")
@@ -239,30 +239,6 @@ Partial Public Class Solnorix
                 WfMessageBox(docx & "~~could not be opened.", MsgBoxStyle.OkOnly, "PlusTools")
             End Try
         End If
-    End Sub
-
-    ''' <summary>
-    ''' The aligner dialog leaves the source and target texts in sourceAsSeenInBrowser and
-    ''' targetAsSeenInBrowser and the TM name in fileName(fnNb, 0): their non-empty lines are paired
-    ''' in order into a WFC TM, which then opens in the tab.
-    ''' </summary>
-    Sub alignPastedTexts()
-        Dim src() As String = Split(Replace(sourceAsSeenInBrowser, vbCr, vbLf), vbLf)
-        Dim trg() As String = Split(Replace(targetAsSeenInBrowser, vbCr, vbLf), vbLf)
-        Dim tmFile As String = fileName(fnNb, 0)
-        Dim tm As New System.Text.StringBuilder
-        Dim i As Integer = 0, j As Integer = 0
-        src = Array.FindAll(src, Function(x) x.Trim.Length > 0)
-        trg = Array.FindAll(trg, Function(x) x.Trim.Length > 0)
-        fnPtr(fnNb, 6) = 0
-        For i = 0 To Math.Min(src.Length, trg.Length) - 1
-            tm.Append(createNewEntryWFC(fileUserNameIni, src(i).Trim, trg(i).Trim))
-        Next
-        ' Cleared first: writeStringIntoFile parks this slot's names in slot 6 while it writes.
-        fileName(fnNb, 0) = ""
-        writeStringIntoFile(tmFile, tm.ToString)
-        zh = New String() {tmFile}
-        processDragDrop()
     End Sub
 
     Private Sub ProgressBar1_Click(sender As Object, e As EventArgs) Handles ProgressBar1.Click, LabelProgress.Click

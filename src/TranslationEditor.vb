@@ -177,17 +177,17 @@ Partial Public Class Solnorix
         Dim rowPtr As Long
         Dim stopHere As Boolean
         Dim target As String
-        Dim title As String = Choose(Math.Max(1, Math.Min(mode, 4)), "Translating to fuzzy", "Pretranslating", "Committing to the TM", "QA check")
-        If mode = 6 Then title = "QA check"
+        Dim title As String = Split("Translating to fuzzy,Pretranslating,Committing to the TM,,,QA check", ",")(Math.Max(1, Math.Min(mode, 6)) - 1)
         If fnPtr(fnNb, 3) <> 5 Or MainGrid.Rows.Count < 1 Then autoMode = 0 : Exit Sub
         ' An open segment is closed, and kept, first.
         If WebBrowserTarget.Visible Then
-            autoMode = 0 : keepEditedTarget() : endTranslation() : autoMode = mode
+            autoMode = 0 : timedKeyCode = 0 : keepEditedTarget() : endTranslation() : autoMode = mode
         End If
         Timer1.Stop() : timerIsStarted = False
         If Not goGetOneTU() Then autoMode = 0 : Exit Sub
         startId = CInt(Val(findIniParam(thisEntry, " id=""", """")))
-        If mode <> 1 Then scrollToStart()
+        ' From the first unit (gotoSegment keeps the document in memory as it is).
+        If mode <> 1 Then gotoSegment(CInt(Val(Regex.Match(dataBlock, "<trans-unit[^>]*\sid=""(\d+)").Groups(1).Value)))
         total = Regex.Matches(dataBlock, "<trans-unit").Count
         isEscape = False
         busformReturn = -2
@@ -266,7 +266,7 @@ Partial Public Class Solnorix
             ' The first segment without an exact match opens for editing.
             enterCellEdit()
         Else
-            If startId > 0 Then gotoSegment(startId) Else scrollToStart()
+            gotoSegment(startId)
         End If
         updateStatusBar()
     End Sub
@@ -330,7 +330,7 @@ Partial Public Class Solnorix
         Dim sb As New StringBuilder
         Dim units As Long, words As Long, i As Integer
         If fnPtr(fnNb, 3) <> 5 Then Exit Sub
-        If WebBrowserTarget.Visible Then keepEditedTarget() : endTranslation()
+        If WebBrowserTarget.Visible Then timedKeyCode = 0 : keepEditedTarget() : endTranslation()
         theJob = 2
         processEntireFile("Analyzing")
         For i = 0 To 6
@@ -365,7 +365,7 @@ Partial Public Class Solnorix
         Dim rowStyle As String = "<tr><td style=""color:" & htmlColor(concordanceGrayColor) & """>"
         If fnPtr(fnNb, 3) <> 5 Then Exit Sub
         If WebBrowserTarget.Visible Then
-            findConc(fnNb) = docSourceRaw
+            findConc(fnNb) = Net.WebUtility.HtmlDecode(docSourceRaw)
         ElseIf MainGrid.Rows.Count > fnPtr(fnNb, 0) Then
             findConc(fnNb) = removePlusToolsTags(MainGrid.Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value & "", False)
         End If
@@ -385,7 +385,7 @@ Partial Public Class Solnorix
         sb.Append(htmlHeader & bodyHTML & "<div id=""seg""><p><b>" & Net.WebUtility.HtmlEncode(findConc(fnNb)) & "</b></p><table style=""width:100%"">")
         For Each tmLine As String In Split(tmText, vbLf)
             f = Split(tmLine.TrimEnd(ChrW(13)), vbTab)
-            If f.Length > 6 AndAlso InStr(1, f(4), findConc(fnNb), CompareMethod.Text) > 0 Then
+            If f.Length > 6 AndAlso concordanceHit(f(4)) Then
                 sb.Append(rowStyle & "TM " & Net.WebUtility.HtmlEncode(f(0) & " " & f(1)) & "</td></tr>" & concordancePair(f(4), f(6)))
                 hits += 1
                 If hits > 99 Then Exit For
@@ -394,7 +394,7 @@ Partial Public Class Solnorix
         For ch = 0 To 19
             For Each aliLine As String In Split(cacheMT(ch) & "", vbLf)
                 f = Split(aliLine.TrimEnd(ChrW(13)), vbTab)
-                If hits < 100 AndAlso f.Length = 2 AndAlso InStr(1, f(0), findConc(fnNb), CompareMethod.Text) > 0 Then
+                If hits < 100 AndAlso f.Length = 2 AndAlso concordanceHit(f(0)) Then
                     sb.Append(rowStyle & "MT " & Net.WebUtility.HtmlEncode(mtProperties(ch).mtName & "") & "</td></tr>" & concordancePair(f(0), f(1)))
                     hits += 1
                 End If
@@ -403,8 +403,14 @@ Partial Public Class Solnorix
         If hits = 0 Then sb.Append(rowStyle & "No TM unit holds these words.</td></tr>")
         thisEntry = sb.ToString & "</table></div></body></html>"
         showConcordanceForm()
-        thisEntry = savedEntry
+        If WebBrowserTarget.Visible Then thisEntry = savedEntry
     End Sub
+
+    ' The exact phrase, or else all its words, in a source (the concordance dialog's choice).
+    Private Function concordanceHit(ByVal theSource As String) As Boolean
+        If findConcExact(fnNb) Then Return InStr(1, theSource, findConc(fnNb), CompareMethod.Text) > 0
+        Return Split(findConc(fnNb), " ").All(Function(w) InStr(1, theSource, w, CompareMethod.Text) > 0)
+    End Function
 
     Private Function concordancePair(ByVal src As String, ByVal trg As String) As String
         src = Net.WebUtility.HtmlEncode(convertWFCtagsToXLIFF(src))

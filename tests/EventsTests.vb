@@ -10,18 +10,33 @@ Public Class EventsTests
         Application.DoEvents()
     End Sub
 
-    ' A WFC tab-text TM of a few entries, in the test's own folder.
+    ' A WFC tab-text TM (the "%" header line, then the entries), in the test's own folder.
     Private Shared Function MakeTM(ByVal name As String, ByVal entries As Integer) As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-events-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
-        Dim s As New System.Text.StringBuilder
+        Dim s As New System.Text.StringBuilder("%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & StrDup(8, vbTab) & vbCrLf)
         For i As Integer = 1 To entries
-            s.Append("20240105~10000" & (i Mod 10) & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence " & i & vbTab & "fr-FR" & vbTab & "Phrase cible " & i & vbTab & vbTab & vbTab & vbTab & vbTab & vbCrLf)
+            s.Append("20240105~10000" & (i Mod 10) & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence " & i & vbTab & "fr-FR" & vbTab & "Phrase cible " & i & StrDup(5, vbTab) & vbCrLf)
         Next
         Dim f As String = Path.Combine(dir, name)
         File.WriteAllText(f, s.ToString)
         Return f
     End Function
+
+    ' A new start with no tab open: the quit flags of an earlier close are cleared, as in a new process.
+    Private Shared Sub StartWithoutTabs()
+        isQuit = False
+        applicationIsClosing = False
+        UiThread.StartProgram()
+        UiThread.Run(Sub() CloseTabs())
+    End Sub
+
+    Private Shared Sub CloseTabs()
+        For i As Integer = 1 To 5
+            If nbrTabs < 1 Or fileName(0, 0).Length < 1 Then Exit For
+            Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+        Next
+    End Sub
 
     Private Shared Sub TypeInAddressBar(ByVal thePath As String)
         Main.addressBox.Text = thePath
@@ -31,7 +46,7 @@ Public Class EventsTests
     <Fact>
     Public Sub DroppedFileOpensAndDownKeyMovesTheSelection()
         Dim tm As String = MakeTM("dropped.txt", 6)
-        UiThread.StartProgram()
+        StartWithoutTabs()
         Try
             UiThread.Run(Sub()
                              Dim drop As New DataObject(DataFormats.FileDrop, New String() {tm})
@@ -42,7 +57,7 @@ Public Class EventsTests
                              Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Down))
                              Assert.Equal(before + 1, fnPtr(fnNb, 0))
                              Assert.Equal(before + 1, Main.MainGrid.CurrentCell.RowIndex)
-                             Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             CloseTabs()
                          End Sub)
         Finally
             UiThread.CloseProgram()
@@ -52,7 +67,7 @@ Public Class EventsTests
     <Fact>
     Public Sub AddressBarEnterOpensThePathTyped()
         Dim tm As String = MakeTM("typed.txt", 3)
-        UiThread.StartProgram()
+        StartWithoutTabs()
         Try
             UiThread.Run(Sub()
                              TypeInAddressBar(tm)
@@ -63,7 +78,7 @@ Public Class EventsTests
                              TypeInAddressBar(Main.addressBox.Text)
                              Assert.Equal(tm, fileName(fnNb, 0))
                              Assert.Equal(1, nbrTabs)
-                             Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             CloseTabs()
                          End Sub)
         Finally
             UiThread.CloseProgram()
@@ -73,7 +88,7 @@ Public Class EventsTests
     <Fact>
     Public Sub TabsSwitchAndCloseAndTheNextStartReopensThem()
         Dim tm1 As String = MakeTM("first.txt", 3), tm2 As String = MakeTM("second.txt", 3)
-        UiThread.StartProgram()
+        StartWithoutTabs()
         UiThread.Run(Sub()
                          TypeInAddressBar(tm1)
                          TypeInAddressBar(tm2)
@@ -87,6 +102,8 @@ Public Class EventsTests
         Dim ini As String = File.ReadAllText(Path.Combine(UiThread.SettingsDir, "PlusTools.ini"))
         Assert.Contains("File#1PathName=" & tm1, ini)
         Assert.Contains("File#2PathName=" & tm2, ini)
+        isQuit = False
+        applicationIsClosing = False
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
@@ -106,7 +123,7 @@ Public Class EventsTests
     <Fact>
     Public Sub CellEditorEnterStoresTheEditAndEscapeDropsIt()
         Dim tm As String = MakeTM("edited.txt", 3)
-        UiThread.StartProgram()
+        StartWithoutTabs()
         Try
             UiThread.Run(Sub()
                              TypeInAddressBar(tm)
@@ -123,7 +140,7 @@ Public Class EventsTests
                              Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
                              Assert.False(Main.gridEditBox.Visible)
                              Assert.Equal("Edited entry", Main.MainGrid.Rows(0).Cells(col).Value.ToString)
-                             Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             CloseTabs()
                          End Sub)
             Assert.Contains("Edited entry", File.ReadAllText(tm))
         Finally

@@ -143,7 +143,7 @@ Public Class MTTests
     End Sub
 
     <Fact>
-    Public Sub SetupMtTestShowsTheStandInsAnswerAndOkKeepsTheEdit()
+    Public Sub SetupMtTestReportsAWrongPortThenShowsTheStandInsAnswer()
         startFresh()
         Try
             UiThread.Run(Sub()
@@ -151,7 +151,9 @@ Public Class MTTests
                              catTestSentence = "Hello world"
                              filterDialog = "setupMT"
                              dlg.Show()
-                             ' The user mends the port in the URL box, then clicks Test.
+                             ' Test on the engine's wrong port gives the dialog's error at once; the user mends the port and tests again.
+                             dlg.Button3.PerformClick()
+                             Assert.Contains("ST did not answer with a translation.", thisEntry)
                              dlg.TextBox3.Text = Replace(dlg.TextBox3.Text, "127.0.0.1:1/", "127.0.0.1:" & mt.Port & "/")
                              dlg.Button3.PerformClick()
                              Assert.Contains("Translation: Bonjour monde", thisEntry)

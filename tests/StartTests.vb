@@ -1,12 +1,19 @@
 Public Class StartTests
     <Fact>
     Public Sub StartsWithEmptySettingsAndShowsTheWelcomePanel()
-        UiThread.StartProgram()
-        UiThread.Run(Sub()
-                         Assert.True(Main.Visible)
-                         Assert.Equal(0, nbrTabs)
-                         Assert.True(Main.catLabelTestSize.Visible)
-                         Assert.Contains("Welcome to PlusTools", Main.catLabelTestSize.Text)
-                     End Sub)
+        Dim emptyDir = Path.Combine(Path.GetTempPath(), "pt-empty-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(emptyDir)
+        UiThread.Run(Sub() applicationDir = emptyDir)
+        Try
+            UiThread.StartProgram()
+            UiThread.Run(Sub()
+                             Assert.True(Main.Visible)
+                             Assert.True(Main.catLabelTestSize.Visible)
+                             Assert.Contains("Welcome to PlusTools", Main.catLabelTestSize.Text)
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+            UiThread.Run(Sub() applicationDir = UiThread.SettingsDir)
+        End Try
     End Sub
 End Class

@@ -6,6 +6,7 @@ Public Module UiThread
     Private host As Control
     Private dialogTimer As Windows.Forms.Timer
     Private ReadOnly answers As New Queue(Of String)
+    Private clicking As Boolean
     ''' <summary>The texts of the dialogs shown so far (title and message), newest last.</summary>
     Public ReadOnly DialogTexts As New List(Of String)
     ''' <summary>The folder the program keeps its settings in during the test run.</summary>
@@ -44,6 +45,9 @@ Public Module UiThread
     ''' <summary>Starts the program's main form with the settings folder as it is, as the program's start does.</summary>
     Public Sub StartProgram()
         Run(Sub()
+                isQuit = False   ' a new process starts without the last closing's flags
+                isEscape = False
+                applicationIsClosing = False
                 Main.Show()
                 Application.DoEvents()
             End Sub)
@@ -87,13 +91,18 @@ Public Module UiThread
         ready.WaitOne()
     End Sub
 
-    ' A modal dialog of the program gets the queued answer, or else its accept button, as Enter would.
+    ' The topmost modal dialog gets the queued answer, or else its accept button, as Enter would.
     Private Sub AnswerDialogs(sender As Object, e As EventArgs)
-        For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+        If clicking Then Exit Sub
+        For Each f As Form In Application.OpenForms.Cast(Of Form)().Reverse().ToList()
             If Not f.Modal OrElse Not f.Visible Then Continue For
             Dim buttons = AllControls(f).OfType(Of Button)().Where(Function(b) b.Visible).ToList()
             If buttons.Count = 0 Then Continue For
-            DialogTexts.Add(f.Text & " | " & String.Join(" | ", AllControls(f).OfType(Of Label)().Where(Function(l) l.Visible).Select(Function(l) l.Text)))
+            Dim texts = AllControls(f).OfType(Of Label)().Where(Function(l) l.Visible).Select(Function(l) l.Text).ToList()
+            ' Mono draws a MsgBox's text itself; it keeps it in a private field
+            Dim boxText = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If boxText IsNot Nothing Then texts.Add(CStr(boxText.GetValue(f)))
+            DialogTexts.Add(f.Text & " | " & String.Join(" | ", texts))
             Dim wanted As String = Nothing
             SyncLock answers
                 If answers.Count > 0 Then wanted = answers.Dequeue()
@@ -105,7 +114,12 @@ Public Module UiThread
                 target = CType(f.AcceptButton, Button)
             End If
             If target Is Nothing Then target = buttons(0)
-            target.PerformClick()
+            ' posted, so that a dialog this click opens is answered on a later tick
+            clicking = True
+            f.BeginInvoke(Sub()
+                              clicking = False
+                              target.PerformClick()
+                          End Sub)
             Exit For
         Next
     End Sub

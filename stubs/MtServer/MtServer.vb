@@ -1,10 +1,10 @@
 ' MT stand-in for PlusTools: a small test server, NOT a machine-translation engine.
 ' It answers the program's MT requests (GET with the text in q=, or POST with a JSON "text" value or a plain body)
-' on http://127.0.0.1:<port>/ with System.Net.HttpListener. Words are translated one by one from words.txt (a
-' tab-separated word list whose first line names its two languages); unknown words, markup <...>, tag placeholders
-' {...}, entities &...; and paragraph marks (<hr>, <wbr>, {1001}) stay in place. The reply is {"<key>":"<text>"}
-' where <key> is the json= query value (default translatedText). sl= equal to the list's second language
-' translates backwards. Usage: mono MtServer.exe <port>
+' on http://127.0.0.1:<port>/ with System.Net.HttpListener. Words are translated one by one from words.txt, a
+' tab-separated word list (its first line after the # comments names the two languages); unknown words, markup
+' <...>, tag placeholders {...}, entities &...; and paragraph marks (<hr>, <wbr>, {1001}) stay in place. The reply
+' is {"<key>":"<text>"}, <key> being the json= query value (default translatedText); sl= equal to the list's second
+' language translates backwards. Usage: mono MtServer.exe <port>
 Imports System.Net
 Imports System.Text
 
@@ -15,7 +15,8 @@ Module MtServer
 
     Function Main(args() As String) As Integer
         If args.Length < 1 OrElse Val(args(0)) < 1 Then Console.Error.WriteLine("Usage: mono MtServer.exe <port>") : Return 2
-        Dim lines() As String = IO.File.ReadAllLines(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "words.txt"), Encoding.UTF8)
+        Dim listFile As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "words.txt")
+        Dim lines() As String = Array.FindAll(IO.File.ReadAllLines(listFile, Encoding.UTF8), Function(l) Not l.StartsWith("#"))
         secondLang = Split(lines(0) & vbTab, vbTab)(1).Trim
         For i As Integer = 1 To lines.Length - 1
             Dim pair() As String = Split(lines(i), vbTab)
@@ -53,7 +54,8 @@ Module MtServer
         If query.ContainsKey("json") Then key = query("json")
         Dim sl As String = ""
         query.TryGetValue("sl", sl)
-        Dim reply As String = "{""" & key & """:""" & jsonEscape(translate(text, sl IsNot Nothing AndAlso secondLang.Length > 0 AndAlso sl.StartsWith(secondLang, StringComparison.OrdinalIgnoreCase))) & """}"
+        Dim reverse As Boolean = sl IsNot Nothing AndAlso secondLang.Length > 0 AndAlso sl.StartsWith(secondLang, StringComparison.OrdinalIgnoreCase)
+        Dim reply As String = "{""" & key & """:""" & jsonEscape(translate(text, reverse)) & """}"
         Dim bytes() As Byte = Encoding.UTF8.GetBytes(reply)
         ctx.Response.ContentType = "application/json; charset=utf-8"
         ctx.Response.ContentLength64 = bytes.Length

@@ -11,7 +11,8 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 Module WfServer
-    Public account, password, srcLang, trgLang As String
+    Public account, srcLang, trgLang As String
+    Private password As String
     Private tm, glossary As WfcFile
     Private ReadOnly sessions As New HashSet(Of String)
     Private ReadOnly lastStatus As New Dictionary(Of String, String)

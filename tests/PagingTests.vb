@@ -1,0 +1,483 @@
+Imports System.Reflection
+
+Public Class PagingTests
+
+    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
+        GetType(Control).GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Sub Key(ByVal k As Keys)
+        Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(k))
+        Raise(Main.MainGrid, "OnKeyUp", New KeyEventArgs(k))
+    End Sub
+
+    Private Shared Function Folder() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-paging-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ' A WFC TM: header line and n entries "Source sentence i ..." (padded to make large files).
+    Private Shared Function MakeTM(ByVal name As String, ByVal n As Integer, ByVal pad As Integer, ByVal enc As System.Text.Encoding) As String
+        Dim s As New System.Text.StringBuilder
+        s.Append("%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf)
+        For i As Integer = 1 To n
+            s.Append("20240105~1000" & (i Mod 60).ToString("00") & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #" & i & "# " & New String("x"c, pad) & vbTab & "fr-FR" & vbTab & "Phrase cible élevée #" & i & "#" & vbTab & vbTab & vbTab & vbTab & vbTab & vbCrLf)
+        Next
+        Dim f As String = Path.Combine(Folder(), name)
+        File.WriteAllText(f, s.ToString, enc)
+        Return f
+    End Function
+
+    ' Starts the program as a new process would: the flags an earlier close left in this process are cleared.
+    Private Shared Sub Start()
+        isQuit = False
+        applicationIsClosing = False
+        UiThread.StartProgram()
+    End Sub
+
+    Private Shared Sub OpenFile(ByVal thePath As String)
+        Main.addressBox.Text = thePath
+        Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+    End Sub
+
+    ' Entry number of grid row r.
+    Private Shared Function RowNb(ByVal r As Integer) As Integer
+        Dim t As String = Main.MainGrid.Rows(r).Tag.ToString
+        Dim a As Integer = t.IndexOf("#"c)
+        Return CInt(t.Substring(a + 1, t.IndexOf("#"c, a + 1) - a - 1))
+    End Function
+
+    ' The program's own menu: the hamburger icon, then the row that names the command.
+    Private Shared Sub Menu(ByVal command As String)
+        Raise(Main.iconHamburger, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+        With Main.DataGridView2
+            For r As Integer = 0 To .Rows.Count - 1
+                If InStr(1, CStr(.Rows(r).Cells(1).Value), command, CompareMethod.Text) > 0 Then
+                    .CurrentCell = .Rows(r).Cells(1)
+                    GetType(DataGridView).GetMethod("OnCellClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main.DataGridView2, New Object() {New DataGridViewCellEventArgs(1, r)})
+                    Application.DoEvents()
+                    Exit Sub
+                End If
+            Next
+        End With
+        Throw New Exception("no menu row " & command)
+    End Sub
+
+    Private Shared Sub CloseTab()
+        Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+    End Sub
+
+    Private Shared Function SelectedNb() As Integer
+        Return RowNb(fnPtr(fnNb, 0))
+    End Function
+
+    <Theory>
+    <InlineData(0)>
+    <InlineData(1)>
+    <InlineData(2)>
+    Public Sub PagesThroughAFileLargerThanOneBlock(ByVal encNb As Integer)
+        Dim enc As System.Text.Encoding = New System.Text.UTF8Encoding(True)
+        If encNb = 1 Then enc = System.Text.Encoding.ASCII
+        If encNb = 2 Then enc = System.Text.Encoding.Unicode
+        Dim tm As String = MakeTM("big.txt", 150, 1300, enc)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             Assert.Equal(1, RowNb(0))
+                             Dim seen As New HashSet(Of Integer)
+                             Dim guard As Integer = 0
+                             Do
+                                 For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : seen.Add(RowNb(r)) : Next
+                                 Dim before As Integer = SelectedNb()
+                                 Key(Keys.PageDown)
+                                 guard += 1
+                                 If SelectedNb() = before Then Exit Do
+                             Loop Until guard > 100
+                             For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : seen.Add(RowNb(r)) : Next
+                             Assert.Equal(150, seen.Count)
+                             Assert.Equal(150, SelectedNb())
+                             Key(Keys.Control Or Keys.Home)
+                             Assert.Equal(1, SelectedNb())
+                             Key(Keys.Control Or Keys.End)
+                             Assert.Equal(150, SelectedNb())
+                             seen.Clear()
+                             guard = 0
+                             Do
+                                 For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : seen.Add(RowNb(r)) : Next
+                                 Dim before As Integer = RowNb(0)
+                                 Key(Keys.PageUp)
+                                 guard += 1
+                                 If RowNb(0) = before Then Exit Do
+                             Loop Until guard > 100
+                             Assert.Equal(150, seen.Count)
+                             Assert.Equal(1, SelectedNb())
+                             ' Down through page ends and a block end, one entry at a time.
+                             For i As Integer = 2 To 150
+                                 Key(Keys.Down)
+                                 Assert.Equal(i, SelectedNb())
+                             Next
+                             For i As Integer = 149 To 120 Step -1
+                                 Key(Keys.Up)
+                                 Assert.Equal(i, SelectedNb())
+                             Next
+                             ' The mouse wheel moves on from the last row of the page.
+                             fnPtr(fnNb, 0) = Main.MainGrid.Rows.Count - 1
+                             Dim last As Integer = SelectedNb()
+                             Raise(Main.MainGrid, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 0, 0, -120))
+                             Assert.Equal(last + 1, SelectedNb())
+                             ' The scroll cursor dragged to the middle, to the bottom, to the top.
+                             For Each pct As Integer In {50, 100, 0}
+                                 Raise(Main.myScrollCursor, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+                                 myScrollPercent = pct
+                                 Main.myScrollCursor.Top = myScrollTop + CInt((Main.MainGrid.Height - Main.myScrollCursor.Height) * pct / 100)
+                                 Raise(Main.myScrollCursor, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+                                 If pct = 50 Then Assert.InRange(SelectedNb(), 60, 100)
+                             Next
+                             Assert.Equal(1, SelectedNb())
+                             Raise(Main.myScrollCursor, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+                             myScrollPercent = 100
+                             Raise(Main.myScrollCursor, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
+                             Assert.Equal(150, SelectedNb())
+                         End Sub)
+        Finally
+            UiThread.Run(Sub() CloseTab())
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EditedCellIsWrittenIntoTheFileAtItsPlace()
+        Dim tm As String = MakeTM("edit.txt", 30, 0, New System.Text.UTF8Encoding(True))
+        Dim before As String = File.ReadAllText(tm)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             Key(Keys.Down) : Key(Keys.Down)
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(2).Cells(6)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Key(Keys.Enter)
+                             Assert.True(Main.gridEditBox.Visible)
+                             Assert.Equal("Phrase cible élevée #3#", Main.gridEditBox.Text)
+                             Main.gridEditBox.Text = "Cible corrigée, bien plus longue qu'avant #3#"
+                             Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             ' A shorter text in another row, and an edit left with Escape.
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(5).Cells(4)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Key(Keys.Enter)
+                             Main.gridEditBox.Text = "Src #6#"
+                             Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(7).Cells(4)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Key(Keys.Enter)
+                             Main.gridEditBox.Text = "not kept"
+                             Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Escape))
+                             ' A row scrolled in from below the page.
+                             Key(Keys.Control Or Keys.Home)
+                             For i As Integer = 1 To 27 : Key(Keys.Down) : Next
+                             Assert.Equal(28, SelectedNb())
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(6)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Key(Keys.Enter)
+                             Main.gridEditBox.Text = "Fin #28#"
+                             Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             CloseTab()
+                         End Sub)
+            Dim expected As String = before.Replace("Phrase cible élevée #3#", "Cible corrigée, bien plus longue qu'avant #3#").Replace("Source sentence #6# ", "Src #6#").Replace("Phrase cible élevée #28#", "Fin #28#")
+            Assert.Equal(expected, File.ReadAllText(tm))
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             Assert.Equal("Cible corrigée, bien plus longue qu'avant #3#", CStr(Main.MainGrid.Rows(2).Cells(6).Value).TrimEnd())
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    ' A tab-text glossary sorted on its source terms.
+    Private Shared Function MakeGlossary(ByVal name As String) As String
+        Dim s As New System.Text.StringBuilder
+        For Each t As String In {"apple", "banana", "cherry", "date", "elder", "fig", "grape", "kiwi", "lemon", "mango", "melon", "olive", "peach", "pear", "plum"}
+            s.Append(t & vbTab & t.ToUpper & vbTab & "note " & t & vbTab & vbTab & vbTab & vbCrLf)
+        Next
+        Dim f As String = Path.Combine(Folder(), name)
+        File.WriteAllText(f, s.ToString, New System.Text.UTF8Encoding(True))
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub InsertDeletePasteAndJumpByLetter()
+        Dim glo As String = MakeGlossary("fruit.txt")
+        Dim tm As String = MakeTM("tm.txt", 12, 0, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(glo)
+                             Assert.Equal(2, fnPtr(fnNb, 3))
+                             ' A letter jumps to the first term that starts with it.
+                             Key(Keys.M)
+                             Assert.Equal("mango", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim)
+                             ' Insert (the key asks for the source, then runs insertNewLine): at its sorted place.
+                             Main.insertNewLine("grapefruit")
+                             Dim lines() As String = File.ReadAllLines(glo)
+                             Assert.StartsWith("grapefruit" & vbTab, lines(7))
+                             Assert.StartsWith("kiwi" & vbTab, lines(8))
+                             ' Delete the current line after the question.
+                             Key(Keys.Control Or Keys.Home)
+                             UiThread.Answer("Yes")
+                             Key(Keys.Delete)
+                             Assert.Equal("", File.ReadAllLines(glo)(0).Trim)
+                             CloseTab()
+                             ' Paste the program's clipboard file at the end of a TM.
+                             Dim clip As String = ""
+                             For i As Integer = 95 To 99
+                                 clip &= "20240106~120000" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Pasted source #" & i & "#" & vbTab & "fr-FR" & vbTab & "Cible collée #" & i & "#" & vbTab & vbTab & vbTab & vbCrLf
+                             Next
+                             OpenFile(tm)
+                             ' Glossary lines are refused in a TM.
+                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), File.ReadAllText(glo), New System.Text.UTF8Encoding(True))
+                             Key(Keys.Control Or Keys.V)
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("TM content can only be added to a TM"))
+                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), clip, New System.Text.UTF8Encoding(True))
+                             UiThread.Answer("OK", "OK", "OK")
+                             Key(Keys.Control Or Keys.V)
+                             Dim after As String = File.ReadAllText(tm)
+                             Assert.Contains("Cible collée #99#" & vbCrLf, after)
+                             Assert.DoesNotContain(vbNullChar, after)
+                             Key(Keys.Control Or Keys.End)
+                             Assert.Equal(99, SelectedNb())
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FindAndReplaceRewritesTheFileWithABackup()
+        Dim tm As String = MakeTM("replace.txt", 10, 0, New System.Text.UTF8Encoding(True))
+        Dim before As String = File.ReadAllText(tm)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             ' The dialog shows what was last asked: the target column, plain text.
+                             FR_FindText(fnNb) = "élevée" : FR_ReplaceText(fnNb) = "haute"
+                             doReplaceIdx(fnNb) = 6 : replaceRegex(fnNb) = False
+                             Key(Keys.Control Or Keys.H)
+                             ' The rewritten file gets a fresh header; every entry is kept, replaced in its target.
+                             Assert.Equal(before.Replace("élevée", "haute").Substring(before.IndexOf(vbLf)), File.ReadAllText(tm).Substring(File.ReadAllText(tm).IndexOf(vbLf)))
+                             Assert.Equal(before, File.ReadAllText(tm & ".bak"))
+                             Assert.Contains("Phrase cible haute #1#", Main.MainGrid.Rows(0).Tag.ToString)
+                             ' A regular expression over the whole unit, replacing without confirmation.
+                             FR_FindText(fnNb) = "#(\d+)#" : FR_ReplaceText(fnNb) = "[$1]"
+                             doReplaceIdx(fnNb) = 99 : replaceRegex(fnNb) = True
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Contains("Source sentence [7] ", File.ReadAllText(tm))
+                             Assert.Contains("haute [7]", File.ReadAllText(tm))
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FindReplaceRefusesAnEmptyTextAndABadExpression()
+        Dim tm As String = MakeTM("bad.txt", 5, 0, New System.Text.UTF8Encoding(True))
+        Dim before As String = File.ReadAllText(tm)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FR_FindText(fnNb) = "" : FR_ReplaceText(fnNb) = "x" : replaceRegex(fnNb) = False
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Nothing to search!"))
+                             FR_FindText(fnNb) = "(#\d" : FR_ReplaceText(fnNb) = "x" : replaceRegex(fnNb) = True : doReplaceIdx(fnNb) = 99
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("This regular expression is not valid"))
+                             Assert.Equal(before, File.ReadAllText(tm))
+                             Assert.Equal(5, Main.MainGrid.Rows.Count)
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    Private Shared Function RowNbs() As List(Of Integer)
+        Dim l As New List(Of Integer)
+        For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : l.Add(RowNb(r)) : Next
+        Return l
+    End Function
+
+    ' The field filter as the dialog (Ctrl+L) shows and applies it: Source (column 4) contains theText.
+    Private Shared Sub FilterSourceContains(ByVal theText As String)
+        filterField(fnNb) = 5 : filterOperator(fnNb) = 0 : filterOperande(fnNb) = theText
+        Key(Keys.Control Or Keys.L)
+    End Sub
+
+    <Fact>
+    Public Sub FilterShowsTheMatchingLinesAndF8TogglesIt()
+        Dim tm As String = MakeTM("filter.txt", 30, 0, New System.Text.UTF8Encoding(True))
+        Dim wanted As New List(Of Integer) From {2, 20, 21, 22, 23, 24, 25, 26, 27, 28, 29}
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FilterSourceContains("#2")
+                             Assert.Equal(1, FilterIsApplied(fnNb))
+                             Assert.Equal(wanted, RowNbs())
+                             Assert.True(File.Exists(tm & ".flt"))
+                             Assert.Contains("Source contains ""#2""", findFilter(fnNb, 2))
+                             Key(Keys.F8)
+                             Assert.Equal(0, FilterIsApplied(fnNb))
+                             Assert.Equal(1, RowNb(0))
+                             Key(Keys.F8)
+                             Assert.Equal(1, FilterIsApplied(fnNb))
+                             Assert.Equal(wanted, RowNbs())
+                             Key(Keys.F8)
+                             ' A filter that no line passes is cancelled with the program's message.
+                             FilterSourceContains("no such text")
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("did not find any qualifying data"))
+                             Assert.Equal(0, FilterIsApplied(fnNb))
+                             Assert.Equal(1, RowNb(0))
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RedundantAndSuspiciousFiltersShowTheirUnits()
+        Dim tm As String = Path.Combine(Folder(), "dup.txt")
+        Dim s As New System.Text.StringBuilder
+        For i As Integer = 1 To 12
+            Dim src As String = "Unique source number " & i, trg As String = "Cible unique numéro " & i
+            If i Mod 4 = 0 Then src = "Repeated source" : trg = "Source répétée"
+            If i = 7 Then trg = src
+            s.Append("202401" & (10 + i).ToString & "~100000" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & src & vbTab & "fr-FR" & vbTab & trg & vbTab & vbTab & vbCrLf)
+        Next
+        File.WriteAllText(tm, s.ToString, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             redSourceTarget = True : redCase = False : redNumbers = True : redYoungest = True
+                             typeOfFilter(fnNb) = 3
+                             Key(Keys.Control Or Keys.L)
+                             Assert.Equal(3, Main.MainGrid.Rows.Count)
+                             ' The youngest of the group is kept (not selected); the others are selected.
+                             Assert.StartsWith("20240122", Main.MainGrid.Rows(0).Tag.ToString)
+                             Assert.NotEqual(gridSelectedBackground, Main.MainGrid.Rows(0).DefaultCellStyle.BackColor)
+                             Assert.Equal(gridSelectedBackground, Main.MainGrid.Rows(2).DefaultCellStyle.BackColor)
+                             Key(Keys.F8)
+                             suspiciousIdentical = True : suspiciousLength = False : suspiciousLengthRatio = False
+                             suspiciousSymbolRatio = False : suspiciousStopWords = False
+                             typeOfFilter(fnNb) = 7
+                             Key(Keys.Control Or Keys.L)
+                             Assert.Equal(1, Main.MainGrid.Rows.Count)
+                             Assert.Contains("Unique source number 7", Main.MainGrid.Rows(0).Tag.ToString)
+                             Assert.Contains("identical", Main.ToolStripStatusLabel1.Text)
+                             Key(Keys.F8)
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SelectedLinesOfAFilteredViewAreCopiedAndDeleted()
+        Dim tm As String = MakeTM("select.txt", 30, 0, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FilterSourceContains("#2")
+                             ' The filtered lines start selected; Space unselects entry 2 and moves on.
+                             Key(Keys.Space)
+                             Assert.Equal(1, fnPtr(fnNb, 0))
+                             Assert.Equal(gridBackColor, Main.MainGrid.Rows(0).DefaultCellStyle.BackColor)
+                             Key(Keys.Control Or Keys.B)
+                             Key(Keys.Control Or Keys.A)
+                             Key(Keys.Control Or Keys.R)
+                             Key(Keys.Control Or Keys.R)
+                             Key(Keys.Control Or Keys.Home)
+                             Key(Keys.Space)
+                             UiThread.Answer("No")
+                             Key(Keys.Control Or Keys.C)
+                             Dim clip As String = File.ReadAllText(tm & ".clip")
+                             Assert.Contains("Source sentence #25#", clip)
+                             Key(Keys.Control Or Keys.Delete)
+                             Dim after As String = File.ReadAllText(tm)
+                             Assert.Contains("Source sentence #2#", after)
+                             Assert.Contains("Source sentence #12#", after)
+                             Assert.DoesNotContain("Source sentence #25#", after)
+                             Assert.Contains("Source sentence #30#", after)
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReorganizeAnonymizesAndDropsBlankLines()
+        Dim tm As String = Path.Combine(Folder(), "reorg.txt")
+        Dim lines As String = "%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf
+        lines &= "20240105~100001" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Call Jordan Blake on 555 0199" & vbTab & "fr-FR" & vbTab & "Appelez Jordan Blake au 555 0199" & vbTab & vbTab & vbCrLf
+        lines &= vbCrLf & Space(40) & vbCrLf
+        lines &= "20240105~100002" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Write to jordan.blake@example.com" & vbTab & "fr-FR" & vbTab & "Écrivez à jordan.blake@example.com" & vbTab & vbCrLf
+        lines &= "20240105~100003" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Extra   spaces  go" & vbTab & "fr-FR" & vbTab & "Les espaces  en trop partent" & vbTab & vbCrLf
+        File.WriteAllText(tm, lines, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             ' What the reorganize dialog and the settings show: anonymize names, figures, e-mails.
+                             anonymizeFile = True : reverseFile = False : reorganizeRemoveTags = False
+                             anonymousFigures = True : anonymousEmails = True : anonymousInList = True
+                             listOfAnonymous = "Jordan" & vbCrLf & "Blake"
+                             Menu("Reorganize")
+                             Dim after() As String = File.ReadAllLines(tm)
+                             Assert.Equal(4, after.Length)
+                             Assert.Contains("%L=0000000003", after(0))
+                             Assert.Equal("Call XXX XXX on 000 0000", after(1).Split(ChrW(9))(4))
+                             Assert.Equal("Appelez XXX XXX au 000 0000", after(1).Split(ChrW(9))(6))
+                             Assert.Equal("Écrivez à xxx@xxx.xx", after(2).Split(ChrW(9))(6))
+                             Assert.Equal("Extra spaces go", after(3).Split(ChrW(9))(4))
+                             Assert.Equal(lines, File.ReadAllText(tm & ".bak"))
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CustomExportWritesSourcesAndTargetsAsCsv()
+        Dim tm As String = MakeTM("export.txt", 3, 0, New System.Text.UTF8Encoding(True))
+        File.AppendAllText(tm, "20240105~100004" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Say ""hi"", then go" & vbTab & "fr-FR" & vbTab & "Dis « salut »" & vbTab & vbCrLf)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             exportSource = True : exportTarget = True : exportCSV = True : exportRemoveTags = False
+                             Menu("Custom export")
+                             Dim csv() As String = File.ReadAllLines(tm & ".clip")
+                             Assert.Contains("Source sentence #2# ,Phrase cible élevée #2#", csv)
+                             Assert.Contains("""Say """"hi"""", then go"",Dis « salut »", csv)
+                             Assert.DoesNotContain(csv, Function(l) l.Contains("Solnorix Classic TM"))
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+End Class

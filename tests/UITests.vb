@@ -1,0 +1,83 @@
+Public Class UITests
+    <Fact>
+    Public Sub WfMessageBoxAnswersWithTheButtonClicked()
+        UiThread.Answer("No", "Cancel", "OK")
+        UiThread.Run(Sub()
+                         Assert.Equal(MsgBoxResult.No, WfMessageBox("Save the changes?~~The file was edited.", MsgBoxStyle.YesNoCancel, "PlusTools"))
+                         Assert.Equal(MsgBoxResult.Cancel, WfMessageBox("Proceed?", MsgBoxStyle.OkCancel, "PlusTools"))
+                         Assert.Equal(MsgBoxResult.Ok, WfMessageBox("Done.", MsgBoxStyle.OkOnly, "PlusTools"))
+                     End Sub)
+        Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Save the changes?" & vbCrLf & vbCrLf & "The file was edited."))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAreSavedToTheIniUsedAfterARestartAndCancelReloadsThem()
+        UiThread.Run(Sub() applicationIsClosing = False)
+        UiThread.StartProgram()
+        Dim iniFile As String = Path.Combine(UiThread.SettingsDir, "PlusTools.ini")
+        Dim keptIni As String = If(File.Exists(iniFile), File.ReadAllText(iniFile), Nothing)
+        ' Values the user has set are shown by F4; Save writes them to the ini.
+        UiThread.Answer("Save")
+        UiThread.Run(Sub()
+                         fileUserNameIni = "Tester7" : userSourceLang = "de-DE" : mtThreshold = 85
+                         qaVerifyTags = True : redCase = True : currentTheme = 1
+                         Main.DGV_KeyDown(Main.MainGrid, New KeyEventArgs(Keys.F4))
+                     End Sub)
+        Dim ini As String = File.ReadAllText(iniFile)
+        Assert.Contains("UserName=Tester7", ini)
+        Assert.Contains("CurrentTheme=1", ini)
+        UiThread.CloseProgram()
+        UiThread.Run(Sub()
+                         fileUserNameIni = "" : userSourceLang = "" : mtThreshold = 0
+                         qaVerifyTags = False : redCase = False : currentTheme = 0
+                         applicationIsClosing = False
+                     End Sub)
+        UiThread.StartProgram()
+        UiThread.Run(Sub()
+                         Assert.Equal("Tester7", fileUserNameIni)
+                         Assert.Equal("de-DE", userSourceLang)
+                         Assert.Equal(85, mtThreshold)
+                         Assert.True(qaVerifyTags And redCase)
+                         Assert.Equal(1, currentTheme)
+                     End Sub)
+        ' A change that is cancelled is replaced by the saved value.
+        UiThread.Answer("Cancel")
+        UiThread.Run(Sub()
+                         fileUserNameIni = "Someone else"
+                         Main.DGV_KeyDown(Main.MainGrid, New KeyEventArgs(Keys.F4))
+                         Assert.Equal("Tester7", fileUserNameIni)
+                     End Sub)
+        UiThread.CloseProgram()
+        ' The next tests start from the settings this one found.
+        UiThread.Run(Sub()
+                         fileUserNameIni = "" : userSourceLang = "" : mtThreshold = 0
+                         qaVerifyTags = False : redCase = False : currentTheme = 0
+                     End Sub)
+        If keptIni Is Nothing Then File.Delete(iniFile) Else File.WriteAllText(iniFile, keptIni, Text.Encoding.Unicode)
+    End Sub
+
+    <Fact>
+    Public Sub F1ShowsTheAboutPageAndItsLicence()
+        UiThread.Run(Sub() applicationIsClosing = False)
+        UiThread.StartProgram()
+        ' The licence box opens from a button of the About page: a timer of this test answers it,
+        ' as the dialog answerer is still inside that click.
+        Dim licence As String = ""
+        Dim okLicence As New Windows.Forms.Timer With {.Interval = 100}
+        AddHandler okLicence.Tick, Sub()
+                                       For Each d As WfDialog In Application.OpenForms.OfType(Of WfDialog)().ToList()
+                                           licence = d.Label1.Text
+                                           d.ButtonOK.PerformClick()
+                                       Next
+                                   End Sub
+        UiThread.Answer("License", "Close")
+        UiThread.Run(Sub()
+                         okLicence.Start()
+                         Main.DGV_KeyDown(Main.MainGrid, New KeyEventArgs(Keys.F1))
+                         okLicence.Dispose()
+                     End Sub)
+        Assert.Contains(UiThread.DialogTexts, Function(t) t.StartsWith("About +Tools") And t.Contains("Version 0.8.5.8") And t.Contains("Copyright (c)"))
+        Assert.Contains("Free for personal use", licence)
+        UiThread.CloseProgram()
+    End Sub
+End Class
