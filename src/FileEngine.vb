@@ -109,9 +109,9 @@ Public Module FileEngine
         End With
     End Sub
 
-    ''' <summary>Length of a text in file units: UTF-16 characters, else the UTF-8 bytes writeBinaryText writes.</summary>
+    ''' <summary>Length in the file of a text read from it: bytes in UTF-8, else characters (UTF-16 units, single bytes).</summary>
     Public Function unitLength(ByVal theText As String) As Long
-        If flObject(fnNb).bUnicode Mod 2 = 0 Then Return theText.Length
+        If flObject(fnNb).bUnicode <> 3 Then Return theText.Length
         Return Encoding.UTF8.GetByteCount(theText)
     End Function
 
@@ -144,7 +144,8 @@ Public Module FileEngine
         oldText = thisEntryBeforeEdit : newText = thisEntry
         i = InStr(oldText, ChrW(3)) : If i > 0 Then oldText = Mid(oldText, 1, i - 1)
         i = InStr(newText, ChrW(3)) : If i > 0 Then newText = Mid(newText, 1, i - 1)
-        oldLen = unitLength(oldText) : newLen = unitLength(newText)
+        ' writeBinaryText writes UTF-16 or UTF-8.
+        oldLen = unitLength(oldText) : newLen = If(unitSize = 2, newText.Length, Encoding.UTF8.GetByteCount(newText))
         p = thisPointerBeforeEdit
         ' The rest of the file moves, as raw bytes, by the length difference.
         tailLen = (flObject(fnNb).bStream.Length - flObject(fnNb).bBomSize) \ unitSize - p - oldLen
@@ -392,8 +393,7 @@ Partial Public Class Solnorix
     Function fileOffsetOf(ByVal blockPos As Integer) As Long
         If blockPos < 1 Then blockPos = 1
         If blockPos > dataBlock.Length + 1 Then blockPos = dataBlock.Length + 1
-        If flObject(fnNb).bUnicode <> 3 Then Return flObject(fnNb).bBlockPointer + blockPos - 1
-        Return flObject(fnNb).bBlockPointer + Encoding.UTF8.GetByteCount(dataBlock.Substring(0, blockPos - 1))
+        Return flObject(fnNb).bBlockPointer + unitLength(dataBlock.Substring(0, blockPos - 1))
     End Function
 
     ''' <summary>File offset of the first entry start at or after theOffset (0 stays 0).</summary>
@@ -472,7 +472,7 @@ Partial Public Class Solnorix
     ''' entries, in thisEntry and tuFields. A block that runs out is read again from the first row on.
     ''' </summary>
     Public Function moveInBlockForward(ByVal nbrEntries As Integer) As Boolean
-        Dim e, guard, shift, r As Integer
+        Dim e, guard, shift As Integer
         Dim reloaded As Boolean = False
         Dim found As Integer = 0
         Dim entry As String = ""
@@ -489,7 +489,6 @@ Partial Public Class Solnorix
                 If reloaded Or thisIsTheLastBlock() Or FilterIsApplied(fnNb) > 0 Or MainGrid.Rows.Count < 1 Then Return False
                 ' Read a new block from the first row on; every block position moves by the same amount.
                 shift = linePtr(0, 1) - 1
-                r = fnPtr(fnNb, 9) - shift
                 loadBlockAt(fileOffsetOf(linePtr(0, 1)), 0)
                 For k As Integer = 0 To MainGrid.Rows.Count
                     linePtr(k, 1) -= shift
@@ -517,7 +516,8 @@ Partial Public Class Solnorix
     End Sub
 
     Sub scrollSmallUp()
-        Dim p, e, guard As Integer
+        Dim p, p0, e, guard As Integer
+        Dim bp As Long = flObject(fnNb).bBlockPointer
         If MainGrid.Rows.Count < 1 Then Exit Sub
         If fnPtr(fnNb, 0) > 0 Then
             fnPtr(fnNb, 0) -= 1
@@ -525,13 +525,14 @@ Partial Public Class Solnorix
             Exit Sub
         End If
         loadBlockBeforeFirstRow()
+        p0 = fnPtr(fnNb, 9)
         ' Back entry by entry to the first one that displays.
         Do
             p = fnPtr(fnNb, 9)
             moveBackInFileNbrOfLines(1)
             If fnPtr(fnNb, 9) >= p Then
-                ' The file start: nothing above.
-                If fnPtr(fnNb, 2) <> linePtr(0, 1) Then displayEditorPage(False, False)
+                ' The file start: nothing above; a block read again shows the same page.
+                If flObject(fnNb).bBlockPointer <> bp Then fnPtr(fnNb, 2) = p0 : displayEditorPage(False, True)
                 fnPtr(fnNb, 0) = 0 : selectCell()
                 Exit Sub
             End If
@@ -796,15 +797,20 @@ Partial Public Class Solnorix
         For i As Integer = 0 To 4
             If Len(fileName(i, 0)) > 0 Then
                 If i = fnNb Then newFn = n
-                If n <> i Then copySlot(i, n, True) : fileName(i, 0) = "" : flObject(i).bStatus = 0 : flObject(i).bStream = Nothing : flObject(i).bRead = Nothing : flObject(i).bWrite = Nothing
+                If n <> i Then
+                    copySlot(i, n, True)
+                    With flObject(i) : .bStatus = 0 : .bStream = Nothing : .bRead = Nothing : .bWrite = Nothing : End With
+                End If
                 n += 1
             ElseIf i = fnNb Then
                 newFn = n - 1
             End If
         Next
+        ' The emptied slots start afresh for the next file.
         For i As Integer = n To 4
             For j As Integer = 0 To 5 : fileName(i, j) = "" : Next
             For j As Integer = 0 To 11 : fnPtr(i, j) = 0 : Next
+            With flObject(i) : .bBlockPointer = 0 : .bSourceLang = "" : .bTargetLang = "" : .bSrcLng = "" : .bTrgLng = "" : End With
         Next
         nbrTabs = n
         If newFn > n - 1 Then newFn = n - 1

@@ -792,15 +792,20 @@ Public Module FileParsing
         theTU = theTU.TrimEnd(ChrW(9), ChrW(13), ChrW(10), " "c)
     End Sub
 
-    ' Decodes the XML entities, &amp; last so that "&amp;lt;" gives "&lt;".
-    Private Function decodeXml(ByVal theText As String) As String
-        theText = Regex.Replace(theText, "&#(x[0-9A-Fa-f]{1,6}|[0-9]{1,7});",
+    ' Decodes the numeric character references (&#233; &#xE9;) except those of the codes listed in keep (",38,").
+    Private Function decodeNumericEntities(ByVal theText As String, ByVal keep As String) As String
+        Return Regex.Replace(theText, "&#(x[0-9A-Fa-f]{1,6}|[0-9]{1,7});",
             Function(mt As Match) As String
                 Dim code As Integer
                 If mt.Groups(1).Value.StartsWith("x") Then code = Convert.ToInt32(Mid(mt.Groups(1).Value, 2), 16) Else code = CInt(mt.Groups(1).Value)
-                If code = 38 Or code < 1 Or code > &H10FFFF Or (code >= &HD800 And code <= &HDFFF) Then Return mt.Value
+                If InStr(keep, "," & code & ",") > 0 Or code < 1 Or code > &H10FFFF Or (code >= &HD800 And code <= &HDFFF) Then Return mt.Value
                 Return Char.ConvertFromUtf32(code)
             End Function)
+    End Function
+
+    ' Decodes the XML entities, &amp; last so that "&amp;lt;" gives "&lt;".
+    Private Function decodeXml(ByVal theText As String) As String
+        theText = decodeNumericEntities(theText, ",38,")
         Return theText.Replace("&lt;", "<").Replace("&gt;", ">").Replace("&quot;", """").Replace("&apos;", "'").Replace("&#38;", "&").Replace("&amp;", "&")
     End Function
 
@@ -831,13 +836,7 @@ Public Module FileParsing
         theText = Regex.Replace(theText, "\\u00(3[cCeE]|26|27)", Function(mt As Match) ChrW(Convert.ToInt32(mt.Groups(1).Value, 16)).ToString)
         theText = theText.Replace("\/", "/").Replace("&apos;", "'").Replace("&#39;", "'").Replace("&#x27;", "'")
         If Not isJson Then theText = theText.Replace("&quot;", """").Replace("&#34;", """").Replace("&#x22;", """")
-        theText = Regex.Replace(theText, "&#(x[0-9A-Fa-f]{1,6}|[0-9]{1,7});",
-            Function(mt As Match) As String
-                Dim code As Integer
-                If mt.Groups(1).Value.StartsWith("x") Then code = Convert.ToInt32(Mid(mt.Groups(1).Value, 2), 16) Else code = CInt(mt.Groups(1).Value)
-                If InStr(",34,38,60,62,", "," & code & ",") > 0 Or code < 1 Or code > &H10FFFF Or (code >= &HD800 And code <= &HDFFF) Then Return mt.Value
-                Return Char.ConvertFromUtf32(code)
-            End Function)
+        theText = decodeNumericEntities(theText, ",34,38,60,62,")
     End Sub
 
 #End Region

@@ -25,8 +25,6 @@ Public Class EventsTests
 
     ' A new start with no tab open: the quit flags of an earlier close are cleared, as in a new process.
     Private Shared Sub StartWithoutTabs()
-        isQuit = False
-        applicationIsClosing = False
         UiThread.StartProgram()
         UiThread.Run(Sub() CloseTabs())
     End Sub
@@ -102,8 +100,6 @@ Public Class EventsTests
         Dim ini As String = File.ReadAllText(Path.Combine(UiThread.SettingsDir, "PlusTools.ini"))
         Assert.Contains("File#1PathName=" & tm1, ini)
         Assert.Contains("File#2PathName=" & tm2, ini)
-        isQuit = False
-        applicationIsClosing = False
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()

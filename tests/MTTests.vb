@@ -51,8 +51,6 @@ Public Class MTTests
 
     ' A new start, as a new process of the program begins it: the quit flags of the last close are cleared.
     Private Shared Sub startFresh()
-        isQuit = False
-        applicationIsClosing = False
         UiThread.StartProgram()
         UiThread.Run(Sub() iniKept = If(File.Exists(iniPathFile), File.ReadAllText(iniPathFile), Nothing))
     End Sub

@@ -24,13 +24,6 @@ Public Class ParsingTests
         Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
     End Sub
 
-    ' A new start, as a new process of the program begins it: the quit flags of an earlier close are cleared.
-    Private Shared Sub StartFresh()
-        isQuit = False
-        applicationIsClosing = False
-        UiThread.StartProgram()
-    End Sub
-
     Private Shared Sub CloseAllTabs()
         For i As Integer = 1 To 5
             If nbrTabs < 1 Then Exit For
@@ -93,7 +86,7 @@ Public Class ParsingTests
         ini.AppendLine("File#4PathName=" & tbx).AppendLine("File#4Languages=en,de").AppendLine("CurrentTab=0")
         File.WriteAllText(iniFile, ini.ToString)
 
-        StartFresh()
+        UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
                              Assert.Equal(4, nbrTabs)
@@ -144,7 +137,7 @@ Public Class ParsingTests
         File.WriteAllText(tm, TmText())
         File.WriteAllText(glo, "!Solnorix Glossary" & T & "!JB" & T & "!S=0000000000" & T & "!en-US" & T & "!L=0000000002" & T & "!fr-FR" & T & "!M=0000000000" & StrDup(8, T) & vbCrLf &
                           "house" & T & "maison" & T & "building" & T & T & T & vbCrLf & "snow" & T & "neige" & T & "weather; ñ" & T & T & T & vbCrLf)
-        StartFresh()
+        UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
                              TypeInAddressBar(tm)
@@ -253,7 +246,7 @@ Public Class ParsingTests
         Dim dir As String = NewDir()
         Dim tm As String = Path.Combine(dir, "utf16.txt")
         File.WriteAllText(tm, TmText().Replace("Hello world", "日本語のテキスト").Replace("Bonjour le monde", "Текст"), Encoding.Unicode)
-        StartFresh()
+        UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
                              TypeInAddressBar(tm)

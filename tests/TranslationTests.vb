@@ -58,8 +58,6 @@ Public Class TranslationTests
 
     ' The settings of a translator who works en-US to fr-FR, with a TM (or none) and no MT unless asked.
     Private Sub Setup(ByVal tm As String, Optional ByVal withMT As Boolean = False)
-        ' A new start of the program: the last test's exit left these on.
-        isQuit = False : isEscape = False
         userSourceLang = "en-US" : userTargetLang = "fr-FR"
         For i As Integer = 0 To 4
             flObject(i).bSourceLang = "en-US" : flObject(i).bTargetLang = "fr-FR"

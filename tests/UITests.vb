@@ -12,7 +12,6 @@ Public Class UITests
 
     <Fact>
     Public Sub SettingsAreSavedToTheIniUsedAfterARestartAndCancelReloadsThem()
-        UiThread.Run(Sub() applicationIsClosing = False)
         UiThread.StartProgram()
         Dim iniFile As String = Path.Combine(UiThread.SettingsDir, "PlusTools.ini")
         Dim keptIni As String = If(File.Exists(iniFile), File.ReadAllText(iniFile), Nothing)
@@ -30,7 +29,6 @@ Public Class UITests
         UiThread.Run(Sub()
                          fileUserNameIni = "" : userSourceLang = "" : mtThreshold = 0
                          qaVerifyTags = False : redCase = False : currentTheme = 0
-                         applicationIsClosing = False
                      End Sub)
         UiThread.StartProgram()
         UiThread.Run(Sub()
@@ -58,7 +56,6 @@ Public Class UITests
 
     <Fact>
     Public Sub F1ShowsTheAboutPageAndItsLicence()
-        UiThread.Run(Sub() applicationIsClosing = False)
         UiThread.StartProgram()
         ' The licence box opens from a button of the About page: a timer of this test answers it,
         ' as the dialog answerer is still inside that click.
