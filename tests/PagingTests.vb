@@ -240,10 +240,11 @@ Public Class PagingTests
                              OpenFile(tm)
                              ' Glossary lines are refused in a TM.
                              File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), File.ReadAllText(glo), New System.Text.UTF8Encoding(True))
+                             UiThread.Answer("OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
-                             Console.WriteLine("DLG " & String.Join(" // ", UiThread.DialogTexts.Skip(Math.Max(0, UiThread.DialogTexts.Count - 6))) & " ty=" & fnPtr(fnNb, 3) & " six=" & fnPtr(fnNb, 6))
                              Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("TM content can only be added to a TM"))
                              File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), clip, New System.Text.UTF8Encoding(True))
+                             UiThread.Answer("OK", "OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
                              Dim after As String = File.ReadAllText(tm)
                              Assert.Contains("Cible collée #99#" & vbCrLf, after)

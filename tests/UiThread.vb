@@ -7,6 +7,7 @@ Public Module UiThread
     Private dialogTimer As Windows.Forms.Timer
     Private ReadOnly answers As New Queue(Of String)
     Private clicking As Boolean
+    Private lastSeen As Form
     ''' <summary>The texts of the dialogs shown so far (title and message), newest last.</summary>
     Public ReadOnly DialogTexts As New List(Of String)
     ''' <summary>The folder the program keeps its settings in during the test run.</summary>
@@ -98,6 +99,11 @@ Public Module UiThread
             If Not f.Modal OrElse Not f.Visible Then Continue For
             Dim buttons = AllControls(f).OfType(Of Button)().Where(Function(b) b.Visible).ToList()
             If buttons.Count = 0 Then Continue For
+            ' a dialog is answered from the tick after the one that first sees it, once it has been shown
+            If f IsNot lastSeen Then
+                lastSeen = f
+                Exit For
+            End If
             Dim texts = AllControls(f).OfType(Of Label)().Where(Function(l) l.Visible).Select(Function(l) l.Text).ToList()
             ' Mono draws a MsgBox's text itself; it keeps it in a private field
             Dim boxText = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
