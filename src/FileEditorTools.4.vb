@@ -363,7 +363,7 @@ Partial Module FileEditorTools
         If headerEnd < 20 Then Exit Sub
         firstLine = Replace(firstLine, "%", "")
         firstLine = Replace(firstLine, "!", "")
-        zh = Split(Mid(firstLine & " ", pos), vbTab)
+        zh = Split(firstLine & " ", vbTab)
         ' ReDim Preserve keeps fields 0 to 6 and drops any beyond; the TM branch widens it to 11.
         ReDim Preserve zh(6)
         If fnPtr(fnNb, 6) = 0 Then

@@ -166,6 +166,8 @@ Partial Public Class Solnorix
         singleBlockPtr = ""
         FilterIsApplied(fnNb) = 2
         linesInsingleBlock = 0
+        ' A new run starts at the top of the block, not where the last filter stopped.
+        filterPointerBlock = 0
         fnPtr(fnNb, 2) = 1
         savedGridCntLines = fnPtr(fnNb, 7)
         fnPtr(fnNb, 7) = 0

@@ -296,6 +296,11 @@ Partial Public Class Solnorix
                 e.SuppressKeyPress = True
                 blockEvents = False
             End If
+            ' Ctrl+N / Ctrl+P (also sent by the find icons) find the next / previous hit.
+            If (aKeyCode = Keys.N Or aKeyCode = Keys.P) And e.Control And Not e.Alt Then
+                searchBox_KeyUp(MainGrid, e)
+                Exit Sub
+            End If
 
             If aKeyCode = Keys.H And e.Control Then
                 iconSearch_Click(MainGrid, New System.EventArgs())

@@ -78,6 +78,10 @@ Partial Public Class Solnorix
         Dim lastTabNumber As Integer = -1
 
         createNewFile = False
+        ' Built in slot 22, in the user's languages; tabNb is the tab it is asked from.
+        Dim tabNb As Integer = fnNb
+        fnNb = 22 : flObject(22).bSourceLang = userSourceLang : flObject(22).bTargetLang = userTargetLang
+        flObject(22).bUnicode = If(fnPtr(22, 5) = 1, 3, -2) : flObject(22).bBomSize = 0
 
         ' Slot 22 holds the new file. fnPtr(22, 5) 0 means TXT, otherwise TMX/TBX. fnPtr(22, 6) 1
         ' means glossary. fnPtr(22, 3) becomes 1 TXT TM, 2 TXT glossary, 3 TMX, 4 TBX.
@@ -106,11 +110,12 @@ Partial Public Class Solnorix
 
         theTMXheader = createNewEntryWFC(fileUserNameIni, "Edit source text (press Enter)", "Edit target text (press Enter)")
         newFileText &= vbCrLf & theTMXheader & vbCrLf
+        If fnPtr(22, 5) = 1 Then newFileText &= If(fnPtr(22, 6) = 1, "</body>" & vbCrLf & "</text>" & vbCrLf & "</tbx>", "</body>" & vbCrLf & "</tmx>") & vbCrLf
 
         theFile = saveFileAs("", theFilter)
         ' An empty path means the save dialog was cancelled; this is the only way the function
         ' returns False.
-        If theFile.Length < 1 Then Exit Function
+        If theFile.Length < 1 Then fnNb = tabNb : Exit Function
         Dim anotherFile As Integer
         anotherFile = 22
 
@@ -145,17 +150,18 @@ Partial Public Class Solnorix
             End If
         End If
 
+        fileName(22, 0) = theFile
         aMsg = "Make the newly created TM~~" + fileName(22, 0)
         If fnPtr(22, 6) = 1 Then
             aMsg = Replace(aMsg, "TM", "glossary")
-            If fnPtr(fnNb, 3) = 5 Then
+            If fnPtr(tabNb, 3) = 5 Then
                 If WfMessageBox(aMsg & "~~the active glossary?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
                     catGlossaryFile(whichGlo) = fileName(22, 0)
                     userUsesGlo1 = True
                 End If
             Else
 
-                If WfMessageBox(aMsg & fileName(22, 0) & "~~the current file?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
+                If WfMessageBox(aMsg & "~~the current file?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
 
                     ' The new file opens in the last tab. Tab count is capped at 5 for glossaries
                     ' and at 11 for TMs.
@@ -163,31 +169,25 @@ Partial Public Class Solnorix
 
                     lastTabNumber = nbrTabs - 1
                     If lastTabNumber < 0 Then lastTabNumber = 0
-                    fnNb = lastTabNumber
                     userUsesTM = True
                 End If
             End If
         Else
 
-            If fnPtr(fnNb, 3) = 5 Then
+            If fnPtr(tabNb, 3) = 5 Then
                 If WfMessageBox(aMsg & "~~the active TM?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
                     catTMfile = fileName(22, 0)
                 End If
             Else
-                If WfMessageBox(aMsg & fileName(22, 0) & "~~the current file?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
+                If WfMessageBox(aMsg & "~~the current file?", MsgBoxStyle.YesNo, "PlusTools") = MsgBoxResult.Yes Then
 
                     If nbrTabs < 11 Then nbrTabs += 1
                     lastTabNumber = nbrTabs - 1
 
                     If lastTabNumber < 0 Then lastTabNumber = 0
-                    fnNb = lastTabNumber
                 End If
             End If
         End If
-        fileName(22, 0) = theFile
-        fnPtr(22, 6) = 1
-        fnPtr(22, 5) = 0
-        fnPtr(22, 3) = 2
         If fnPtr(22, 5) = 1 Then
             flObject(22).bUnicode = 3
         Else
@@ -198,12 +198,17 @@ Partial Public Class Solnorix
         Dim p As Long = 0
         writeBinaryText(p, newFileText, False)
         closeBinaryFile()
+        fnPtr(22, 6) = 1
+        fnPtr(22, 5) = 0
+        fnPtr(22, 3) = 2
 
         ' lastTabNumber stays -1 unless the user agreed, and only then is the file reopened in a
         ' tab.
         anotherFile = lastTabNumber
+        fnNb = tabNb
         If anotherFile > -1 Then
             fnNb = anotherFile
+            fileName(fnNb, 0) = fileName(22, 0)
             OpenAnyFile()
         End If
 

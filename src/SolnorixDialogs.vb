@@ -5,10 +5,11 @@ Partial Public Class Solnorix
         ' F4 or the menu. Cancel (2) drops the changes by reading the ini again; anything else
         ' saves them. The aligner, when asked for there, opens once the settings are saved.
         HideModeless()
-        openAlignerAfterSettings = False
+        openAlignerAfterSettings = False : newFileAfterSettings = False
         showBusForm("settings")
         If busformReturn = 2 Then loadConfig() Else saveConfig()
         OpenAnyFile()
+        If newFileAfterSettings Then createNewFile()
         If openAlignerAfterSettings Then
             openAlignerAfterSettings = False
             showFilterTest("align")

@@ -5,8 +5,8 @@
 Public Module UiTools
     ' One tooltip serves every form, because WfDialog and tmCompanion have none of their own.
     Private sharedTip As New ToolTip
-    ' Set by the settings page's aligner button; openSettingsDialog opens the aligner after saving.
-    Friend openAlignerAfterSettings As Boolean
+    ' Set by the settings page's aligner and new-file buttons; openSettingsDialog runs them after saving.
+    Friend openAlignerAfterSettings, newFileAfterSettings As Boolean
 
     Public Function reZoom(ByVal pixels As Integer) As Integer
         ' Scales a size drawn at UI font size 10, e.g. 21 pixels at size 12 gives 25.

@@ -500,6 +500,15 @@ Public Class busForm
         addCheck("New terms go to the remote glossary", gloAddToRemote, Sub(v) gloAddToRemote = v)
         addCheck("New terms go to the client glossary", gloAddToCritical, Sub(v) gloAddToCritical = v)
         addCheck("New terms go to the translator glossary", gloAddToAuxiliary, Sub(v) gloAddToAuxiliary = v)
+        ' fnPtr(22, 5) 1 for TMX/TBX, fnPtr(22, 6) 1 for a glossary: what createNewFile makes.
+        addCombo("New empty file:", {"TXT TM", "TXT glossary", "TMX TM", "TBX glossary"}, fnPtr(22, 5) * 2 + fnPtr(22, 6), Sub(v)
+                                                                                                                          fnPtr(22, 5) = Math.Max(v, 0) \ 2
+                                                                                                                          fnPtr(22, 6) = Math.Max(v, 0) Mod 2
+                                                                                                                      End Sub)
+        addButton("Create the new file...", Sub()
+                                                newFileAfterSettings = True
+                                                Button1.PerformClick()
+                                            End Sub)
         addButton("Glossary from pasted columns...", AddressOf pasteGlossary)
         addButton("Align two documents into a TM...", Sub()
                                                           openAlignerAfterSettings = True
