@@ -5,11 +5,6 @@ Imports System.Reflection
 Public Class EventsTests
 
     ' Raises an event on a control as Windows Forms does for the user's action.
-    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
-        GetType(Control).GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        Application.DoEvents()
-    End Sub
-
     ' A WFC tab-text TM (the "%" header line, then the entries), in the test's own folder.
     Private Shared Function MakeTM(ByVal name As String, ByVal entries As Integer) As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-events-" & Guid.NewGuid().ToString("N"))

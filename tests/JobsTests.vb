@@ -4,11 +4,6 @@ Imports System.Reflection
 ' and a new empty TM or glossary, each run the way the user runs it.
 Public Class JobsTests
 
-    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
-        c.GetType().GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        Application.DoEvents()
-    End Sub
-
     Private Shared Sub Key(ByVal c As Control, ByVal k As Keys)
         Raise(c, "OnKeyDown", New KeyEventArgs(k))
         Raise(c, "OnKeyUp", New KeyEventArgs(k))

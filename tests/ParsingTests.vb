@@ -8,17 +8,6 @@ Public Class ParsingTests
 
     Private Const T As String = vbTab
 
-    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
-        GetType(Control).GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        Application.DoEvents()
-    End Sub
-
-    Private Shared Function NewDir() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-parsing-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
-    End Function
-
     Private Shared Sub TypeInAddressBar(ByVal thePath As String)
         Main.addressBox.Text = thePath
         Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))

@@ -12,17 +12,6 @@ Public Class TranslationTests
         mt = standIn
     End Sub
 
-    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
-        GetType(Control).GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        Application.DoEvents()
-    End Sub
-
-    Private Shared Function NewDir() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-tr-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
-    End Function
-
     ' A Word document whose body holds these paragraphs (their runs).
     Private Shared Function MakeDocx(ByVal dir As String, ByVal ParamArray paragraphs() As String) As String
         Dim f As String = Path.Combine(dir, "letter.docx")

@@ -72,6 +72,19 @@ Public Module UiThread
         End While
     End Sub
 
+    ''' <summary>Raises a control's event as the user's mouse or key does, e.g. Raise(Main.MainGrid, "OnKeyDown", args).</summary>
+    Public Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
+        c.GetType().GetMethod(onMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, New Object() {args})
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>A new empty folder for a test's own files.</summary>
+    Public Function NewDir() As String
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-test-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
     Private Sub StartThread()
         SettingsDir = Path.Combine(Path.GetTempPath(), "pt-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(SettingsDir)
