@@ -1,22 +1,9 @@
-Imports System.Reflection
-
 Public Class PagingTests
-
-    Private Shared Sub Raise(ByVal c As Control, ByVal onMethod As String, ByVal args As EventArgs)
-        GetType(Control).GetMethod(onMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {args})
-        Application.DoEvents()
-    End Sub
 
     Private Shared Sub Key(ByVal k As Keys)
         Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(k))
         Raise(Main.MainGrid, "OnKeyUp", New KeyEventArgs(k))
     End Sub
-
-    Private Shared Function Folder() As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-paging-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
-        Return dir
-    End Function
 
     ' A WFC TM: header line and n entries "Source sentence i ..." (padded to make large files).
     Private Shared Function MakeTM(ByVal name As String, ByVal n As Integer, ByVal pad As Integer, ByVal enc As System.Text.Encoding) As String
@@ -25,7 +12,7 @@ Public Class PagingTests
         For i As Integer = 1 To n
             s.Append("20240105~1000" & (i Mod 60).ToString("00") & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #" & i & "# " & New String("x"c, pad) & vbTab & "fr-FR" & vbTab & "Phrase cible élevée #" & i & "#" & vbTab & vbTab & vbTab & vbTab & vbTab & vbCrLf)
         Next
-        Dim f As String = Path.Combine(Folder(), name)
+        Dim f As String = Path.Combine(NewDir(), name)
         File.WriteAllText(f, s.ToString, enc)
         Return f
     End Function
@@ -56,8 +43,7 @@ Public Class PagingTests
             For r As Integer = 0 To .Rows.Count - 1
                 If InStr(1, CStr(.Rows(r).Cells(1).Value), command, CompareMethod.Text) > 0 Then
                     .CurrentCell = .Rows(r).Cells(1)
-                    GetType(DataGridView).GetMethod("OnCellClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main.DataGridView2, New Object() {New DataGridViewCellEventArgs(1, r)})
-                    Application.DoEvents()
+                    Raise(Main.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(1, r))
                     Exit Sub
                 End If
             Next
@@ -204,7 +190,7 @@ Public Class PagingTests
         For Each t As String In {"apple", "banana", "cherry", "date", "elder", "fig", "grape", "kiwi", "lemon", "mango", "melon", "olive", "peach", "pear", "plum"}
             s.Append(t & vbTab & t.ToUpper & vbTab & "note " & t & vbTab & vbTab & vbTab & vbCrLf)
         Next
-        Dim f As String = Path.Combine(Folder(), name)
+        Dim f As String = Path.Combine(NewDir(), name)
         File.WriteAllText(f, s.ToString, New System.Text.UTF8Encoding(True))
         Return f
     End Function
@@ -239,7 +225,7 @@ Public Class PagingTests
                              Next
                              OpenFile(tm)
                              ' Glossary lines are refused in a TM.
-                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), File.ReadAllText(glo), New System.Text.UTF8Encoding(True))
+                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), File.ReadAllText(MakeGlossary("refused.txt")), New System.Text.UTF8Encoding(True))
                              UiThread.Answer("OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
                              Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("TM content can only be added to a TM"))
@@ -356,7 +342,7 @@ Public Class PagingTests
 
     <Fact>
     Public Sub RedundantAndSuspiciousFiltersShowTheirUnits()
-        Dim tm As String = Path.Combine(Folder(), "dup.txt")
+        Dim tm As String = Path.Combine(NewDir(), "dup.txt")
         Dim s As New System.Text.StringBuilder
         For i As Integer = 1 To 12
             Dim src As String = "Unique source number " & i, trg As String = "Cible unique numéro " & i
@@ -430,7 +416,7 @@ Public Class PagingTests
 
     <Fact>
     Public Sub ReorganizeAnonymizesAndDropsBlankLines()
-        Dim tm As String = Path.Combine(Folder(), "reorg.txt")
+        Dim tm As String = Path.Combine(NewDir(), "reorg.txt")
         Dim lines As String = "%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf
         lines &= "20240105~100001" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Call Jordan Blake on 555 0199" & vbTab & "fr-FR" & vbTab & "Appelez Jordan Blake au 555 0199" & vbTab & vbTab & vbCrLf
         lines &= vbCrLf & Space(40) & vbCrLf

@@ -3,7 +3,11 @@ Public Class StartTests
     Public Sub StartsWithEmptySettingsAndShowsTheWelcomePanel()
         Dim emptyDir = Path.Combine(Path.GetTempPath(), "pt-empty-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(emptyDir)
-        UiThread.Run(Sub() applicationDir = emptyDir)
+        Dim keptDir As String = Nothing
+        UiThread.Run(Sub()
+                         keptDir = applicationDir
+                         applicationDir = emptyDir
+                     End Sub)
         Try
             UiThread.StartProgram()
             UiThread.Run(Sub()
@@ -13,7 +17,7 @@ Public Class StartTests
                          End Sub)
         Finally
             UiThread.CloseProgram()
-            UiThread.Run(Sub() applicationDir = UiThread.SettingsDir)
+            UiThread.Run(Sub() applicationDir = keptDir)
         End Try
     End Sub
 End Class
