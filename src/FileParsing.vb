@@ -577,7 +577,7 @@ Public Module FileParsing
 
     ''' <summary>Classifies one entry of slot fnNb and, with splitIt, splits it into tuFields (xCol(10, c) gets each
     ''' field's offset in the entry). Returns 0 blank or header, 1 well-formed, 2 malformed, 3 well-formed and passing
-    ''' the filter being applied or selected in a filtered block during a job, -1 comment, -2 too short, -3 XML that
+    ''' the filter being applied or selected in a filtered block during a job (an unselected one gives 0), -1 comment, -2 too short, -3 XML that
     ''' is not an entry.</summary>
     Public Function lineStatusAndSplit(ByVal theLine As String, ByVal splitIt As Boolean) As Integer
         Dim fields() As String = Nothing
@@ -592,7 +592,7 @@ Public Module FileParsing
                 filterPointer = savedPointer
             ElseIf InStr(theLine, Chr(3)) > 0 Then
                 thisLineIsSelected = InStr(theLine, Chr(3) & Chr(4)) > 0
-                If thisLineIsSelected And theJob <> 0 Then st = 3
+                If theJob <> 0 Then st = If(thisLineIsSelected, 3, 0)
             End If
         ElseIf st = 2 And theJob = 11 Then
             If fnPtr(fnNb, 5) <> 0 And fnPtr(fnNb, 3) = 3 And (Len(tuFields(3)) = 0 Or Len(tuFields(5)) = 0) Then tuLngError += 1 Else tuMalFormed += 1

@@ -401,6 +401,7 @@ Public Class PagingTests
                              Key(Keys.Control Or Keys.C)
                              Dim clip As String = File.ReadAllText(tm & ".clip")
                              Assert.Contains("Source sentence #25#", clip)
+                             Assert.DoesNotContain("Source sentence #2#", clip)
                              Key(Keys.Control Or Keys.Delete)
                              Dim after As String = File.ReadAllText(tm)
                              Assert.Contains("Source sentence #2#", after)
