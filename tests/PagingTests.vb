@@ -184,6 +184,49 @@ Public Class PagingTests
         End Try
     End Sub
 
+    ' The next visible busForm gets this done to it, once it is up.
+    Private Shared Sub InBusForm(ByVal inDialog As Action(Of busForm))
+        Dim typist As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler typist.Tick, Sub()
+                                    Dim f As busForm = Application.OpenForms.OfType(Of busForm).FirstOrDefault(Function(b) b.Visible)
+                                    If f Is Nothing Then Exit Sub
+                                    typist.Stop()
+                                    inDialog(f)
+                                End Sub
+        typist.Start()
+    End Sub
+
+    <Fact>
+    Public Sub RawEntryIsEditedWholeAndShownInHex()
+        Dim tm As String = MakeTM("raw.txt", 8, 0, New System.Text.UTF8Encoding(True))
+        Dim before As String = File.ReadAllText(tm)
+        Start()
+        Try
+            Dim shown As String = "", hex As String = ""
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             Key(Keys.Down) : Key(Keys.Down)
+                             InBusForm(Sub(f)
+                                           shown = f.TextBox1.Text
+                                           f.TextBox1.Text = shown.Replace("Phrase cible élevée #3#", "Cible revue #3#").Replace("JB", "AB")
+                                           f.Button1.PerformClick()
+                                       End Sub)
+                             Key(Keys.Control Or Keys.Enter)
+                             InBusForm(Sub(f)
+                                           hex = f.TextBox1.Text
+                                           f.Button2.PerformClick()
+                                       End Sub)
+                             Key(Keys.Control Or Keys.F3)
+                             CloseTab()
+                         End Sub)
+            Assert.StartsWith("20240105~100003" & vbTab & "JB" & vbTab, shown)
+            Assert.Equal(before.Replace("JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#", "AB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#").Replace("Phrase cible élevée #3#", "Cible revue #3#"), File.ReadAllText(tm))
+            Assert.Contains("HEXA VIEW OF LINE AT OFFSET", hex)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
     ' A tab-text glossary sorted on its source terms.
     Private Shared Function MakeGlossary(ByVal name As String) As String
         Dim s As New System.Text.StringBuilder
@@ -242,6 +285,53 @@ Public Class PagingTests
         Finally
             UiThread.CloseProgram()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub AppendingATmxFromTheMenuConvertsItsUnits()
+        Dim tm As String = MakeTM("base.txt", 5, 0, New System.Text.UTF8Encoding(True))
+        Dim tmx As String = Path.Combine(NewDir(), "more.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4"">" & vbCrLf &
+            "<header creationtool=""x"" datatype=""plaintext"" segtype=""sentence"" adminlang=""en-US"" srclang=""en-US"" o-tmf=""x""/>" & vbCrLf & "<body>" & vbCrLf &
+            "<tu creationdate=""20230101T120000Z"" creationid=""joe"">" & vbCrLf & "  <tuv xml:lang=""en-US""><seg>Tom &amp; Jerry</seg></tuv>" & vbCrLf & "  <tuv xml:lang=""fr-FR""><seg>Tom et Jerry</seg></tuv>" & vbCrLf & "</tu>" & vbCrLf &
+            "<tu creationdate=""20230102T120000Z"" creationid=""ann"">" & vbCrLf & "  <tuv xml:lang=""en-US""><seg>Good night</seg></tuv>" & vbCrLf & "  <tuv xml:lang=""fr-FR""><seg>Bonne nuit</seg></tuv>" & vbCrLf & "</tu>" & vbCrLf &
+            "</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             ' The user picks the TMX in the file dialog, then confirms the conversion.
+                             InOpenFileDialog(tmx)
+                             UiThread.Answer("OK", "OK", "OK")
+                             Menu("Append a TM")
+                             ' The reopened TM reads the converted units as its own entries.
+                             Key(Keys.Control Or Keys.End)
+                             Assert.Equal("Bonne nuit", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(6).Value).Trim)
+                             CloseTab()
+                         End Sub)
+            ' The converted units follow the file's own, as TM lines (the program leaves blank lines between them).
+            Dim lines() As String = File.ReadAllLines(tm).Where(Function(l) l.Length > 0).ToArray
+            Assert.Equal(8, lines.Length)
+            Assert.StartsWith("20230101~120000" & vbTab & "joe" & vbTab & "0" & vbTab & "en-US" & vbTab & "Tom & Jerry" & vbTab & "fr-FR" & vbTab & "Tom et Jerry", lines(6))
+            Assert.Contains("Good night" & vbTab & "fr-FR" & vbTab & "Bonne nuit", lines(7))
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    ' The next file dialog gets this file name typed in and Open clicked, as a user picks a file.
+    Private Shared Sub InOpenFileDialog(ByVal fileName As String)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim typist As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler typist.Tick, Sub()
+                                    Dim dlg As FileDialog = Main.OpenFileDialog1
+                                    Dim box = CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dlg), ComboBox)
+                                    If box Is Nothing OrElse Not box.Visible Then Exit Sub
+                                    typist.Stop()
+                                    box.Text = fileName
+                                    CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dlg), Button).PerformClick()
+                                End Sub
+        typist.Start()
     End Sub
 
     <Fact>
