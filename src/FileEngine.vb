@@ -611,6 +611,8 @@ Partial Public Class Solnorix
     End Sub
 
     Sub scrollToStart()
+        ' Both re-read the file: edits still in the block (a translated document's) are written first.
+        If catBlockIsDirty > 0 Then saveBlockIfneeded(True)
         flObject(fnNb).bBlockPointer = 0
         fnPtr(fnNb, 2) = 1
         fnPtr(fnNb, 9) = 1
@@ -623,6 +625,7 @@ Partial Public Class Solnorix
 
     Sub scrollToEnd(ByVal keepSelection As Boolean)
         Dim r As Integer = fnPtr(fnNb, 0)
+        If catBlockIsDirty > 0 Then saveBlockIfneeded(True)
         If FilterIsApplied(fnNb) > 0 Then
             flObject(fnNb).bBlockPointer = 0
         Else

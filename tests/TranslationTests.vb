@@ -165,6 +165,10 @@ Public Class TranslationTests
                              EditorKey(Keys.Alt Or Keys.End)
                              Assert.False(Main.WebBrowserTarget.Visible)
                              Assert.Equal({"Bonjour le monde.", "This is a test."}, Targets)
+                             ' Going back to the first segment keeps what was translated.
+                             Key(Keys.Control Or Keys.Home)
+                             Assert.Equal({"Bonjour le monde.", "This is a test."}, Targets)
+                             Assert.Equal("Bonjour le monde.", Main.MainGrid.Rows(0).Cells(gridTargetIdx).Value.ToString.Trim)
                          End Sub)
             Dim memory As String = File.ReadAllText(tm)
             Assert.Contains(vbTab & "This is a test." & vbTab & "fr-FR" & vbTab & "This is a test." & vbTab, memory)
