@@ -220,11 +220,11 @@ Public Class ParsingTests
                         Assert.Equal(1, lineStatusAndSplit(entry & vbCrLf, True))
                         Assert.Equal("Ελληνικά", tuFields(4))
                         Assert.Equal(entry.IndexOf("Grec"), xCol(10, 6))
-                        ' In a filtered block, a selected line counts as selected during a job.
+                        ' In a filtered block during a job, a selected line counts as selected and an unselected one is left out.
                         Dim savedJob As Integer = theJob
                         theJob = 13
                         Assert.Equal(3, lineStatusAndSplit(entry & ChrW(3) & ChrW(4) & "!!" & vbCrLf, True))
-                        Assert.Equal(1, lineStatusAndSplit(entry & ChrW(3) & ChrW(5) & "!!" & vbCrLf, True))
+                        Assert.Equal(0, lineStatusAndSplit(entry & ChrW(3) & ChrW(5) & "!!" & vbCrLf, True))
                         theJob = savedJob
                         Assert.Equal("Grec", tuFields(6))
                     End Sub)
