@@ -77,6 +77,8 @@ Public Module FileEngine
     Public Sub pushFileVariables(ByVal toSlot As Integer, ByVal withBlock As Boolean)
         If toSlot = fnNb Then Exit Sub
         copySlot(fnNb, toSlot, False)
+        ' The save slots 5 and 6 hold no file: a name there would count as a file in use (fileAlreadyUsed).
+        If toSlot = 5 Or toSlot = 6 Then fileName(toSlot, 0) = ""
         flObject(toSlot).bFileLenChars = flObject(fnNb).bFileLenChars
         flObject(toSlot).bUnicode = flObject(fnNb).bUnicode
         flObject(toSlot).bBomSize = flObject(fnNb).bBomSize
@@ -96,7 +98,9 @@ Public Module FileEngine
     ''' <summary>Undoes pushFileVariables into slot fnNb; fromSlot is left as it is, so it can be popped again.</summary>
     Public Sub popFileVariables(ByVal fromSlot As Integer, ByVal withBlock As Boolean)
         If fromSlot = fnNb Then Exit Sub
+        Dim keptName As String = fileName(fnNb, 0)
         copySlot(fromSlot, fnNb, False)
+        If fromSlot = 5 Or fromSlot = 6 Then fileName(fnNb, 0) = keptName
         With saved(fromSlot)
             If Not .isSet Then Exit Sub
             startEntryTag = .startTag : endEntryTag = .endTag : theEOL = .eol

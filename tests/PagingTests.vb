@@ -288,7 +288,7 @@ Public Class PagingTests
     End Sub
 
     <Fact>
-    Public Sub AppendingATmxFromTheMenuConvertsItsUnits()
+    Public Sub AppendedAndPastedUnitsAreConvertedBetweenTxtAndTmx()
         Dim tm As String = MakeTM("base.txt", 5, 0, New System.Text.UTF8Encoding(True))
         Dim tmx As String = Path.Combine(NewDir(), "more.tmx")
         File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4"">" & vbCrLf &
@@ -308,7 +308,16 @@ Public Class PagingTests
                              Key(Keys.Control Or Keys.End)
                              Assert.Equal("Bonne nuit", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(6).Value).Trim)
                              CloseTab()
+                             ' The other way, TM lines pasted into a TMX go into its body, before its closing tags.
+                             File.Copy(tm, Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), True)
+                             OpenFile(tmx)
+                             UiThread.Answer("OK", "OK", "OK")
+                             Key(Keys.Control Or Keys.V)
+                             CloseTab()
                          End Sub)
+            Dim units = XDocument.Load(tmx).Root.Element("body").Elements("tu").ToList
+            Assert.Equal(9, units.Count)
+            Assert.Equal("Phrase cible élevée #5#", units(6).Elements("tuv").Last.Value)
             ' The converted units follow the file's own, as TM lines (the program leaves blank lines between them).
             Dim lines() As String = File.ReadAllLines(tm).Where(Function(l) l.Length > 0).ToArray
             Assert.Equal(8, lines.Length)
