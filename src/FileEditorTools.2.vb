@@ -386,7 +386,7 @@ Partial Public Module FileEditorTools
                 oneByte = (AscW(Mid(tempStr2, x + y1, 1)) Mod 256)
                 secondByte = (AscW(Mid(tempStr2, x + y1, 1)) \ 256)
 
-                hexaString = hexaString & Hex(oneByte).PadRight(2, "0"c) & "0" & Hex(secondByte).PadRight(2, "0"c) & " "
+                hexaString = hexaString & Hex(oneByte).PadLeft(2, "0"c) & "0" & Hex(secondByte).PadLeft(2, "0"c) & " "
                 tempStr = tempStr & Mid(tempStr2, x + y1, 1) & "    "
                 asciiString &= Mid(tempStr2, x + y1, 1)
                 y1 += 1

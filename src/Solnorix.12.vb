@@ -288,7 +288,7 @@ Partial Public Class Solnorix
             ' The whole tail is read into memory first. It is then written shifted by the entry's
             ' length, and the entry goes into the gap.
             readBinaryTextRaw(thePtr, dLenOfRemaining, theRemainingText)
-            dPtr = thePtr + newEntry.Length
+            dPtr = thePtr + unitLength(newEntry)
             writeBinaryText(dPtr, theRemainingText, False)
 
             ' The insert position is kept in dPtr and put back into thePtr afterwards, so the

@@ -70,6 +70,7 @@ Partial Public Class Solnorix
         Dim savedDocType, savedCodeType As Integer
         Dim theFile As String = ""
         Dim docPtr As Integer
+        Dim docEOL As String = theEOL
 
         title = "Append a file"
         HideModeless()
@@ -183,6 +184,8 @@ Partial Public Class Solnorix
             flObject(9).bSrcLng = Mid(flObject(9).bSourceLang, 1, 2)
             flObject(9).bTrgLng = Mid(flObject(9).bTargetLang, 1, 2)
 
+            ' The added lines end as the lines of the receiving file do.
+            theEOL = docEOL
             theJob = 11
             processEntireFile(title)
         End If

@@ -222,6 +222,7 @@ Public Class PagingTests
             Assert.StartsWith("20240105~100003" & vbTab & "JB" & vbTab, shown)
             Assert.Equal(before.Replace("JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#", "AB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#").Replace("Phrase cible élevée #3#", "Cible revue #3#"), File.ReadAllText(tm))
             Assert.Contains("HEXA VIEW OF LINE AT OFFSET", hex)
+            Assert.Contains("09000 ", hex) ' a tab
         Finally
             UiThread.CloseProgram()
         End Try
@@ -250,20 +251,31 @@ Public Class PagingTests
                              ' A letter jumps to the first term that starts with it.
                              Key(Keys.M)
                              Assert.Equal("mango", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim)
-                             ' Insert (the key asks for the source, then runs insertNewLine): at its sorted place.
-                             Main.insertNewLine("grapefruit")
+                             ' Insert (the key asks for the source, then runs insertNewLine): at its sorted place, ü taking two bytes.
+                             Main.insertNewLine("grapefrüit")
                              Dim lines() As String = File.ReadAllLines(glo)
-                             Assert.StartsWith("grapefruit" & vbTab, lines(7))
+                             Assert.StartsWith("grapefrüit" & vbTab, lines(7))
                              Assert.StartsWith("kiwi" & vbTab, lines(8))
-                             ' Delete the current line after the question.
+                             ' Delete the current line after the question: the whole line is blanked.
                              Key(Keys.Control Or Keys.Home)
+                             While CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim <> "grapefrüit" : Key(Keys.Down) : End While
                              UiThread.Answer("Yes")
                              Key(Keys.Delete)
-                             Assert.Equal("", File.ReadAllLines(glo)(0).Trim)
+                             lines = File.ReadAllLines(glo)
+                             Assert.Equal("", lines(7).Trim)
+                             Assert.StartsWith("kiwi" & vbTab, lines(8))
+                             ' In a filtered view, the filter's own marks are not written into the file.
+                             filterField(fnNb) = 1 : filterOperator(fnNb) = 0 : filterOperande(fnNb) = "an"
+                             Key(Keys.Control Or Keys.L)
+                             UiThread.Answer("Yes")
+                             Key(Keys.Delete)
+                             lines = File.ReadAllLines(glo)
+                             Assert.Equal("", lines(1).Trim)
+                             Assert.Equal("cherry" & vbTab & "CHERRY" & vbTab & "note cherry" & vbTab & vbTab & vbTab, lines(2))
                              CloseTab()
                              ' Paste the program's clipboard file at the end of a TM.
                              Dim clip As String = ""
-                             For i As Integer = 95 To 99
+                             For i As Integer = 97 To 99
                                  clip &= "20240106~120000" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Pasted source #" & i & "#" & vbTab & "fr-FR" & vbTab & "Cible collée #" & i & "#" & vbTab & vbTab & vbTab & vbCrLf
                              Next
                              OpenFile(tm)
