@@ -127,6 +127,8 @@ Public Module FileEngine
         Dim i As Integer
         Dim unitSize As Integer = If(flObject(fnNb).bUnicode Mod 2 = 0, 2, 1)
 
+        ' A segment's entry was trimmed when it opened (enterCellEdit); the grid's copy keeps its line end.
+        If fnPtr(fnNb, 3) = 5 Then trimWhiteSpaces(thisEntry, "")
         If thisEntry = thisEntryBeforeEdit Then Exit Sub
         If fnPtr(fnNb, 3) = 5 Then
             ' The document is all in dataBlock: it is changed there and saved from there.
@@ -784,10 +786,9 @@ Partial Public Class Solnorix
         addressBox.Visible = True
     End Sub
 
-    ''' <summary>Writes the edited block (XLIFF: the whole document) when dirty: now when forced, else each 10 edits or minute.</summary>
+    ''' <summary>Writes the edited block (XLIFF: the whole document) when dirty, so that no closing path loses an edit.</summary>
     Sub saveBlockIfneeded(ByVal forceSave As Boolean)
         If catBlockIsDirty < 1 Then Exit Sub
-        If Not forceSave And catBlockIsDirty < 10 And Now.Minute = catLastSave Then Exit Sub
         If fnPtr(fnNb, 3) = 5 Then
             reWriteBinaryFile()
         ElseIf FilterIsApplied(fnNb) = 0 And dataBlock.Length > 0 Then

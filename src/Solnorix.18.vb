@@ -307,7 +307,7 @@ Partial Public Class Solnorix
         ' so each branch sets wrap and auto-size modes before measuring.
         thisGrid.Visible = True
         ' An empty grid has no Rows(0) to measure.
-        If thisGrid.Rows.Count < 1 Then thisGrid.Rows.Add(Split(vbTab & vbTab, vbTab)) ' This test is here just to make sure the grid is not empty. an empty grid messes thigs up after. 100815
+        If thisGrid.Rows.Count < 1 Then thisGrid.Rows.Add() ' This test is here just to make sure the grid is not empty. an empty grid messes thigs up after. 100815
         If forcedHeight <> 0 Then
             thisGrid.RowsDefaultCellStyle.WrapMode = DataGridViewTriState.False     ' to auto resize width, we need to prevent wrapping
             thisGrid.Rows(0).Height = forcedHeight
@@ -340,8 +340,8 @@ Partial Public Class Solnorix
             If j = 0 Then Exit Sub
             k = InStr(j, dataBlock, " id=")
             If k > 0 Then
-                ' Reads at most three characters of the id value, skipping ' id="'.
-                thatPar = Mid(dataBlock, k + 5, 3)
+                ' Reads at most five characters of the id value, skipping ' id="'.
+                thatPar = Mid(dataBlock, k + 5, 5)
                 k = safeIntVal(thatPar)
                 If k = segID Then
                     fnPtr(fnNb, 9) = i

@@ -306,8 +306,8 @@ Public Class filterTest
 
         With ListViewGlo
             yy = .Items.Count - 1
-            ' With zero or one item, only the header line is returned.
-            If yy > 0 Then
+            ' With no item, only the header line is returned.
+            If yy >= 0 Then
                 For xx = 0 To yy
                     getListViewGloAsString = getListViewGloAsString & .Items.Item(xx).Text & vbTab
                     For aa As Integer = 1 To .Items.Item(xx).SubItems.Count - 1
@@ -316,7 +316,7 @@ Public Class filterTest
                     getListViewGloAsString = getListViewGloAsString & vbCrLf
                     ' xx / yy reaches 100% on the last row. For example, item 50 of 101 (yy = 100)
                     ' shows 50%.
-                    If (xx Mod (11)) = 0 Then
+                    If (xx Mod (11)) = 0 And yy > 0 Then
                         n = CInt((xx / yy) * 100)
                         Me.Text = "Saving glossary " & CStr(n) & "%"
                     End If

@@ -225,6 +225,14 @@ Public Class MTTests
                              Assert.Equal({"amazing", "incroyable", "adj."}, Split(lines(2), vbTab).Take(3).ToArray)
                              Assert.Equal({"incredible", "incroyable", "adj."}, Split(lines(3), vbTab).Take(3).ToArray)
                              Assert.Equal({"door", "porte"}, Split(lines(4), vbTab).Take(2).ToArray)
+                             ' A single pasted term is saved too.
+                             File.Delete(glossary)
+                             dlg.Show()
+                             dlg.TextBox1.Text = "window" & vbTab & "fenêtre" & vbCrLf
+                             GetType(Control).GetMethod("OnKeyUp", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(dlg.TextBox1, {New KeyEventArgs(Keys.Control Or Keys.V)})
+                             dlg.Button5.PerformClick()
+                             dlg.Button1.PerformClick()
+                             Assert.Equal({"window", "fenêtre"}, Split(File.ReadAllLines(glossary)(1), vbTab).Take(2).ToArray)
                          End Sub)
         Finally
             closeAndRestore()

@@ -139,6 +139,29 @@ Public Class TranslationTests
     End Sub
 
     <Fact>
+    Public Sub ALargeXliffGoesToItsEndAndToASegmentNumber()
+        Dim pairs As New List(Of String)
+        For i As Integer = 1 To 1200
+            pairs.Add("Source sentence number " & i & " of a long document.") : pairs.Add("")
+        Next
+        Dim xlf As String = MakeXliff(NewDir(), "long.xlf", pairs.ToArray)
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup("")
+                             Drop(xlf)
+                             Key(Keys.Control Or Keys.End)
+                             Assert.Contains("number 1200 ", Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value.ToString)
+                             ' The QA list's segment numbers go to their segment, past 999 too.
+                             Main.gotoSegment(1100)
+                             Assert.Contains("number 1100 ", Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value.ToString)
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SegmentsTranslateOneByOneIntoTheDocumentAndTheTM()
         Dim dir As String = NewDir()
         Dim tm As String = MakeTM(dir, "Hello world.", "Bonjour le monde.", "A first unit of the memory.", "Une première unité.")
@@ -165,6 +188,9 @@ Public Class TranslationTests
                              EditorKey(Keys.Alt Or Keys.End)
                              Assert.False(Main.WebBrowserTarget.Visible)
                              Assert.Equal({"Bonjour le monde.", "This is a test."}, Targets)
+                             ' Each closed segment is in the document on disk, without blank lines added.
+                             Assert.Contains("<target>This is a test.</target>", File.ReadAllText(fileName(fnNb, 0)))
+                             Assert.DoesNotContain("</trans-unit>" & vbCrLf & vbCrLf, dataBlock)
                              ' Going back to the first segment keeps what was translated.
                              Key(Keys.Control Or Keys.Home)
                              Assert.Equal({"Bonjour le monde.", "This is a test."}, Targets)
