@@ -593,6 +593,9 @@ Public Module FileParsing
             ElseIf InStr(theLine, Chr(3)) > 0 Then
                 thisLineIsSelected = InStr(theLine, Chr(3) & Chr(4)) > 0
                 If theJob <> 0 Then st = If(thisLineIsSelected, 3, 0)
+            ElseIf theJob = 13 And Len(singleBlockPtr) > 3 Then
+                ' Find-replace in a filtered file reads the file itself: its selected lines are in the pointer list.
+                If Solnorix.isSelectedPtr(thisLinePtr) > 0 Then st = 3
             End If
         ElseIf st = 2 And theJob = 11 Then
             If fnPtr(fnNb, 5) <> 0 And fnPtr(fnNb, 3) = 3 And (Len(tuFields(3)) = 0 Or Len(tuFields(5)) = 0) Then tuLngError += 1 Else tuMalFormed += 1

@@ -759,7 +759,7 @@ Partial Public Class Solnorix
             If FoundText(thisText, 1, False) > 0 Then
                 ' A row counts only if it ends at or past findPosInFile, so hits before the
                 ' current position are skipped.
-                If flObject(fnNb).bBlockPointer + linePtr(thisLine + 1, 1) >= findPosInFile Then
+                If linePtr(thisLine + 1, 0) >= findPosInFile Then
                     ' found one segment, not backwards; sure FoundInPage's after that:
 
                     Dim i = 0, thisTu = MainGrid.Rows(thisLine).Tag.ToString

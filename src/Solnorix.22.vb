@@ -151,6 +151,9 @@ Partial Public Class Solnorix
                 FilterIsApplied(fnNb) = 2
             End If
             findText(fnNb) = findSaved
+            ' The job leaves the pointer on the file's last block: the page starts again at the top.
+            flObject(fnNb).bBlockPointer = 0
+            fnPtr(fnNb, 2) = 1
         End If
         For nb = 0 To 5
             dataBlockCache(nb) = ""

@@ -648,8 +648,8 @@ Partial Public Class Solnorix
             If flObject(fnNb).bSourceLang.Length < 1 Or flObject(fnNb).bTargetLang.Length < 1 Then initiateHeader = True
             ' An XML header is rebuilt unless both languages are set and "<tmx", "<header" and
             ' "<body" all appear, ignoring case.
-            If initiateHeader Or InStr(1, headerStr, "<body", CompareMethod.Text) = 0 Or InStr(1, headerStr, "<tmx", CompareMethod.Text) = 0 _
-                       Or InStr(1, headerStr, "<header", CompareMethod.Text) = 0 Then
+            If initiateHeader Or InStr(1, headerStr, "<body", CompareMethod.Text) = 0 Or (fnPtr(fnNb, 6) = 0 And (InStr(1, headerStr, "<tmx", CompareMethod.Text) = 0 _
+                       Or InStr(1, headerStr, "<header", CompareMethod.Text) = 0)) Then
                 initiateHeader = True
                 ' Jobs 5 and 13 rebuild without asking; otherwise Cancel returns False and nothing
                 ' is written.

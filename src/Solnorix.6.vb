@@ -227,6 +227,7 @@ Partial Public Class Solnorix
                 fnPtr(fnNb, 8) = 0
                 readBuilder = True
                 writeBuilder = True
+                fnPtr(9, 3) = fnPtr(fnNb, 3)
                 If fnPtr(fnNb, 5) Then
                     If fnPtr(fnNb, 6) Then s = ".tbx" Else s = ".tmx"
                 Else
@@ -348,7 +349,11 @@ Partial Public Class Solnorix
                 If l > 0 Then
                     ' A filtered file holds only its filtered lines in one block, so one block
                     ' ends the job.
-                    If FilterIsApplied(fnNb) = 1 Then Exit Do 'file is filtered: processing is finished
+                    If FilterIsApplied(fnNb) = 1 Then
+                        ' The block is written: the footer alone follows it.
+                        If writeBuilder Then strBuild1.Length = 0
+                        Exit Do 'file is filtered: processing is finished
+                    End If
                     If fnPtr(fnNb, 3) = 5 Then Exit Do ' processing clipboard is finished
                     strBuild0.Length = 0 ' blank the bulderReadingASingleBlock
                     If writeBuilder Then strBuild1.Length = 0 ' blank the bulder writing all text blocks

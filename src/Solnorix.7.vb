@@ -136,7 +136,7 @@ skipDoRepNextLine:
             If n2 < 1 Then
                 n2 = 1
             End If
-            If InStr(n2, fileName(fnNb, 0), ".tbx", vbTextCompare) > 0 Then
+            If fnPtr(9, 3) = 4 Then
                 If InStr(startEntryTag, "termEntry") > 0 Then
                     stTxt = "  </body>" & theEOL & " </text>" & theEOL & "</martif>"
                 Else

@@ -384,6 +384,56 @@ Public Class PagingTests
         End Try
     End Sub
 
+    ' A TMX (en-US, fr-FR) of n units, or a TBX (en, de) of the terms, in a new folder.
+    Private Shared Function MakeXml(ByVal name As String, ByVal n As Integer, ByVal ParamArray terms() As String) As String
+        Dim s As New System.Text.StringBuilder("<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf)
+        If terms.Length = 0 Then
+            s.Append("<tmx version=""1.4"">" & vbCrLf & "<header creationtool=""x"" datatype=""plaintext"" segtype=""sentence"" adminlang=""en-US"" srclang=""en-US"" o-tmf=""x""/>" & vbCrLf & "<body>" & vbCrLf)
+            For i As Integer = 1 To n
+                s.Append("<tu creationdate=""20230101T120000Z"" creationid=""joe"">" & vbCrLf & "  <tuv xml:lang=""en-US""><seg>Source sentence #" & i & "#</seg></tuv>" & vbCrLf & "  <tuv xml:lang=""fr-FR""><seg>Phrase cible élevée #" & i & "#</seg></tuv>" & vbCrLf & "</tu>" & vbCrLf)
+            Next
+            s.Append("</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        Else
+            s.Append("<tbx type=""TBX-Basic"" style=""dca"" xml:lang=""en"" xmlns=""urn:iso:std:iso:30042:ed-2"">" & vbCrLf & "<tbxHeader><fileDesc><sourceDesc><p>test</p></sourceDesc></fileDesc></tbxHeader>" & vbCrLf & "<text>" & vbCrLf & "<body>" & vbCrLf)
+            For Each t As String In terms
+                s.Append("<conceptEntry id=""" & t & """>" & vbCrLf & "  <langSec xml:lang=""en""><termSec><term>" & t & "</term></termSec></langSec>" & vbCrLf & "  <langSec xml:lang=""de""><termSec><term>" & t.ToUpper & "</term></termSec></langSec>" & vbCrLf & "</conceptEntry>" & vbCrLf)
+            Next
+            s.Append("</body>" & vbCrLf & "</text>" & vbCrLf & "</tbx>" & vbCrLf)
+        End If
+        Dim f As String = Path.Combine(NewDir(), name)
+        File.WriteAllText(f, s.ToString, New System.Text.UTF8Encoding(False))
+        Return f
+    End Function
+
+    ' The languages the user gave for the file in this tab.
+    Private Shared Sub Languages(ByVal sourceLang As String, ByVal targetLang As String)
+        flObject(fnNb).bSourceLang = sourceLang : flObject(fnNb).bTargetLang = targetLang
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceInATmxKeepsItValidAndShowsItsFirstUnit()
+        Dim tmx As String = MakeXml("replace.tmx", 3)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             Languages("en-US", "fr-FR")
+                             OpenFile(tmx)
+                             FR_FindText(fnNb) = "élevée" : FR_ReplaceText(fnNb) = "haute"
+                             doReplaceIdx(fnNb) = 99 : replaceRegex(fnNb) = False
+                             UiThread.Answer("Replace all")
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Equal(3, fnPtr(fnNb, 3))
+                             Assert.Contains("#1#", Main.MainGrid.Rows(0).Tag.ToString)
+                             CloseTab()
+                         End Sub)
+            Dim units = XDocument.Load(tmx).Root.Element("body").Elements("tu").ToList
+            Assert.Equal(3, units.Count)
+            Assert.Equal("Phrase cible haute #3#", units(2).Elements("tuv").Last.Value)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub FindReplaceRefusesAnEmptyTextAndABadExpression()
         Dim tm As String = MakeTM("bad.txt", 5, 0, New System.Text.UTF8Encoding(True))
@@ -521,6 +571,89 @@ Public Class PagingTests
                              Assert.Contains("Source sentence #30#", after)
                              CloseTab()
                          End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceInAFilteredViewChangesOnlyTheSelectedLines()
+        Dim tm As String = MakeTM("filtered.txt", 30, 0, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FilterSourceContains("#2")
+                             Key(Keys.Space)
+                             FR_FindText(fnNb) = "Phrase" : FR_ReplaceText(fnNb) = "Sentence"
+                             doReplaceIdx(fnNb) = 6 : replaceRegex(fnNb) = False
+                             UiThread.Answer("Replace all")
+                             Key(Keys.Control Or Keys.H)
+                             CloseTab()
+                         End Sub)
+            Dim after As String = File.ReadAllText(tm)
+            Assert.Contains("Sentence cible élevée #25#", after)
+            Assert.Contains("Phrase cible élevée #2#", after)
+            Assert.Contains("Phrase cible élevée #3#", after)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FilteredTmxAndTbxLinesAreCopiedAndDeletedAsValidXml()
+        Dim tmx As String = MakeXml("units.tmx", 30)
+        Dim tbx As String = MakeXml("terms.tbx", 0, "apple", "banana", "cherry", "mango", "orange")
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             Languages("en-US", "fr-FR")
+                             OpenFile(tmx)
+                             FilterSourceContains("#2")
+                             UiThread.Answer("No")
+                             Key(Keys.Control Or Keys.C)
+                             Assert.Equal(11, XDocument.Load(tmx & ".clip").Root.Element("body").Elements("tu").Count)
+                             CloseTab()
+                             Languages("en", "de")
+                             OpenFile(tbx)
+                             filterField(fnNb) = 1 : filterOperator(fnNb) = 0 : filterOperande(fnNb) = "an"
+                             Key(Keys.Control Or Keys.L)
+                             UiThread.Answer("No")
+                             Key(Keys.Control Or Keys.C)
+                             Assert.Equal("tbx", XDocument.Load(tbx & ".clip").Root.Name.LocalName)
+                             UiThread.Answer("OK", "OK")
+                             Key(Keys.Control Or Keys.Delete)
+                             Assert.DoesNotContain(UiThread.DialogTexts, Function(t) t.Contains("Invalid header"))
+                             CloseTab()
+                         End Sub)
+            Dim terms = XDocument.Load(tbx).Descendants().Where(Function(e) e.Name.LocalName = "term").Select(Function(e) e.Value).ToList
+            Assert.Equal({"apple", "APPLE", "cherry", "CHERRY"}, terms)
+            Assert.Contains("<p>test</p>", File.ReadAllText(tbx))
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FindNextGoesToEachHitInAUtf8File()
+        Dim tm As String = MakeTM("find.txt", 120, 0, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            Dim hits As New List(Of Integer)
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             Key(Keys.Control Or Keys.F)
+                             Main.searchBox.Text = "sentence #11"
+                             Raise(Main.searchBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             Raise(Main.searchBox, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+                             hits.Add(SelectedNb())
+                             For i As Integer = 1 To 10
+                                 Key(Keys.Control Or Keys.N)
+                                 hits.Add(SelectedNb())
+                             Next
+                             CloseTab()
+                         End Sub)
+            Assert.Equal({11, 110, 111, 112, 113, 114, 115, 116, 117, 118, 119}, hits)
         Finally
             UiThread.CloseProgram()
         End Try
