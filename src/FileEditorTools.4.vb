@@ -380,7 +380,7 @@ Partial Module FileEditorTools
             zh(7) = "Solnorix Classic TM"
         Else
             sep = "!"
-            zh(0) = sep & "Solnorix Glossary"
+            zh(0) = "Solnorix Glossary"
         End If
         zh(0) = sep & zh(0)
         zh(1) = sep & zh(1)

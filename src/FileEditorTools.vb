@@ -771,7 +771,7 @@ tryDownload:
                 bigChunk = True
             End If
             If readLimit < 1 Then readLimit = 1
-            encodingScheme = System.Text.Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(readLimit))
+            encodingScheme = System.Text.Encoding.GetEncoding(28591).GetString(flObject(fnNb).bRead.ReadBytes(readLimit))
 
             ' chunkStart, chunkEnd = markers for the <?xml version=="1.0" encoding="UTF-8"?>
             chunkStart = InStr(encodingScheme, "ml versio", vbBinaryCompare)

@@ -190,6 +190,12 @@ Partial Public Class Solnorix
                 jobDescription = "Converting to " & Mid(s, 2).ToUpper
                 s = ""
                 s = makeFileHeader()
+                ' A cancelled language prompt gives no header: the new file is removed, nothing is converted.
+                If s.Length = 0 Then
+                    k = fnNb : fnNb = 9 : closeBinaryFile() : fnNb = k
+                    fileExists(fileName(9, 0), True)
+                    GoTo Bye
+                End If
 
                 writeBuilder = True
                 fnPtr(fnNb, 7) = 0
@@ -216,6 +222,8 @@ Partial Public Class Solnorix
 
             Case 12 ' export tm as tmx and segdata
                 If Not createTMPfile(s, ".clip") Then GoTo Bye
+                ' The export is plain lines: no TMX/TBX footer from an earlier job's output type.
+                fnPtr(9, 3) = 0
                 writeBuilder = True
 
             Case 13 ' replace text
@@ -620,7 +628,8 @@ Partial Public Class Solnorix
                         End If
 
                     Case 12 ' Export tmx files with or without tags
-
+                        ' Glossaries and TBX keep their terms in fields 0 and 1.
+                        If fnPtr(fnNb, 6) Then tuFields(4) = tuFields(0) : tuFields(6) = tuFields(1)
                         If exportRemoveTags And fnPtr(fnNb, 5) > 0 Then
                             convertXml2Text(tuFields(4), True)
                             convertXml2Text(tuFields(6), True)
@@ -829,7 +838,9 @@ Partial Public Class Solnorix
                         s = s & "~~Do you want to open it in a new tab?"
                         k = WfMessageBox(s, MsgBoxStyle.YesNo, jobDescription)
                     Else
-                        k = WfMessageBox(s, MsgBoxStyle.OkOnly, jobDescription)
+                        ' Already open in a tab, or no tab free: OK opens nothing.
+                        WfMessageBox(s, MsgBoxStyle.OkOnly, jobDescription)
+                        k = -1
                     End If
                 End If
 
@@ -871,6 +882,9 @@ Partial Public Class Solnorix
                 closeBinaryFile()
                 countReorganizeTabs()
                 OpenAnyFile()
+            ElseIf theJob = 9 AndAlso fnNb < 6 Then
+                ' The converted file stays in its tab, shown where the user left it.
+                popFileVariables(5, False)
             End If
             readBuilder = False
             writeBuilder = False

@@ -91,6 +91,13 @@ Public Class JobsTests
                              Assert.Contains(vbTab & "%L=0000000012" & vbTab, File.ReadAllLines(tm)(0))
                              Click(Main.iconFileProperties)
                              Assert.Equal("12", Panel("Total lines"))
+                             ' A glossary's header keeps its one "!" mark.
+                             Dim glo As String = Path.Combine(Path.GetDirectoryName(tm), "glo.txt")
+                             File.WriteAllText(glo, "!Solnorix Glossary" & vbTab & "!JB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000001" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & StrDup(8, vbTab) & vbCrLf & "house" & vbTab & "maison" & vbTab & vbTab & vbTab & vbTab & vbCrLf, New System.Text.UTF8Encoding(True))
+                             Main.addressBox.Text = glo
+                             Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             Key(Main.MainGrid, Keys.F5)
+                             Assert.StartsWith("!Solnorix Glossary" & vbTab, File.ReadAllLines(glo)(0))
                          End Sub)
         Finally
             CloseAll()

@@ -65,7 +65,7 @@ Public Class PagingTests
     <InlineData(2)>
     Public Sub PagesThroughAFileLargerThanOneBlock(ByVal encNb As Integer)
         Dim enc As System.Text.Encoding = New System.Text.UTF8Encoding(True)
-        If encNb = 1 Then enc = System.Text.Encoding.ASCII
+        If encNb = 1 Then enc = New System.Text.UTF8Encoding(False)
         If encNb = 2 Then enc = System.Text.Encoding.Unicode
         Dim tm As String = MakeTM("big.txt", 150, 1300, enc)
         Start()
@@ -127,7 +127,12 @@ Public Class PagingTests
                              myScrollPercent = 100
                              Raise(Main.myScrollCursor, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
                              Assert.Equal(150, SelectedNb())
+                             ' Reorganized block by block, the file keeps each entry once.
+                             anonymizeFile = False : reverseFile = False : reorganizeRemoveTags = False
+                             Menu("Reorganize")
                          End Sub)
+            Dim entries = File.ReadAllLines(tm, enc).Skip(1).Select(Function(l) l.Split(ChrW(9))(4)).ToList
+            Assert.Equal(Enumerable.Range(1, 150).Select(Function(i) "Source sentence #" & i & "# " & New String("x"c, 1300)), entries)
         Finally
             UiThread.Run(Sub() CloseTab())
             UiThread.CloseProgram()
@@ -706,6 +711,16 @@ Public Class PagingTests
                              Assert.Contains("Source sentence #2# ,Phrase cible élevée #2#", csv)
                              Assert.Contains("""Say """"hi"""", then go"",Dis « salut »", csv)
                              Assert.DoesNotContain(csv, Function(l) l.Contains("Solnorix Classic TM"))
+                             ' After a conversion to TMX the export is still plain lines, and a glossary exports its terms.
+                             UiThread.Answer("OK", "No")
+                             Key(Keys.Control Or Keys.T)
+                             Menu("Custom export")
+                             Assert.DoesNotContain(File.ReadAllLines(tm & ".clip"), Function(l) l.Contains("</"))
+                             CloseTab()
+                             Dim glo As String = MakeGlossary("terms.txt")
+                             OpenFile(glo)
+                             Menu("Custom export")
+                             Assert.Contains("mango,MANGO", File.ReadAllLines(glo & ".clip"))
                              CloseTab()
                          End Sub)
         Finally

@@ -130,6 +130,10 @@ Public Class ParsingTests
         Try
             UiThread.Run(Sub()
                              TypeInAddressBar(tm)
+                             ' Cancel at the languages converts nothing.
+                             UiThread.Answer("Cancel")
+                             Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
+                             Assert.False(File.Exists(Path.Combine(dir, "tm.tmx")))
                              ' The languages are confirmed, and the new file is not opened in a tab.
                              UiThread.Answer("OK", "No")
                              Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
@@ -144,6 +148,15 @@ Public Class ParsingTests
                              Assert.Equal(3, Main.MainGrid.Rows.Count)
                              UiThread.Answer("OK", "No")
                              Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
+                             ' The TMX stays on view in its tab; converting again into the TXT now open in a tab opens no second one.
+                             Assert.Equal(3, Main.MainGrid.Rows.Count)
+                             Dim tmxTab As Integer = fnNb
+                             TypeInAddressBar(Path.Combine(dir, "back.txt"))
+                             Raise(CType(Main.Controls("tabLabel" & tmxTab), Label), "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             Dim tabs As Integer = nbrTabs
+                             UiThread.Answer("OK", "OK", "OK", "OK")
+                             Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
+                             Assert.Equal(tabs, nbrTabs)
                          End Sub)
             Assert.Equal(Entries(tm), Entries(Path.Combine(dir, "back.txt")))
 
