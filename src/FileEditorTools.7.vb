@@ -150,10 +150,9 @@ Partial Public Module FileEditorTools
                     Case 26
                         localText = "The password is not valid."
                     Case 27
-                        apix = InStr(fileURL, "//")
-                        PasswdStr = ""
-                        If apix > 0 Then PasswdStr = Mid(fileURL, apix + 2)
-                        truncateStr(PasswdStr, "@", CompareMethod.Binary, 0)
+                        ' fileURL has lost the account: it is the part of accountStr before the password.
+                        PasswdStr = accountStr
+                        truncateStr(PasswdStr, ":", CompareMethod.Binary, 0)
                         localText = "Account " & PasswdStr & " does not exist."
                     Case 23
                         localText = "Too many users connected."

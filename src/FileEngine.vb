@@ -430,6 +430,13 @@ Partial Public Class Solnorix
         dataBlock = ""
         utf8Delta = 0
         readBinaryText(flObject(fnNb).bBlockPointer, True)
+        ' A remote block starts at the first line the server has at or after theOffset.
+        If InStr(fileName(fnNb, 0), "://") > 0 And keepOffset > flObject(fnNb).bBlockPointer Then
+            Dim b() As Byte = Encoding.UTF8.GetBytes(dataBlock)
+            Dim n As Integer = CInt(Math.Min(keepOffset - flObject(fnNb).bBlockPointer, b.Length))
+            If flObject(fnNb).bUnicode = 3 Then n = Encoding.UTF8.GetCharCount(b, 0, n)
+            Return n
+        End If
         Return t.Length
     End Function
 
@@ -450,6 +457,10 @@ Partial Public Class Solnorix
             Else
                 q = 1
                 If p > 2 Then q = InStrRev(dataBlock, vbLf, p - 2) + 1
+                ' A blank line (a deleted entry's spaces) starts no entry: the line above it does.
+                Do While q > 2 AndAlso Mid(dataBlock, q, p - q).Trim(" "c, ChrW(9), ChrW(13), ChrW(10)).Length = 0
+                    q = InStrRev(dataBlock, vbLf, q - 2) + 1
+                Loop
             End If
             If q < 1 Or q >= p Then Exit For
             p = q

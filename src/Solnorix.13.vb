@@ -351,6 +351,7 @@ Partial Public Class Solnorix
         MainGrid.Rows.Clear()
 
         If dataBlock.Length < 10 Then
+            allowGoToLastLine = False
             updateStatusBar()
             Exit Sub
         End If

@@ -66,7 +66,10 @@ Partial Public Class Solnorix
 
         ' ---------------------------- Define the first batch of text in dataBlock(0) ----------------------------------------------' 
 
+        Dim keptPointer As Long = flObject(fnNb).bBlockPointer
         readBinaryText(0, False)
+        ' A remote read moves the block pointer to the block it got: the tab keeps its place.
+        flObject(fnNb).bBlockPointer = keptPointer
 
         ' Keep the single block and its pointer across the reset
         tmpStr = singleBlock

@@ -6,6 +6,8 @@ Partial Public Class Solnorix
         ' saves them. The aligner, when asked for there, opens once the settings are saved.
         HideModeless()
         openAlignerAfterSettings = False : newFileAfterSettings = False
+        ' The ini gets the open tabs first, so that reading it again on Cancel keeps them.
+        saveConfig()
         showBusForm("settings")
         If busformReturn = 2 Then loadConfig() Else saveConfig()
         OpenAnyFile()

@@ -38,12 +38,26 @@ Public Class UITests
                          Assert.True(qaVerifyTags And redCase)
                          Assert.Equal(1, currentTheme)
                      End Sub)
-        ' A change that is cancelled is replaced by the saved value.
-        UiThread.Answer("Cancel")
+        ' A change typed in the dialog and cancelled is not kept, and the file open in its tab stays.
+        Dim tm As String = Path.Combine(UiThread.NewDir(), "tm.txt")
+        File.WriteAllText(tm, "20240105~100001" & vbTab & "JB" & vbTab & "0" & vbTab & "de-DE" & vbTab & "Haus" & vbTab & "fr-FR" & vbTab & "maison" & vbTab & vbCrLf)
         UiThread.Run(Sub()
-                         fileUserNameIni = "Someone else"
+                         Main.addressBox.Text = tm
+                         UiThread.Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                         Dim typist As New Windows.Forms.Timer With {.Interval = 50}
+                         AddHandler typist.Tick, Sub()
+                                                     Dim f As busForm = Application.OpenForms.OfType(Of busForm).FirstOrDefault(Function(b) b.Visible And b.Text = "Settings")
+                                                     If f Is Nothing Then Exit Sub
+                                                     typist.Stop()
+                                                     UiThread.AllControls(f).OfType(Of TextBox).First(Function(b) b.Text = "Tester7").Text = "Someone else"
+                                                     CType(f.CancelButton, Button).PerformClick()
+                                                 End Sub
+                         typist.Start()
                          Main.DGV_KeyDown(Main.MainGrid, New KeyEventArgs(Keys.F4))
                          Assert.Equal("Tester7", fileUserNameIni)
+                         Assert.Equal(tm, fileName(fnNb, 0))
+                         Assert.Equal("Haus", CStr(Main.MainGrid.Rows(0).Cells(4).Value).Trim)
+                         Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
                      End Sub)
         UiThread.CloseProgram()
         ' The next tests start from the settings this one found.

@@ -143,7 +143,7 @@ Public Module UiThread
         Next
     End Sub
 
-    Private Iterator Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
+    Public Iterator Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
         For Each c As Control In parent.Controls
             Yield c
             For Each inner In AllControls(c)
