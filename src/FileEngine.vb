@@ -146,10 +146,7 @@ Public Module FileEngine
         End If
         If flObject(fnNb).bStatus < 1 Then Exit Sub
 
-        ' A filtered entry carries its Chr(3) marker and pointer, which are not in the file.
-        oldText = thisEntryBeforeEdit : newText = thisEntry
-        i = InStr(oldText, ChrW(3)) : If i > 0 Then oldText = Mid(oldText, 1, i - 1)
-        i = InStr(newText, ChrW(3)) : If i > 0 Then newText = Mid(newText, 1, i - 1)
+        oldText = entryInFile(thisEntryBeforeEdit) : newText = entryInFile(thisEntry)
         ' writeBinaryText writes UTF-16 or UTF-8.
         oldLen = unitLength(oldText) : newLen = If(unitSize = 2, newText.Length, Encoding.UTF8.GetByteCount(newText))
         p = thisPointerBeforeEdit
@@ -170,7 +167,16 @@ Public Module FileEngine
         For i = 0 To 5 : dataBlockCache(i) = "" : Next
         If FilterIsApplied(fnNb) > 0 Then
             ReplaceIfFound(dataBlock, thisEntryBeforeEdit, thisEntry, CompareMethod.Binary)
+            ' The entries after this one moved in the file: their pointers move too, and the header keeps the new file length.
+            If newLen <> oldLen Then
+                dataBlock = shiftFilterPointers(dataBlock, p, newLen - oldLen)
+                singleBlockPtr = shiftFilterPointers(singleBlockPtr, p, newLen - oldLen)
+                strBuildFilter = New StringBuilder(singleBlockPtr)
+                dataBlock = Regex.Replace(dataBlock, "^(\s*FileCharacters=)\d+", "${1}" & savedEOF)
+            End If
             singleBlock = dataBlock
+            ' The filtered view's length is its block's, not the file's.
+            flObject(fnNb).bFileLenChars = dataBlock.Length
             writeStringIntoFile(makeFltFileName(fileName(fnNb, 0)), dataBlock)
         Else
             dataBlock = ""
@@ -178,6 +184,15 @@ Public Module FileEngine
         suspendDisplay = False
         thisEntryBeforeEdit = thisEntry
     End Sub
+
+    ''' <summary>A filtered entry as the file has it: without its Chr(3) marker and pointer, nor the rank digit of a local concordance.</summary>
+    Public Function entryInFile(ByVal theEntry As String) As String
+        Dim i As Integer = InStr(theEntry, ChrW(3))
+        If i < 1 Then Return theEntry
+        theEntry = Mid(theEntry, 1, i - 1)
+        If typeOfFilter(fnNb) = 2 And InStr(fileName(fnNb, 0), "://") = 0 And theEntry.Length > 1 AndAlso Char.IsDigit(theEntry(0)) Then theEntry = Mid(theEntry, 2)
+        Return theEntry
+    End Function
 
     ''' <summary>Rebuilds thisEntry with tuFields(fieldIdx) as its new value of that field.</summary>
     Public Function insertFieldIntoTU(ByVal fieldIdx As Integer) As String
@@ -218,6 +233,22 @@ Public Module FileEngine
         End If
         If p < 1 Then Return thisEntry
         Return Mid(thisEntry, 1, p - 1) & newValue & Mid(thisEntry, p + oldValue.Length)
+    End Function
+
+    ' Adds delta to the file offsets above theOffset kept after each selection marker (Chr(4) or Chr(5), then high and low characters).
+    Private Function shiftFilterPointers(ByVal theText As String, ByVal theOffset As Long, ByVal delta As Long) As String
+        Dim c() As Char = theText.ToCharArray
+        Dim v As Long
+        For i As Integer = 0 To c.Length - 3
+            If (c(i) = ChrW(4) Or c(i) = ChrW(5)) And AscW(c(i + 1)) > 32 And AscW(c(i + 2)) > 32 Then
+                v = (AscW(c(i + 1)) - 33) * 65501L + AscW(c(i + 2)) - 33
+                If v > theOffset Then
+                    v += delta
+                    c(i + 1) = ChrW(CInt(v \ 65501) + 33) : c(i + 2) = ChrW(CInt(v Mod 65501) + 33)
+                End If
+            End If
+        Next
+        Return New String(c)
     End Function
 
     ' Where the text of a last field ends: at a filter marker Chr(3) or at the line end (0: none).

@@ -520,8 +520,8 @@ Partial Public Class Solnorix
         If InStr(fileName(fnNb, 0), "://", CompareMethod.Binary) = 0 Then
             catOffset = linePtr(fnPtr(fnNb, 0), 0)
             ' The file holds the entry without its filter marker, in its own units (UTF-8: bytes).
-            Idx = InStr(src, ChrW(3)) : If Idx > 0 Then src = Mid(src, 1, Idx - 1)
-            writeBinaryText(catOffset, Space(unitLength(src)), False)
+            writeBinaryText(catOffset, Space(unitLength(entryInFile(src))), False)
+            If FilterIsApplied(fnNb) > 0 Then flObject(fnNb).bFileLenChars = dataBlock.Length
         End If
         popFileVariables(5, False)
         ' Cached blocks are cleared so the next display reloads the changed data.

@@ -12,6 +12,8 @@ Public Class busForm
     Dim savers As New List(Of Action)
     Dim page As TabPage
     Dim pageX, pageY As Integer
+    ' A filtered entry's concordance rank and its selection marker and pointer (from Chr(3) on): kept out of the edit box.
+    Dim filterHead As String = "", filterMark As String = ""
 
     Private Sub busForm_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim m As Integer = reZoom(10)
@@ -48,7 +50,10 @@ Public Class busForm
                     .MaxLength = Integer.MaxValue
                     .WordWrap = InStr(editFreehand, "HEXA VIEW") = 0
                 End With
-                setCtrl(TextBox1, m, m, w, h, editFreehand, "", -1)
+                filterHead = entryInFile(editFreehand)
+                If filterHead.Length < editFreehand.Length Then filterMark = Mid(editFreehand, InStr(editFreehand, ChrW(3)))
+                setCtrl(TextBox1, m, m, w, h, filterHead, "", -1)
+                filterHead = Mid(editFreehand, 1, editFreehand.Length - filterMark.Length - filterHead.Length)
                 okCancel("OK", "Cancel")
 
             Case "concordance"
@@ -242,7 +247,7 @@ Public Class busForm
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         Select Case mode
             Case "http"
-                editFreehand = TextBox1.Text
+                editFreehand = filterHead & TextBox1.Text & filterMark
             Case "concordance"
                 findConc(fnNb) = TextBox1.Text.Trim
                 findConcExact(fnNb) = CheckBox1.Checked

@@ -506,6 +506,65 @@ Public Class PagingTests
         End Try
     End Sub
 
+    ' Edits the cell of row r, column c, as the user does: click, Enter, type, Enter.
+    Private Shared Sub EditCell(ByVal r As Integer, ByVal c As Integer, ByVal newText As String)
+        Main.MainGrid.CurrentCell = Main.MainGrid.Rows(r).Cells(c)
+        Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+        Key(Keys.Enter)
+        Main.gridEditBox.Text = newText
+        Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+    End Sub
+
+    <Fact>
+    Public Sub EditsInAFilteredViewGoToTheirOwnEntries()
+        Dim tm As String = MakeTM("filteredit.txt", 30, 0, New System.Text.UTF8Encoding(True))
+        Dim wanted As New List(Of Integer) From {2, 20, 21, 22, 23, 24, 25, 26, 27, 28, 29}
+        Start()
+        Try
+            Dim shown As String = ""
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FilterSourceContains("#2")
+                             ' A shorter target moves the entries after it in the file.
+                             EditCell(1, 6, "C #20#")
+                             Assert.Equal(wanted, RowNbs())
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(3).Cells(4)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             InBusForm(Sub(f)
+                                           shown = f.TextBox1.Text
+                                           f.TextBox1.Text = shown.TrimEnd(ChrW(9), ChrW(13), ChrW(10)) & "X"
+                                           f.Button1.PerformClick()
+                                       End Sub)
+                             Key(Keys.Control Or Keys.Enter)
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(10).Cells(4)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             UiThread.Answer("Yes")
+                             Key(Keys.Delete)
+                             Key(Keys.F8)
+                             ' In a concordance too, the edit goes into the entry as the file has it.
+                             findConc(fnNb) = "sentence #25#" : findConcExact(fnNb) = True
+                             Key(Keys.Control Or Keys.Alt Or Keys.C)
+                             EditCell(0, 6, "D #25#")
+                             Key(Keys.F8)
+                             findConc(fnNb) = "" : findConcExact(fnNb) = False
+                             CloseTab()
+                         End Sub)
+            Assert.DoesNotContain(CStr(ChrW(3)), shown)
+            Dim lines() As String = File.ReadAllLines(tm)
+            Assert.Equal(31, lines.Length)
+            Assert.EndsWith(vbTab & "C #20#" & StrDup(5, vbTab), lines(20))
+            Assert.Contains(vbTab & "Phrase cible élevée #22#X", lines(22))
+            Assert.Equal("", lines(29).Trim)
+            Assert.StartsWith("20240105~100025" & vbTab, lines(25))
+            Assert.Contains(vbTab & "D #25#", lines(25))
+            For Each i As Integer In {21, 23, 28, 30}
+                Assert.Equal("20240105~1000" & (i Mod 60).ToString("00") & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #" & i & "# " & vbTab & "fr-FR" & vbTab & "Phrase cible élevée #" & i & "#" & StrDup(5, vbTab), lines(i))
+            Next
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RedundantAndSuspiciousFiltersShowTheirUnits()
         Dim tm As String = Path.Combine(NewDir(), "dup.txt")
