@@ -435,7 +435,7 @@ Partial Public Class Solnorix
 
                                 ' pos is moved back to the line feed before the current line, so
                                 ' the grid can show the found cell.
-                                pos = InStrRev(dataBlock, vbLf, pos - 3)
+                                If pos > 3 Then pos = InStrRev(dataBlock, vbLf, pos - 3) Else pos = 0
                                 k = 1
                                 ' When a pointer list exists, only the selected lines ask for
                                 ' confirmation.

@@ -513,6 +513,7 @@ Partial Public Class Solnorix
 
         If Not fileExists(flp, False) Then
             resetsingleBlock()
+            singleBlockPtr = ""
             Return 0
         End If
 

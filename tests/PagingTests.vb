@@ -653,12 +653,43 @@ Public Class PagingTests
                              doReplaceIdx(fnNb) = 6 : replaceRegex(fnNb) = False
                              UiThread.Answer("Replace all")
                              Key(Keys.Control Or Keys.H)
+                             ' A file of another tab is not filtered: all its lines are replaced.
+                             Dim other As String = MakeTM("other.txt", 30, 0, New System.Text.UTF8Encoding(True))
+                             OpenFile(other)
+                             FR_FindText(fnNb) = "Phrase" : FR_ReplaceText(fnNb) = "Sentence"
+                             doReplaceIdx(fnNb) = 6 : replaceRegex(fnNb) = False
+                             UiThread.Answer("Replace all")
+                             Key(Keys.Control Or Keys.H)
+                             Assert.DoesNotContain("Phrase cible", File.ReadAllText(other))
+                             CloseTab()
                              CloseTab()
                          End Sub)
             Dim after As String = File.ReadAllText(tm)
             Assert.Contains("Sentence cible élevée #25#", after)
             Assert.Contains("Phrase cible élevée #2#", after)
             Assert.Contains("Phrase cible élevée #3#", after)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceConfirmedHitByHitGoesOnIntoTheNextBlock()
+        Dim tm As String = MakeTM("bigreplace.txt", 150, 1300, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             FR_FindText(fnNb) = "#(1[2-4]\d)# " : FR_ReplaceText(fnNb) = "[$1] "
+                             doReplaceIdx(fnNb) = 4 : replaceRegex(fnNb) = True
+                             For i As Integer = 120 To 149 : UiThread.Answer("Replace") : Next
+                             Key(Keys.Control Or Keys.H)
+                             CloseTab()
+                         End Sub)
+            Dim after As String = File.ReadAllText(tm)
+            Assert.Contains("Source sentence [120] ", after)
+            Assert.Contains("Source sentence [149] ", after)
+            Assert.Contains("Source sentence #150# ", after)
         Finally
             UiThread.CloseProgram()
         End Try
