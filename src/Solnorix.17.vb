@@ -754,7 +754,7 @@ Partial Public Class Solnorix
         ' without ChrW(3) is treated as an MT result; an 8-slot array is built for it so it
         ' passes the length check below.
         Dim i As Integer = InStr(theSeg, ChrW(3)) ' non optimal
-        If i > 0 Then
+        If i > 0 And Mid(theSeg, 1, 3) <> "TM " Then
             zh = Split(Mid(theSeg, i + 1), vbTab)
         Else
             ' tmTUs(0) is tab delimited but not mtTUs

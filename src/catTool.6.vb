@@ -430,7 +430,8 @@ endOfGettingRemoteMT:
                         k = Val(Mid(zh(n), 1, 3)) - 111
                         ' Six extra tabs make sure zg(6) exists even for short records.
                         zg = Split(Mid(zh(n), i + 1) & StrDup(6, vbTab), vbTab)
-                        tmTUs(j) = "TM " & Math.Abs(k).ToString.PadLeft(3, " "c) & convertWFCtagsToXLIFF(zg(6)) & Chr(3) & Mid(zh(n), i + 1)
+                        ' The target shown is the one proposed (catProposedTarget), with the segment's numbers.
+                        tmTUs(j) = "TM " & Math.Abs(k).ToString.PadLeft(3, " "c) & convertWFCtagsToXLIFF(Mid(zh(n), InStr(zh(n), vbTab) + 1, i - InStr(zh(n), vbTab) - 1)) & Chr(3) & Mid(zh(n), i + 1)
                         j += 1
                     End If
                 End If

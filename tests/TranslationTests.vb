@@ -439,6 +439,9 @@ Public Class TranslationTests
                              Key(Keys.Alt Or Keys.Down)
                              Assert.StartsWith("TM 100", tmTUs(0))
                              Assert.Equal("Voir la page 7 du rapport.", tmTargetRaw)
+                             ' The match goes into the document with the segment's number.
+                             EditorKey(Keys.Alt Or Keys.End)
+                             Assert.Equal({"Voir la page 7 du rapport."}, Targets)
                          End Sub)
         Finally
             CloseAll()
