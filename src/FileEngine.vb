@@ -433,13 +433,21 @@ Partial Public Class Solnorix
         Return flObject(fnNb).bBlockPointer + unitLength(dataBlock.Substring(0, blockPos - 1))
     End Function
 
+    ''' <summary>The file's text from theOffset, one character per file unit (a UTF-16 character, else a byte), so that a
+    ''' position in it is a file offset.</summary>
+    Function readFileUnits(ByVal theOffset As Long, ByVal howMany As Integer) As String
+        Dim t As String = ""
+        readBinaryTextRaw(theOffset, howMany, t)
+        If flObject(fnNb).bUnicode Mod 2 <> 0 And byteArray1 IsNot Nothing Then t = Encoding.GetEncoding(28591).GetString(byteArray1)
+        Return t
+    End Function
+
     ''' <summary>File offset of the first entry start at or after theOffset (0 stays 0).</summary>
     Function entryStartAfter(ByVal theOffset As Long) As Long
-        Dim t As String = ""
+        Dim t As String
         Dim k As Integer
         If theOffset <= 0 Then Return 0
-        readBinaryTextRaw(theOffset, 20000, t)
-        If flObject(fnNb).bUnicode Mod 2 <> 0 And byteArray1 IsNot Nothing Then t = Encoding.GetEncoding(28591).GetString(byteArray1)
+        t = readFileUnits(theOffset, 20000)
         If fnPtr(fnNb, 5) <> 0 Then
             k = posStartTag(t, 1)
         Else

@@ -209,12 +209,11 @@ Partial Public Class Solnorix
                 ' length less the BOM, so appended lines follow the existing content.
                 totalLinesProcessed = flObject(9).bFileLenChars - flObject(9).bBomSize \ If(flObject(9).bUnicode Mod 2 = 0, 2, 1)
                 ' In a TMX or TBX the lines take the place of the closing tags, which the footer
-                ' puts back after them. The tail is searched by character, or else by byte.
+                ' puts back after them.
                 If fnPtr(9, 5) Then
                     Dim tailStart As Long = Math.Max(0, totalLinesProcessed - 256)
-                    readBinaryTextRaw(tailStart, CInt(totalLinesProcessed - tailStart), s)
-                    If flObject(9).bUnicode Mod 2 <> 0 Then s = System.Text.Encoding.GetEncoding(28591).GetString(byteArray1)
-                    If InStrRev(s, "</body>") > 0 Then totalLinesProcessed = tailStart + InStrRev(s, "</body>") - 1
+                    i = InStrRev(readFileUnits(tailStart, CInt(totalLinesProcessed - tailStart)), "</body>")
+                    If i > 0 Then totalLinesProcessed = tailStart + i - 1
                 End If
                 fnNb = k
                 writeBuilder = True

@@ -50,10 +50,10 @@ Public Class busForm
                     .MaxLength = Integer.MaxValue
                     .WordWrap = InStr(editFreehand, "HEXA VIEW") = 0
                 End With
-                filterHead = entryInFile(editFreehand)
-                If filterHead.Length < editFreehand.Length Then filterMark = Mid(editFreehand, InStr(editFreehand, ChrW(3)))
-                setCtrl(TextBox1, m, m, w, h, filterHead, "", -1)
-                filterHead = Mid(editFreehand, 1, editFreehand.Length - filterMark.Length - filterHead.Length)
+                Dim inFile As String = entryInFile(editFreehand)
+                If inFile.Length < editFreehand.Length Then filterMark = Mid(editFreehand, InStr(editFreehand, ChrW(3)))
+                filterHead = Mid(editFreehand, 1, editFreehand.Length - filterMark.Length - inFile.Length)
+                setCtrl(TextBox1, m, m, w, h, inFile, "", -1)
                 okCancel("OK", "Cancel")
 
             Case "concordance"
