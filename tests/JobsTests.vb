@@ -192,13 +192,6 @@ Public Class JobsTests
         f4.Wait()
     End Sub
 
-    Private Shared Iterator Function AllControls(ByVal parent As Control) As IEnumerable(Of Control)
-        For Each c As Control In parent.Controls
-            Yield c
-            For Each inner As Control In AllControls(c) : Yield inner : Next
-        Next
-    End Function
-
     <Fact>
     Public Sub NewEmptyTmxFromTheSettingsOpensInANewTab()
         Dim tm As String = MakeTM(3, 0)

@@ -189,18 +189,6 @@ Public Class PagingTests
         End Try
     End Sub
 
-    ' The next visible busForm gets this done to it, once it is up.
-    Private Shared Sub InBusForm(ByVal inDialog As Action(Of busForm))
-        Dim typist As New Windows.Forms.Timer With {.Interval = 50}
-        AddHandler typist.Tick, Sub()
-                                    Dim f As busForm = Application.OpenForms.OfType(Of busForm).FirstOrDefault(Function(b) b.Visible)
-                                    If f Is Nothing Then Exit Sub
-                                    typist.Stop()
-                                    inDialog(f)
-                                End Sub
-        typist.Start()
-    End Sub
-
     <Fact>
     Public Sub RawEntryIsEditedWholeAndShownInHex()
         Dim tm As String = MakeTM("raw.txt", 8, 0, New System.Text.UTF8Encoding(True))

@@ -44,15 +44,10 @@ Public Class UITests
         UiThread.Run(Sub()
                          Main.addressBox.Text = tm
                          UiThread.Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
-                         Dim typist As New Windows.Forms.Timer With {.Interval = 50}
-                         AddHandler typist.Tick, Sub()
-                                                     Dim f As busForm = Application.OpenForms.OfType(Of busForm).FirstOrDefault(Function(b) b.Visible And b.Text = "Settings")
-                                                     If f Is Nothing Then Exit Sub
-                                                     typist.Stop()
-                                                     UiThread.AllControls(f).OfType(Of TextBox).First(Function(b) b.Text = "Tester7").Text = "Someone else"
-                                                     CType(f.CancelButton, Button).PerformClick()
-                                                 End Sub
-                         typist.Start()
+                         UiThread.InBusForm(Sub(f)
+                                                UiThread.AllControls(f).OfType(Of TextBox).First(Function(b) b.Text = "Tester7").Text = "Someone else"
+                                                CType(f.CancelButton, Button).PerformClick()
+                                            End Sub)
                          Main.DGV_KeyDown(Main.MainGrid, New KeyEventArgs(Keys.F4))
                          Assert.Equal("Tester7", fileUserNameIni)
                          Assert.Equal(tm, fileName(fnNb, 0))

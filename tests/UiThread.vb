@@ -85,6 +85,18 @@ Public Module UiThread
         Return dir
     End Function
 
+    ''' <summary>The next busForm the program shows gets this done to it, as the user works in it, once it is up.</summary>
+    Public Sub InBusForm(ByVal inDialog As Action(Of busForm))
+        Dim typist As New Windows.Forms.Timer With {.Interval = 50}
+        AddHandler typist.Tick, Sub()
+                                    Dim f As busForm = Application.OpenForms.OfType(Of busForm).FirstOrDefault(Function(b) b.Visible)
+                                    If f Is Nothing Then Exit Sub
+                                    typist.Stop()
+                                    inDialog(f)
+                                End Sub
+        typist.Start()
+    End Sub
+
     Private Sub StartThread()
         SettingsDir = Path.Combine(Path.GetTempPath(), "pt-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(SettingsDir)
