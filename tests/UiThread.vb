@@ -102,19 +102,28 @@ Public Module UiThread
         Directory.CreateDirectory(SettingsDir)
         applicationDir = SettingsDir
         Dim ready As New ManualResetEvent(False)
+        Dim startFailure As Exception = Nothing
         Dim t As New Thread(Sub()
-                                host = New Control()
-                                host.CreateControl()
-                                dialogTimer = New Windows.Forms.Timer With {.Interval = 150}
-                                AddHandler dialogTimer.Tick, AddressOf AnswerDialogs
-                                dialogTimer.Start()
-                                ready.Set()
+                                Try
+                                    host = New Control()
+                                    host.CreateControl()
+                                    dialogTimer = New Windows.Forms.Timer With {.Interval = 150}
+                                    AddHandler dialogTimer.Tick, AddressOf AnswerDialogs
+                                    dialogTimer.Start()
+                                Catch ex As Exception
+                                    startFailure = ex   ' no display: every test fails at once instead of waiting
+                                    host = Nothing
+                                    Exit Sub
+                                Finally
+                                    ready.Set()
+                                End Try
                                 Application.Run()
                             End Sub)
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True
         t.Start()
         ready.WaitOne()
+        If startFailure IsNot Nothing Then Throw New Exception("The UI thread did not start", startFailure)
     End Sub
 
     ' The topmost modal dialog gets the queued answer, or else its accept button, as Enter would.
