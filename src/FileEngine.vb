@@ -71,6 +71,7 @@ Public Module FileEngine
         replaceRegex(toSlot) = replaceRegex(fromSlot)
         findConcExact(toSlot) = findConcExact(fromSlot)
         concordanceIndex(toSlot) = concordanceIndex(fromSlot)
+        filterField(toSlot) = filterField(fromSlot) : filterOperator(toSlot) = filterOperator(fromSlot) : filterOperande(toSlot) = filterOperande(fromSlot)
     End Sub
 
     ''' <summary>Saves slot fnNb into toSlot, and the file-wide globals with it (withBlock: also the block).</summary>

@@ -322,6 +322,8 @@ Partial Public Class Solnorix
 
         ' Insert at the pointer of the current line.
         thePtr = linePtr(fnPtr(fnNb, 0), 0)
+        ' In a filtered view the entry goes into the file itself, which is then shown without the filter.
+        If FilterIsApplied(fnNb) > 0 And InStr(fileName(fnNb, 0), "://") = 0 Then isFilteredFile(True) : dataBlock = ""
         ' A pointer of 0 or within 5 characters of the end means appending at the end of the file.
         If thePtr = 0 Or thePtr > flObject(fnNb).bFileLenChars - 5 Then _
                                thePtr = flObject(fnNb).bFileLenChars

@@ -265,6 +265,13 @@ Public Class PagingTests
                              lines = File.ReadAllLines(glo)
                              Assert.Equal("", lines(1).Trim)
                              Assert.Equal("cherry" & vbTab & "CHERRY" & vbTab & "note cherry" & vbTab & vbTab & vbTab, lines(2))
+                             ' Insert in a filtered view: into the file at its sorted place, then shown there without the filter.
+                             Main.insertNewLine("cat")
+                             lines = File.ReadAllLines(glo)
+                             Assert.StartsWith("cat" & vbTab, lines(2))
+                             Assert.Equal("cherry" & vbTab & "CHERRY" & vbTab & "note cherry" & vbTab & vbTab & vbTab, lines(3))
+                             Assert.Equal(0, FilterIsApplied(fnNb))
+                             Assert.Equal("cat", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim)
                              CloseTab()
                              ' Paste the program's clipboard file at the end of a TM.
                              Dim clip As String = ""
@@ -649,7 +656,10 @@ Public Class PagingTests
                              UiThread.Answer("Replace all")
                              Key(Keys.Control Or Keys.H)
                              Assert.DoesNotContain("Phrase cible", File.ReadAllText(other))
+                             ' The filtered first tab closes: the other tab keeps its own filter settings, none.
                              CloseTab()
+                             Assert.Equal(other, fileName(fnNb, 0))
+                             Assert.True(String.IsNullOrEmpty(filterOperande(fnNb)))
                              CloseTab()
                          End Sub)
             Dim after As String = File.ReadAllText(tm)
