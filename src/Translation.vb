@@ -448,7 +448,10 @@ Public Module Translation
         Dim tuPos As Long
         If Not (Not catMinimalSetup And userUsesTM Or catMinimalSetup And catMinimalUsesTM) Then Exit Sub
         If Len(fileName(mtFnnb, 0)) < 2 Or Len(sourceDisplay) < 1 Or Len(targetDisplay) < 1 Then Exit Sub
+        Dim savedEOL As String = theEOL
         fnNb = mtFnnb
+        ' The TM's lines end with CR LF whatever the document's lines end with: ScanTmIndex takes no other.
+        theEOL = vbCrLf
         Try
             If flObject(fnNb).bStatus < 1 Then openBinaryFile(True)
             If flObject(fnNb).bStatus > 0 Then
@@ -461,6 +464,7 @@ Public Module Translation
         Catch ex As Exception
             If isDebugger Then alertException("addSegmentToTM", ex.ToString)
         End Try
+        theEOL = savedEOL
         fnNb = savedFn
     End Sub
 

@@ -454,6 +454,8 @@ Partial Public Module catTool
         Dim plc1 As String, plc2 As String
 
         If InStr(theSeg, "&nbsp;") > 0 Then theSeg = Replace(theSeg, "&nbsp;", " ")
+        ' WFC text is plain, as createNewEntryWFC writes it: "&amp;" goes last.
+        If InStr(theSeg, "&") > 0 Then theSeg = Replace(Replace(Replace(theSeg, "&gt;", ">"), "&lt;", "<"), "&amp;", "&")
 
         ' A segment without any "1" cannot hold tag 1 and only gets its &nbsp; replaced.
         If InStr(theSeg, "1") = 0 Then

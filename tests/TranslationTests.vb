@@ -139,6 +139,29 @@ Public Class TranslationTests
     End Sub
 
     <Fact>
+    Public Sub ASegmentTranslatedInAnLfXliffIsFoundInTheTMForTheNextOne()
+        Dim dir As String = NewDir()
+        Dim tm As String = MakeTM(dir, "A first unit of the memory.", "Une première unité.")
+        Dim xlf As String = MakeXliff(dir, "lf.xlf", "Good morning.", "", "Good morning.", "")
+        File.WriteAllText(xlf, File.ReadAllText(xlf).Replace(vbCrLf, vbLf))
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup(tm)
+                             Drop(xlf)
+                             fnPtr(fnNb, 0) = 0
+                             Key(Keys.Alt Or Keys.Down)
+                             EditorKey(Keys.Alt Or Keys.S)
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             Assert.StartsWith("TM 100", tmTUs(0))
+                             EditorKey(Keys.Alt Or Keys.End)
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ALargeXliffGoesToItsEndAndToASegmentNumber()
         Dim pairs As New List(Of String)
         For i As Integer = 1 To 1200
@@ -428,8 +451,8 @@ Public Class TranslationTests
     <Fact>
     Public Sub TMMatchTakesTheSegmentsNumbers()
         Dim dir As String = NewDir()
-        Dim tm As String = MakeTM(dir, "See page 5 of the report.", "Voir la page 5 du rapport.")
-        Dim docx As String = MakeDocx(dir, "<w:r><w:t>See page 7 of the report.</w:t></w:r>")
+        Dim tm As String = MakeTM(dir, "See page 5 of the report.", "Voir la page 5 du rapport.", "Tom & Jerry run.", "Tom et Jerry courent.")
+        Dim docx As String = MakeDocx(dir, "<w:r><w:t>See page 7 of the report.</w:t></w:r>", "<w:r><w:t>Tom &amp; Jerry run.</w:t></w:r>")
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
@@ -440,8 +463,11 @@ Public Class TranslationTests
                              Assert.StartsWith("TM 100", tmTUs(0))
                              Assert.Equal("Voir la page 7 du rapport.", tmTargetRaw)
                              ' The match goes into the document with the segment's number.
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             ' The TM holds text as it reads: an "&" of the document matches it.
+                             Assert.StartsWith("TM 100", tmTUs(0))
                              EditorKey(Keys.Alt Or Keys.End)
-                             Assert.Equal({"Voir la page 7 du rapport."}, Targets)
+                             Assert.Equal({"Voir la page 7 du rapport.", "Tom et Jerry courent."}, Targets)
                          End Sub)
         Finally
             CloseAll()
