@@ -212,6 +212,8 @@ exit1:
         If InStr(dataBlock, vbLf & "199") > 0 Then dataBlock = Replace(dataBlock, vbLf & "199", vbLf & "200")
         If InStr(dataBlock, vbLf & " 20") > 0 Then dataBlock = Replace(dataBlock, vbLf & " 20", vbLf & "20")
         If InStr(dataBlock, vbCr & "20") > 0 Then dataBlock = Replace(dataBlock, vbCr & "20", vbLf & "20")
+        ' A block starts on a line of its own, with no line feed before its first line.
+        If Left(dataBlock, 2) = "20" Then fnPtr(fnNb, 7) += 1
         apix = InStr(dataBlock, vbLf & "20")
         While apix > 0
             fnPtr(fnNb, 7) += 1

@@ -500,6 +500,7 @@ Partial Public Class Solnorix
                             End If
 
                             thisEntry = Join(tuFields, vbTab)
+                            trimTU(thisEntry)
                         End If
 
                         If anonymizeFile Then

@@ -68,7 +68,7 @@ Public Class JobsTests
 
     <Fact>
     Public Sub PropertiesPanelColumnLayoutAndLineCount()
-        Dim tm As String = MakeTM(12, 0)
+        Dim tm As String = MakeTM(150, 1300)
         Start(tm)
         Try
             UiThread.Run(Sub()
@@ -86,11 +86,12 @@ Public Class JobsTests
                              Raise(Main.MainGrid, "OnColumnHeaderMouseClick", New DataGridViewCellMouseEventArgs(4, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0)))
                              Assert.Equal(shown, VisibleColumns())
                              Key(Main.MainGrid, Keys.F5)
-                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Approximately 12 lines found"))
+                             ' Each block of a large file counts its first line too.
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Approximately 150 lines found"))
                              Assert.StartsWith("%20240105~100000" & vbTab & "%JB" & vbTab, File.ReadAllLines(tm)(0))
-                             Assert.Contains(vbTab & "%L=0000000012" & vbTab, File.ReadAllLines(tm)(0))
+                             Assert.Contains(vbTab & "%L=0000000150" & vbTab, File.ReadAllLines(tm)(0))
                              Click(Main.iconFileProperties)
-                             Assert.Equal("12", Panel("Total lines"))
+                             Assert.Equal("150", Panel("Total lines"))
                              ' A glossary's header keeps its one "!" mark.
                              Dim glo As String = Path.Combine(Path.GetDirectoryName(tm), "glo.txt")
                              File.WriteAllText(glo, "!Solnorix Glossary" & vbTab & "!JB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000001" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & StrDup(8, vbTab) & vbCrLf & "house" & vbTab & "maison" & vbTab & vbTab & vbTab & vbTab & vbCrLf, New System.Text.UTF8Encoding(True))

@@ -778,6 +778,12 @@ Public Class PagingTests
                              Assert.Equal("Écrivez à xxx@xxx.xx", after(2).Split(ChrW(9))(6))
                              Assert.Equal("Extra spaces go", after(3).Split(ChrW(9))(4))
                              Assert.Equal(lines, File.ReadAllText(tm & ".bak"))
+                             ' Reversed: each line's languages and texts change places, and it still shows.
+                             anonymizeFile = False : reverseFile = True
+                             Menu("Reorganize")
+                             Dim fields() As String = File.ReadAllLines(tm)(1).Split(ChrW(9))
+                             Assert.Equal({"fr-FR", "Appelez XXX XXX au 000 0000", "en-US", "Call XXX XXX on 000 0000"}, fields.Skip(3).Take(4))
+                             Assert.Equal("Appelez XXX XXX au 000 0000", CStr(Main.MainGrid.Rows(0).Cells(4).Value).Trim)
                              CloseTab()
                          End Sub)
         Finally
