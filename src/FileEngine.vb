@@ -227,8 +227,12 @@ Public Module FileEngine
         lineStatusAndSplit(thisEntry, True)
         oldValue = tuFields(fieldIdx)
         tuFields(fieldIdx) = newValue
-        If String.IsNullOrEmpty(oldValue) Then Return thisEntry
         p = xCol(10, fieldIdx) + 1
+        If String.IsNullOrEmpty(oldValue) Then
+            ' An empty element found in the entry (<seg></seg>) gets the value at its offset; a missing one stays missing.
+            If p > 1 And (fieldIdx = 0 OrElse xCol(10, fieldIdx) <> xCol(10, fieldIdx - 1)) And Mid(thisEntry, p, 2) = "</" Then Return Mid(thisEntry, 1, p - 1) & newValue & Mid(thisEntry, p)
+            Return thisEntry
+        End If
         If Mid(thisEntry, p, oldValue.Length) <> oldValue Then
             If fieldIdx = tuTargetIdx Then p = InStrRev(thisEntry, oldValue) Else p = InStr(thisEntry, oldValue)
         End If

@@ -464,7 +464,7 @@ Partial Public Class Solnorix
             Exit Sub      ' not usable when concordance grid displayed
         End If
 
-        If Not dgvVerifySelectedLineColumn(True) Then Exit Sub
+        If Not dgvVerifySelectedLineColumn(False) Then Exit Sub
 
         ' At least one row must remain.
         If MainGrid.Rows.Count < 2 Then

@@ -123,6 +123,8 @@ Partial Public Class Solnorix
             End If
             flObject(fnNb).bBlockPointer = 1
             fnPtr(fnNb, 2) = 1
+            ' The filtered view opens on its first line.
+            fnPtr(fnNb, 0) = 0
             allowGoToLastLine = False
             displayEditorPage(True, False)
         End If

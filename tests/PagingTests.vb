@@ -175,10 +175,19 @@ Public Class PagingTests
                              Key(Keys.Enter)
                              Main.gridEditBox.Text = "Fin #28#"
                              Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             ' Del after the page scrolled on: the selected line is the one asked about and blanked.
+                             Key(Keys.Down)
+                             UiThread.Answer("Yes")
+                             Key(Keys.Delete)
+                             Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Delete the current line") And t.Contains("#29#"))
                              CloseTab()
                          End Sub)
-            Dim expected As String = before.Replace("Phrase cible élevée #3#", "Cible corrigée, bien plus longue qu'avant #3#").Replace("Source sentence #6# ", "Src #6#").Replace("Phrase cible élevée #28#", "Fin #28#")
-            Assert.Equal(expected, File.ReadAllText(tm))
+            Dim expected() As String = Split(before.Replace("Phrase cible élevée #3#", "Cible corrigée, bien plus longue qu'avant #3#").Replace("Source sentence #6# ", "Src #6#").Replace("Phrase cible élevée #28#", "Fin #28#"), vbCrLf)
+            Dim actual() As String = Split(File.ReadAllText(tm), vbCrLf)
+            Dim gone As Integer = Array.FindIndex(expected, Function(l) l.Contains("#29#"))
+            Assert.Equal("", actual(gone).Trim)
+            actual(gone) = expected(gone)
+            Assert.Equal(expected, actual)
             UiThread.Run(Sub()
                              OpenFile(tm)
                              Assert.Equal("Cible corrigée, bien plus longue qu'avant #3#", CStr(Main.MainGrid.Rows(2).Cells(6).Value).TrimEnd())
@@ -696,12 +705,16 @@ Public Class PagingTests
     <Fact>
     Public Sub FilteredTmxAndTbxLinesAreCopiedAndDeletedAsValidXml()
         Dim tmx As String = MakeXml("units.tmx", 30)
+        File.WriteAllText(tmx, File.ReadAllText(tmx).Replace("<seg>Phrase cible élevée #1#</seg>", "<seg></seg>"))
         Dim tbx As String = MakeXml("terms.tbx", 0, "apple", "banana", "cherry", "mango", "orange")
         Start()
         Try
             UiThread.Run(Sub()
                              Languages("en-US", "fr-FR")
                              OpenFile(tmx)
+                             ' An empty target takes what is typed into it.
+                             EditCell(0, 6, "x &amp; y")
+                             Assert.Equal("x & y", XDocument.Load(tmx).Root.Element("body").Element("tu").Elements("tuv").Last.Value)
                              FilterSourceContains("#2")
                              UiThread.Answer("No")
                              Key(Keys.Control Or Keys.C)
