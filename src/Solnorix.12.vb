@@ -389,14 +389,14 @@ Partial Public Class Solnorix
                 insertLineAtPointer(addThis, thePtr)
                 waitMilliSeconds(100, False)
                 dataBlock = ""
-                flObject(fnNb).bBlockPointer = thePtr - 100
+                flObject(fnNb).bBlockPointer = entryStartAfter(thePtr - 100)
                 fnPtr(fnNb, 2) = 0
                 displayEditorPage(True, False)
                 findSelectTextInScreen(srcTxt)
             End If
         End If
-        ' Incremented on every path past the guard, remote ones included.
-        fnPtr(fnNb, 7) += 1
+        ' Incremented on every path past the guard, remote ones included; 0 means not counted yet.
+        If fnPtr(fnNb, 7) > 0 Then fnPtr(fnNb, 7) += 1
 
     End Sub
 

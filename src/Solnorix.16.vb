@@ -533,7 +533,7 @@ Partial Public Class Solnorix
         End If
         vbBusy = False
         blockEvents = False
-        fnPtr(fnNb, 7) -= 1
+        If fnPtr(fnNb, 7) > 0 Then fnPtr(fnNb, 7) -= 1
         displayEditorPage(True, False)
         blockEvents = False
     End Sub

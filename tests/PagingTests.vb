@@ -244,6 +244,7 @@ Public Class PagingTests
     <Fact>
     Public Sub InsertDeletePasteAndJumpByLetter()
         Dim glo As String = MakeGlossary("fruit.txt")
+        File.AppendAllText(glo, String.Concat(Enumerable.Range(10, 40).Select(Function(i) "quince" & i & vbTab & "éèàçù cible" & i & StrDup(5, vbTab) & vbCrLf)))
         Dim tm As String = MakeTM("tm.txt", 12, 0, New System.Text.UTF8Encoding(True))
         Start()
         Try
@@ -258,6 +259,14 @@ Public Class PagingTests
                              Dim lines() As String = File.ReadAllLines(glo)
                              Assert.StartsWith("grapefrüit" & vbTab, lines(7))
                              Assert.StartsWith("kiwi" & vbTab, lines(8))
+                             ' Inserted further on, the page then starts at a whole entry, and the line count, not known yet, stays unknown.
+                             Main.insertNewLine("quince25a")
+                             lines = File.ReadAllLines(glo)
+                             For r As Integer = 0 To Main.MainGrid.Rows.Count - 1
+                                 Dim term As String = CStr(Main.MainGrid.Rows(r).Cells(0).Value).Trim
+                                 If term.Length > 0 Then Assert.Contains(term & vbTab, lines.Select(Function(l) Left(l, term.Length + 1)))
+                             Next
+                             Assert.Equal(0, fnPtr(fnNb, 7))
                              ' Delete the current line after the question: the whole line is blanked.
                              Key(Keys.Control Or Keys.Home)
                              While CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim <> "grapefrüit" : Key(Keys.Down) : End While
