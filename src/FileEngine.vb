@@ -181,6 +181,8 @@ Public Module FileEngine
             writeStringIntoFile(makeFltFileName(fileName(fnNb, 0)), dataBlock)
         Else
             dataBlock = ""
+            ' A filter saved before this edit holds the old entry: F8 must not bring it back (its length check misses a same-size edit).
+            fileExists(makeFltFileName(fileName(fnNb, 0)), True)
         End If
         suspendDisplay = False
         thisEntryBeforeEdit = thisEntry

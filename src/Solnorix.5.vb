@@ -51,7 +51,7 @@ Partial Public Class Solnorix
                     If Len(conc(0)) < 1 And (InStr(findConc(fnNb), " ") = 0) Then conc(0) = findConc(fnNb)
                     If InStr(findConc(fnNb), """") = 1 Or findConcExact(fnNb) Then
                         If conc.Length < 1 Then ReDim conc(0)
-                        conc(0) = findConc(fnNb)
+                        conc(0) = Trim(findConc(fnNb)).Trim(""""c)
                     End If
                 End If
                 For i = 0 To UBound(conc)

@@ -80,7 +80,11 @@ Public Class busForm
                 newPage("Field filter")
                 addFieldFilter()
                 newPage("Concordance")
-                addText("Units containing:", findConc(fnNb), Sub(v) findConc(fnNb) = v.Trim, 360)
+                ' New words: the block check (dataBlockPassesFilter) splits them again instead of keeping the last ones.
+                addText("Units containing:", findConc(fnNb), Sub(v)
+                                                                findConc(fnNb) = v.Trim
+                                                                conc = Nothing
+                                                            End Sub, 360)
                 addCheck("Exact phrase", findConcExact(fnNb), Sub(v) findConcExact(fnNb) = v)
                 newPage("Suspicious units")
                 addSuspicious()
@@ -141,7 +145,8 @@ Public Class busForm
                 For Each c As DataGridViewColumn In Solnorix.MainGrid.Columns
                     ComboBox1.Items.Add(c.HeaderText)
                 Next
-                If doReplaceIdx(fnNb) > 0 And doReplaceIdx(fnNb) < ComboBox1.Items.Count - 1 Then ComboBox1.SelectedIndex = doReplaceIdx(fnNb) + 1 Else ComboBox1.SelectedIndex = 0
+                ' Index 0 is the first column when that column is the source (a glossary's term), else it means the whole unit.
+                If (doReplaceIdx(fnNb) > 0 Or tuSourceIdx = 0) And doReplaceIdx(fnNb) < ComboBox1.Items.Count - 1 Then ComboBox1.SelectedIndex = doReplaceIdx(fnNb) + 1 Else ComboBox1.SelectedIndex = 0
                 setCtrl(CheckBox1, -114, -120, -300, -22, "Match case", "", -1)
                 setCtrl(CheckBox2, -140, -120, -300, -22, "Whole words", "", -1)
                 setCtrl(CheckBox3, -166, -120, -300, -22, "Regular expression", "", -1)
@@ -251,6 +256,7 @@ Public Class busForm
             Case "concordance"
                 findConc(fnNb) = TextBox1.Text.Trim
                 findConcExact(fnNb) = CheckBox1.Checked
+                conc = Nothing   ' the block check splits the new words again
             Case "getFuzzyThreshold"
                 mtThreshold = CInt(NumericUpDown1.Value)
                 catPretranslateToolWithMT = CheckBox1.Checked

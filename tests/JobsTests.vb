@@ -157,7 +157,7 @@ Public Class JobsTests
 
     <Fact>
     Public Sub ConcordanceShowsTheLinesWithTheWords()
-        Dim tm As String = MakeTM(20, 0, New Dictionary(Of Integer, String) From {{4, "red apples "}, {9, "red apple pie "}, {15, "apple red "}})
+        Dim tm As String = MakeTM(150, 1300, New Dictionary(Of Integer, String) From {{4, "red apples "}, {9, "red apple pie "}, {140, "green pears "}})
         Start(tm)
         Try
             UiThread.Run(Sub()
@@ -168,6 +168,11 @@ Public Class JobsTests
                              Assert.Equal({4, 9}, Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) EntryNb(r)))
                              Assert.Contains("CONCORDANCE", Main.ToolStripStatusLabel1.Text)
                              Assert.Contains(UiThread.DialogTexts, Function(t) t.StartsWith("Concordance |"))
+                             Key(Main.MainGrid, Keys.F8)
+                             ' Other words, in a later block: those words, not the ones asked before.
+                             findConc(fnNb) = """green pears""" : findConcExact(fnNb) = False : filterField(fnNb) = 0
+                             Key(Main.MainGrid, Keys.Control Or Keys.Alt Or Keys.C)
+                             Assert.Equal({140}, Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) EntryNb(r)))
                              Key(Main.MainGrid, Keys.F8)
                              ' A field filter after it starts again at the top of the file (Source contains "#1").
                              filterField(fnNb) = 5 : filterOperator(fnNb) = 0 : filterOperande(fnNb) = "#1"

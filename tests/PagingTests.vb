@@ -469,6 +469,14 @@ Public Class PagingTests
                              Assert.Equal(before, File.ReadAllText(tm))
                              Assert.Equal(5, Main.MainGrid.Rows.Count)
                              CloseTab()
+                             ' In a glossary the term column, once chosen, is offered again: only terms change.
+                             Dim glo As String = MakeGlossary("replace.txt")
+                             OpenFile(glo)
+                             FR_FindText(fnNb) = "an" : FR_ReplaceText(fnNb) = "AN" : replaceRegex(fnNb) = False : doReplaceIdx(fnNb) = 0
+                             UiThread.Answer("Replace all")
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Equal("bANANa" & vbTab & "BANANA" & vbTab & "note banana" & StrDup(3, vbTab), File.ReadAllLines(glo).First(Function(l) l.StartsWith("b")))
+                             CloseTab()
                          End Sub)
         Finally
             UiThread.CloseProgram()
@@ -495,6 +503,12 @@ Public Class PagingTests
         Try
             UiThread.Run(Sub()
                              OpenFile(tm)
+                             ' A concordance of a phrase in quotes shows the units that hold that phrase.
+                             findConc(fnNb) = """élevée #2""" : findConcExact(fnNb) = False
+                             Key(Keys.Control Or Keys.Alt Or Keys.C)
+                             Assert.Equal(wanted, RowNbs().OrderBy(Function(n) n))
+                             Key(Keys.F8)
+                             findConc(fnNb) = ""
                              FilterSourceContains("#2")
                              Assert.Equal(1, FilterIsApplied(fnNb))
                              Assert.Equal(wanted, RowNbs())
@@ -560,6 +574,13 @@ Public Class PagingTests
                              EditCell(0, 6, "D #25#")
                              Key(Keys.F8)
                              findConc(fnNb) = "" : findConcExact(fnNb) = False
+                             ' An edit of the same size in the whole file: F8 then shows no filtered view with the old text.
+                             FilterSourceContains("#2")
+                             Key(Keys.F8)
+                             EditCell(1, 6, "PHRASE CIBLE ÉLEVÉE #2#")
+                             Key(Keys.F8)
+                             Assert.DoesNotContain("Phrase cible élevée #2#", Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) CStr(Main.MainGrid.Rows(r).Cells(6).Value).Trim))
+                             If FilterIsApplied(fnNb) > 0 Then Key(Keys.F8)
                              CloseTab()
                          End Sub)
             Assert.DoesNotContain(CStr(ChrW(3)), shown)
