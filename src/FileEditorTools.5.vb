@@ -17,6 +17,7 @@ Partial Public Module FileEditorTools
         Dim fwdSum As Long, localStart As Long
         Dim tStr As String = "", filePos As Long = 11, locBlockInc As Integer = 0, initialFileBlockSize As Integer, chunkSize As Integer = 26
         Dim chbLineBreak As Integer
+        Dim wantedAt As Long = -1
 
         ' set first time because getFromCache might switch to the specific cache block
         If fnPtr(fnNb, 3) = 5 Then
@@ -76,9 +77,10 @@ Partial Public Module FileEditorTools
 
             chbLineBreak = 0
 
-            ' Within the last 1000 characters of a remote file, the read restarts 15000 characters
-            ' before the end. For example, length 100000 and startingAt 99500 gives 85000.
-            If startingAt > flObject(fnNb).bFileLenChars - 1000 Then startingAt = flObject(fnNb).bFileLenChars - 15000 : chbLineBreak = 1
+            ' Within the last 1000 characters of a remote file, the read restarts a block less 1000
+            ' characters before the end, so the block reaches it. For example, length 100000, block
+            ' 10001 and startingAt 99500 give 90999.
+            If startingAt > flObject(fnNb).bFileLenChars - 1000 Then wantedAt = startingAt : startingAt = flObject(fnNb).bFileLenChars - fileBlockSize + 1000 : chbLineBreak = 1
 
             locBlockInc = 0
             Do
@@ -252,6 +254,12 @@ Partial Public Module FileEditorTools
                 dataBlock = Mid(dataBlock, 1, chbLineBreak - 1) & vbCrLf
                 If flObject(fnNb).bUnicode = 3 Then fwdSum = fwdSum - (Encoding.UTF8.GetBytes(dataBlock).Length - dataBlock.Length)
                 flObject(fnNb).bBlockPointer = fwdSum - (chbLineBreak - 1)
+                ' A read moved back from near the end still shows the page from the line at the place asked for (a found entry).
+                If wantedAt > flObject(fnNb).bBlockPointer Then
+                    fwdSum = Math.Min(wantedAt - flObject(fnNb).bBlockPointer, Encoding.UTF8.GetByteCount(dataBlock))
+                    If flObject(fnNb).bUnicode = 3 Then fwdSum = Encoding.UTF8.GetCharCount(Encoding.UTF8.GetBytes(dataBlock), 0, CInt(fwdSum))
+                    fnPtr(fnNb, 2) = InStr(CInt(Math.Max(fwdSum, 1)), dataBlock, vbLf) + 1
+                End If
             End If
         End If
 

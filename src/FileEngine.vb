@@ -143,6 +143,16 @@ Public Module FileEngine
         End If
         If InStr(fileName(fnNb, 0), "://") > 0 Or flObject(fnNb).bStatus < 0 Then
             updateInWFS(thisEntryBeforeEdit, thisEntry, True)
+            If FilterIsApplied(fnNb) > 0 Then
+                ' The filtered view is the server's result held here: the edited entry changes in it too.
+                ReplaceIfFound(dataBlock, thisEntryBeforeEdit, thisEntry, CompareMethod.Binary)
+                singleBlock = dataBlock
+                writeStringIntoFile(makeFltFileName(fileName(fnNb, 0)), dataBlock)
+            Else
+                ' The server's file changed length: the page's end test reads it from its counters.
+                getServerCounters(oldText)
+            End If
+            thisEntryBeforeEdit = thisEntry
             Exit Sub
         End If
         If flObject(fnNb).bStatus < 1 Then Exit Sub

@@ -395,8 +395,8 @@ Partial Public Class Solnorix
                 findSelectTextInScreen(srcTxt)
             End If
         End If
-        ' Incremented on every path past the guard, remote ones included; 0 means not counted yet.
-        If fnPtr(fnNb, 7) > 0 Then fnPtr(fnNb, 7) += 1
+        ' Incremented on the local paths (a remote file was reopened with the server's count); 0 means not counted yet.
+        If fnPtr(fnNb, 7) > 0 And InStr(fileName(fnNb, 0), "://") = 0 Then fnPtr(fnNb, 7) += 1
 
     End Sub
 
