@@ -767,6 +767,8 @@ Partial Public Class Solnorix
         ' A target shorter than 2 characters counts as no target.
         If zh(6).Length < 2 Then Return ""
 
+        ' A TM's text is plain, as convertXLIFFtagsToWFC writes it: its "&", "<" and ">" go back escaped.
+        If Mid(theSeg, 1, 3) = "TM " Then zh(6) = System.Text.RegularExpressions.Regex.Replace(zh(6), "&(?!t[A-Z];)", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;")
         Return catTool.convertWFCtagsToXLIFF(zh(6))
 
     End Function

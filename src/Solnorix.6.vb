@@ -572,9 +572,9 @@ Partial Public Class Solnorix
                     Case 7 ' segment signature
 
                         docSourceRawNoTags = catTool.stripDownSegmentNoTagsNoNumbers(tuFields(4), False, 0)
-                        ' bBlockPointer + utf8Delta + cursor - 1 is the 0-based file offset of the
-                        ' line.
-                        SegmentSignatureTM(docSourceRawNoTags.ToLower, CLng(flObject(fnNb).bBlockPointer + utf8Delta + fnPtr(fnNb, 9) - 1))
+                        ' thisLinePtr is the 0-based file offset of the line: utf8Delta already
+                        ' holds this line's own UTF-8 surplus.
+                        SegmentSignatureTM(docSourceRawNoTags.ToLower, thisLinePtr)
                         strBuild1.Append(ChrW(2) & strBuild3.ToString)
 
                     Case 9 ' Convert to tmx, tbx

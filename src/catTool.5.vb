@@ -199,7 +199,6 @@ Partial Public Module catTool
 
     Sub wrapWeHaveAHit(ByRef tmUnit As String, tmPtr As Long) 'through WeHaveAhit() verifies that the score is higher than it could be in the currently proposed match
         Dim lScore As Integer, tText As String 'local record of the score because our record can jump with the catProposedTarget
-        catListOfTMmatches = ""
         If dataBlockHasDifferentTags Then updateTextToCurrentTags(tmUnit)
         WeHaveAHit(tmUnit, tmPtr, False)
         If catScore < 100 Then

@@ -451,8 +451,11 @@ Public Class TranslationTests
     <Fact>
     Public Sub TMMatchTakesTheSegmentsNumbers()
         Dim dir As String = NewDir()
-        Dim tm As String = MakeTM(dir, "See page 5 of the report.", "Voir la page 5 du rapport.", "Tom & Jerry run.", "Tom et Jerry courent.")
-        Dim docx As String = MakeDocx(dir, "<w:r><w:t>See page 7 of the report.</w:t></w:r>", "<w:r><w:t>Tom &amp; Jerry run.</w:t></w:r>")
+        Dim tm As String = MakeTM(dir, "See page 5 of the report.", "Voir la page 5 du rapport.", "Tom & Jerry run.", "Tom et Jerry courent.",
+                                  "A ""quoted"" word here.", "Un mot « cité » ici.", "A <b> word here.", "Un mot <b> ici.", "All in bold.", "Tout en gras <b>.", "Un café déjà prêt à côté.", "A coffee ready nearby.")
+        File.WriteAllText(tm, File.ReadAllText(tm), New System.Text.UTF8Encoding(True))
+        Dim docx As String = MakeDocx(dir, "<w:r><w:t>See page 7 of the report.</w:t></w:r>", "<w:r><w:t>Tom &amp; Jerry run.</w:t></w:r>",
+                                      "<w:r><w:t>A ""quoted"" word here.</w:t></w:r>", "<w:r><w:t>All in bold.</w:t></w:r>", "<w:r><w:t>Un café déjà prêt à côté.</w:t></w:r>")
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
@@ -466,8 +469,16 @@ Public Class TranslationTests
                              EditorKey(Keys.Alt Or Keys.Down)
                              ' The TM holds text as it reads: an "&" of the document matches it.
                              Assert.StartsWith("TM 100", tmTUs(0))
+                             ' An exact match stays the match when a look-alike unit comes after it in the TM.
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             Assert.StartsWith("TM 100", tmTUs(0))
+                             ' A TM target's "<" goes into the document as text.
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             ' A TM line of many accented letters is found where its index says.
+                             Assert.StartsWith("TM 100", tmTUs(0))
                              EditorKey(Keys.Alt Or Keys.End)
-                             Assert.Equal({"Voir la page 7 du rapport.", "Tom et Jerry courent."}, Targets)
+                             Assert.Equal({"Voir la page 7 du rapport.", "Tom et Jerry courent.", "Un mot « cité » ici.", "Tout en gras &lt;b&gt;.", "A coffee ready nearby."}, Targets)
                          End Sub)
         Finally
             CloseAll()
