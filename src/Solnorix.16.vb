@@ -530,6 +530,8 @@ Partial Public Class Solnorix
         Next
         If FilterIsApplied(fnNb) < 1 Then
             dataBlock = ""
+            ' A filtered view saved before still holds the line: F8 must not bring it back.
+            fileExists(makeFltFileName(fileName(fnNb, 0)), True)
         End If
         vbBusy = False
         blockEvents = False
