@@ -96,8 +96,14 @@ Partial Public Module catTool
 		If oneWord.Length < 5 Then
 			faster = True
 		End If
+		' A whole word is followed by a space in a term of several words, by a tab in a one-word term.
+		Dim nextWholeWord = Function(from As Integer) As Integer
+								Dim sp As Integer = InStr(from, CatGloIndex(whichGlo), vbCr & oneWord & " ")
+								Dim tb As Integer = InStr(from, CatGloIndex(whichGlo), vbCr & oneWord & vbTab)
+								If sp = 0 Or (tb > 0 And tb < sp) Then Return tb Else Return sp
+							End Function
 		If faster Then
-			p = InStr(CatGloIndex(whichGlo), vbCr & oneWord & " ")
+			p = nextWholeWord(1)
 		Else
 			p = InStr(CatGloIndex(whichGlo), vbCr & Mid(oneWord, 1, 4))
 		End If
@@ -143,7 +149,7 @@ Partial Public Module catTool
 				If subTotal > 998 Then Exit Do
 			End If
 			If faster Then
-				p = InStr(p + 1, CatGloIndex(whichGlo), vbCr & oneWord & " ")
+				p = nextWholeWord(p + 1)
 			Else
 				p = InStr(p + 1, CatGloIndex(whichGlo), vbCr & Mid(oneWord, 1, 4))
 			End If

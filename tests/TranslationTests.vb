@@ -313,6 +313,29 @@ Public Class TranslationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub GlossaryTermsOfFourLettersOrLessAreFoundInTheSegment()
+        Dim dir As String = NewDir()
+        Dim glossary As String = Path.Combine(dir, "client.txt")
+        File.WriteAllText(glossary, "!Solnorix Glossary" & vbTab & "!JB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000002" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & vbCrLf & "team" & vbTab & "équipe" & StrDup(4, vbTab) & vbCrLf & "meets" & vbTab & "se réunit" & StrDup(4, vbTab) & vbCrLf)
+        Dim docx As String = MakeDocx(dir, "<w:r><w:t>Our team meets today.</w:t></w:r>")
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup("")
+                             catGlossaryFile(0) = glossary : userUsesGlo1 = True
+                             Drop(docx)
+                             fnPtr(fnNb, 0) = 0
+                             Key(Keys.Alt Or Keys.Down)
+                             Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("équipe"))
+                             Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("se réunit"))
+                             EditorKey(Keys.Alt Or Keys.End)
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
     ' An XLIFF of source/target pairs.
     Private Shared Function MakeXliff(ByVal dir As String, ByVal name As String, ByVal ParamArray pairs() As String) As String
         Dim f As String = Path.Combine(dir, name)
