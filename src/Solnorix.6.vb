@@ -528,7 +528,8 @@ Partial Public Class Solnorix
                             processedLineCnt += 1
                             If flObject(fnNb).bStatus < 0 Then deleteWFSEntry(thisEntry)
                         Else
-                            strBuild1.Append(thisEntry & theEOL)
+                            ' A line read from the file keeps its own line end.
+                            strBuild1.Append(thisEntry & If(thisEntry.EndsWith(vbLf) Or thisEntry.EndsWith(vbCr), "", theEOL))
                             needToWrite9 = True ' should write the modif block before the next read
                             fnPtr(fnNb, 7) += 1 'increment line counter
                         End If

@@ -677,6 +677,7 @@ Public Class PagingTests
                              Assert.Contains("Source sentence #12#", after)
                              Assert.DoesNotContain("Source sentence #25#", after)
                              Assert.Contains("Source sentence #30#", after)
+                             Assert.DoesNotContain(vbCrLf & vbCrLf, after)
                              CloseTab()
                          End Sub)
         Finally
