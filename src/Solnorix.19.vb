@@ -24,6 +24,8 @@ Partial Public Class Solnorix
         fnPtr(fnNb, 2) = 1
         showSearchBar(False)
         resetsingleBlock()
+        ' Each run splits the concordance's words afresh (dataBlockPassesFilter keeps them for the run's blocks).
+        conc = Nothing
 
         If InStr(fileName(fnNb, 0), "://") > 0 Then
 

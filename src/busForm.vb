@@ -80,11 +80,7 @@ Public Class busForm
                 newPage("Field filter")
                 addFieldFilter()
                 newPage("Concordance")
-                ' New words: the block check (dataBlockPassesFilter) splits them again instead of keeping the last ones.
-                addText("Units containing:", findConc(fnNb), Sub(v)
-                                                                findConc(fnNb) = v.Trim
-                                                                conc = Nothing
-                                                            End Sub, 360)
+                addText("Units containing:", findConc(fnNb), Sub(v) findConc(fnNb) = v.Trim, 360)
                 addCheck("Exact phrase", findConcExact(fnNb), Sub(v) findConcExact(fnNb) = v)
                 newPage("Suspicious units")
                 addSuspicious()
@@ -256,7 +252,6 @@ Public Class busForm
             Case "concordance"
                 findConc(fnNb) = TextBox1.Text.Trim
                 findConcExact(fnNb) = CheckBox1.Checked
-                conc = Nothing   ' the block check splits the new words again
             Case "getFuzzyThreshold"
                 mtThreshold = CInt(NumericUpDown1.Value)
                 catPretranslateToolWithMT = CheckBox1.Checked
