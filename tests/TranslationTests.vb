@@ -45,6 +45,13 @@ Public Class TranslationTests
         Raise(Main, "OnDragDrop", New DragEventArgs(drop, 0, 10, 10, DragDropEffects.Copy, DragDropEffects.Copy))
     End Sub
 
+    ' The document dropped in, then its first segment opened (Alt+Down on the first row).
+    Private Shared Sub OpenFirstSegment(ByVal thePath As String)
+        Drop(thePath)
+        fnPtr(fnNb, 0) = 0
+        Key(Keys.Alt Or Keys.Down)
+    End Sub
+
     ' The settings of a translator who works en-US to fr-FR, with a TM (or none) and no MT unless asked.
     Private Sub Setup(ByVal tm As String, Optional ByVal withMT As Boolean = False)
         userSourceLang = "en-US" : userTargetLang = "fr-FR"
@@ -148,9 +155,7 @@ Public Class TranslationTests
         Try
             UiThread.Run(Sub()
                              Setup(tm)
-                             Drop(xlf)
-                             fnPtr(fnNb, 0) = 0
-                             Key(Keys.Alt Or Keys.Down)
+                             OpenFirstSegment(xlf)
                              EditorKey(Keys.Alt Or Keys.S)
                              EditorKey(Keys.Alt Or Keys.Down)
                              Assert.StartsWith("TM 100", tmTUs(0))
@@ -194,9 +199,7 @@ Public Class TranslationTests
             UiThread.Run(Sub()
                              Setup(tm)
                              catShowTMcompanion = True : catShowGloCompanion = True
-                             Drop(docx)
-                             fnPtr(fnNb, 0) = 0
-                             Key(Keys.Alt Or Keys.Down)
+                             OpenFirstSegment(docx)
                              ' The exact TM match is offered and fills the target.
                              Assert.True(Main.WebBrowserTarget.Visible)
                              Assert.StartsWith("TM 100", tmTUs(0))
@@ -237,9 +240,7 @@ Public Class TranslationTests
         Try
             UiThread.Run(Sub()
                              Setup(tm)
-                             Drop(docx)
-                             fnPtr(fnNb, 0) = 0
-                             Key(Keys.Alt Or Keys.Down)
+                             OpenFirstSegment(docx)
                              Dim companion As Form = Global.PlusTools.My.MyProject.Forms.tmCompanion
                              ' The companion's browser has no engine: the test gives back what the user's Enter after
                              ' "two" leaves in it, the paragraph with that line break.
@@ -324,9 +325,7 @@ Public Class TranslationTests
             UiThread.Run(Sub()
                              Setup("")
                              catGlossaryFile(0) = glossary : userUsesGlo1 = True
-                             Drop(docx)
-                             fnPtr(fnNb, 0) = 0
-                             Key(Keys.Alt Or Keys.Down)
+                             OpenFirstSegment(docx)
                              Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("équipe"))
                              Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("se réunit"))
                              EditorKey(Keys.Alt Or Keys.End)
@@ -483,9 +482,7 @@ Public Class TranslationTests
         Try
             UiThread.Run(Sub()
                              Setup(tm)
-                             Drop(docx)
-                             fnPtr(fnNb, 0) = 0
-                             Key(Keys.Alt Or Keys.Down)
+                             OpenFirstSegment(docx)
                              Assert.StartsWith("TM 100", tmTUs(0))
                              Assert.Equal("Voir la page 7 du rapport.", tmTargetRaw)
                              ' The match goes into the document with the segment's number.
