@@ -587,6 +587,7 @@ Partial Class Solnorix
         DataGridViewCellStyle3.WrapMode = System.Windows.Forms.DataGridViewTriState.[True]
         Me.MainGrid.DefaultCellStyle = DataGridViewCellStyle3
         Me.MainGrid.EditMode = System.Windows.Forms.DataGridViewEditMode.EditProgrammatically
+        Me.MainGrid.ReadOnly = True
         Me.MainGrid.Location = New System.Drawing.Point(91, 176)
         Me.MainGrid.Margin = New System.Windows.Forms.Padding(0)
         Me.MainGrid.MultiSelect = False

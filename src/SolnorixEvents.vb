@@ -16,6 +16,13 @@ Partial Public Class Solnorix
         closeAll()
     End Sub
 
+    Private Sub Solnorix_EnabledChanged(sender As Object, e As EventArgs) Handles Me.EnabledChanged
+        ' Mono enables the form again when a modal dialog or message box closes, and without a
+        ' window manager gives the focus to no control: once the dialog is gone, it goes back to
+        ' the form's active control, as on Windows.
+        If Enabled Then BeginInvoke(Sub() If Enabled And ActiveControl IsNot Nothing Then ActiveControl.Focus())
+    End Sub
+
     Private Sub Control_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop, MainGrid.DragDrop, catLabelTestSize.DragDrop, ToolStripStatusLabel1.DragDrop, ToolStripStatusLabel2.DragDrop
         If Not e.Data.GetDataPresent(DataFormats.FileDrop) Then Exit Sub
         zh = CType(e.Data.GetData(DataFormats.FileDrop), String())

@@ -112,6 +112,31 @@ Public Class EventsTests
     End Sub
 
     <Fact>
+    Public Sub KeysGoBackToTheGridAfterAMessageAndALetterOpensNoCellEditor()
+        Dim tm As String = MakeTM("focus.txt", 3)
+        StartWithoutTabs()
+        Try
+            UiThread.Run(Sub()
+                             TypeInAddressBar(tm)
+                             Main.MainGrid.Focus()
+                             ' F5 ends in its message, which the user closes.
+                             Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.F5))
+                         End Sub)
+            UiThread.Pump()
+            UiThread.Run(Sub()
+                             Assert.True(Main.MainGrid.Focused)
+                             ' A letter as the window system hands it to the grid: the program edits in its own box.
+                             Dim letter As Message = Message.Create(Main.MainGrid.Handle, &H100, New IntPtr(Keys.M), IntPtr.Zero)
+                             GetType(DataGridView).GetMethod("ProcessKeyEventArgs", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main.MainGrid, New Object() {letter})
+                             Assert.False(Main.MainGrid.IsCurrentCellInEditMode)
+                             CloseTabs()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CellEditorEnterStoresTheEditAndEscapeDropsIt()
         Dim tm As String = MakeTM("edited.txt", 3)
         StartWithoutTabs()
