@@ -220,6 +220,8 @@ Partial Module FileEditorTools
             ' changes.
             ListReplace(MYheader, ",^013^010^010,^013:^010,\r\n:^010,\r:^010,\n:^010,^010^010:^010,^010^010:^010,:", CompareMethod.Binary)
         End If
+        ' A new request is not swallowed by an earlier failure (bStatus -2), as in testMT.
+        If flObject(mtChannel).bStatus = -2 Then flObject(mtChannel).bStatus = 0
         ' True is passed only when a client exists and the header differs from the last one sent
         ' on this channel.
         If (MYheader.Length > 2) And (flObject(mtChannel).bPreviousHeader <> MYheader) And (Not flObject(mtChannel).bHttpClient Is Nothing) Then

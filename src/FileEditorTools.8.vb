@@ -454,8 +454,8 @@ Partial Public Module FileEditorTools
             Result = ""
         End Try
 
-        ' bStatus of -2 from the Catch skips storing the result; this method never sets bStatus
-        ' back to a non-negative value.
+        ' bStatus of -2 from the Catch skips storing the result; sendMachineTranslate sets it
+        ' back before the channel's next request.
         If asynchronousMode And flObject(mtOper).bStatus > -1 Then
             Try
                 flObject(mtOper).bDataReturn = Result

@@ -137,15 +137,17 @@ Partial Public Class Solnorix
             ' InStr looks for whichOne inside "AT", so "A" or "T" matches and so does "AT" itself.
             ' An empty whichOne also matches, because InStr returns 1 for an empty search string.
             If InStr("AT", whichOne) > 0 Then
-                ' Handlers are attached only once the page has a Document and Body. Before that
-                ' nothing is wired and the flag stays False, so a later call can try again.
+                ' The key handler goes on the control, which takes the focus with or without a
+                ' Document (under Mono it has none); removed first, it is never attached twice.
+                RemoveHandler WebBrowserTarget.PreviewKeyDown, AddressOf WebBrowserTarget_PreviewKeyDown
+                AddHandler WebBrowserTarget.PreviewKeyDown, AddressOf WebBrowserTarget_PreviewKeyDown
+                ' The document's handler is attached only once the page has a Document and Body.
+                ' Before that the flag stays False, so a later call can try again.
                 If WebBrowserTarget.Document IsNot Nothing Then
                     If WebBrowserTarget.Document.Body IsNot Nothing Then
                         ' The shared flag keeps a repeated call from adding the same handler
-                        ' twice, which would make each key press or mouse-up run the handler
-                        ' twice.
+                        ' twice, which would make each mouse-up run the handler twice.
                         If ConcordanceState.isHandleTarget = False Then
-                            AddHandler WebBrowserTarget.PreviewKeyDown, AddressOf WebBrowserTarget_PreviewKeyDown
                             ' MouseUp is hooked on the loaded HTML document rather than on the
                             ' WebBrowser control.
                             AddHandler WebBrowserTarget.Document.MouseUp, New HtmlElementEventHandler(AddressOf WebBrowserTarget_MouseUp)

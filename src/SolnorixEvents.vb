@@ -34,7 +34,7 @@ Partial Public Class Solnorix
     ''' MT replies left after a segment closed (-37), the progress bar and the XLIFF auto-save.
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        Static isTicking As Boolean
+        Static isTicking As Boolean, lastTextLeftOfCaret As String = ""
         ' waitMilliSeconds raises vbBusy or isDoingEvents while it lets events run.
         If isTicking Or vbBusy Or isDoingEvents Or busFormShown Then Exit Sub
         isTicking = True
@@ -51,8 +51,10 @@ Partial Public Class Solnorix
                     needsFocusToTarget = False
                     setActiveControl()
                 Else
-                    ' The caret back at the start of the segment shows the suggestions again.
-                    processAutoComplete()
+                    ' The suggestions follow the caret once the text left of it changed (the caret back
+                    ' at the start shows them again); a pick or Escape that closed them stays.
+                    getTextLeftOfCaret()
+                    If textLeftOfCaret <> lastTextLeftOfCaret Then lastTextLeftOfCaret = textLeftOfCaret : processAutoComplete()
                 End If
                 If mtTime Then pollMT(False)
             ElseIf timerFunctionNumber = -37 And mtTime Then
@@ -287,6 +289,8 @@ Partial Public Class Solnorix
         If DataGridView1.Rows(rowIdx).Tag IsNot Nothing Then s = DataGridView1.Rows(rowIdx).Tag.ToString
         If InStr(s, Chr(3)) > 0 Then s = Mid(s, InStr(s, Chr(3)) + 1)
         dg2IDX = rowIdx
+        ' A TM or MT suggestion now fills the target, as a pre-fill does.
+        If acListType = 1 Then catWasPrefilled = True
         catTool.pasteTextAtCursor(s)
         makeGridView1Visible(False)
         setActiveControl()

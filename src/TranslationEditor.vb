@@ -18,6 +18,9 @@ Partial Public Class Solnorix
     Public Sub WebBrowserTarget_PreviewKeyDown(sender As Object, e As PreviewKeyDownEventArgs)
         Dim i As Integer
         Dim savedFields() As String
+        ' The segment keeps its keys: arrows and Enter do not move the focus on to another control,
+        ' also where the browser has no engine to take them (Mono).
+        e.IsInputKey = True
         If previewKeyIsBusy Or autoMode <> 0 Then Exit Sub
         previewKeyIsBusy = True
         Try
@@ -33,8 +36,6 @@ Partial Public Class Solnorix
                         End If
                         Exit Try
                     Case Keys.Enter
-                        ' A TM or MT suggestion now fills the target, as a pre-fill does.
-                        If acListType = 1 Then catWasPrefilled = True
                         pickSuggestion(getSelectedCellRowIndex(DataGridView1))
                         Exit Try
                     Case Keys.Escape

@@ -372,6 +372,8 @@ skipThis:
             Solnorix.selectCell() : Solnorix.WebBrowserSource.Visible = False : Solnorix.WebBrowserTarget.Visible = False
             Solnorix.removeWebBrowserHandlers("A") : Solnorix.myScrollCursor.Visible = True
             Solnorix.catShowHideUI() : Solnorix.setToolStrip(False) : translationInProgress = False
+            ' The hidden browser had the focus, and Mono does not pass it on: the grid takes the keys again.
+            Solnorix.setActiveControl()
         End If
         If thisTMindex(1).Length > 2 Then updateTMIndex()
         timerFunctionNumber = -37 : Solnorix.Timer1.Start() : timerIsStarted = True : repaintProgressBar1 = True

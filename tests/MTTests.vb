@@ -10,6 +10,11 @@ Public Class MtStandIn
     Private ReadOnly server As Process
 
     Public Sub New()
+        Me.New(0)
+    End Sub
+
+    ' On this port, as a server that comes back where it was (0: a free one).
+    Friend Sub New(ByVal atPort As Integer)
         Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(dir.FullName, "stubs", "MtServer"))
             dir = dir.Parent
@@ -17,7 +22,7 @@ Public Class MtStandIn
         Dim project As String = Path.Combine(dir.FullName, "stubs", "MtServer")
         Dim exe As String = Path.Combine(project, "bin", "Debug", "net48", "MtServer.exe")
         If Not File.Exists(exe) Then Process.Start(New ProcessStartInfo("dotnet", "build -v q """ & project & """") With {.UseShellExecute = False}).WaitForExit()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        Dim probe As New TcpListener(IPAddress.Loopback, atPort)
         probe.Start() : Port = CType(probe.LocalEndpoint, IPEndPoint).Port : probe.Stop()
         server = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & Port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         server.StandardOutput.ReadLine()
@@ -135,6 +140,46 @@ Public Class MTTests
                              Assert.Equal(-43, modelessFormRunning)
                              dlg.Close()
                          End Sub)
+        Finally
+            closeAndRestore()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClipboardTranslationAnswersAgainOnceTheEngineIsBack()
+        Dim dead As New TcpListener(IPAddress.Loopback, 0)
+        dead.Start()
+        Dim deadPort As Integer = CType(dead.LocalEndpoint, IPEndPoint).Port
+        dead.Stop()
+        startFresh()
+        Try
+            UiThread.Answer("No")
+            UiThread.Run(Sub()
+                             useEngine(mt.Definition(deadPort))
+                             catFreeMTidx = 0 : catMinimalUsesMT = True
+                             filterDialog = "clipTranslate"
+                             dlg.Show()
+                             dlg.TextBox1.Text = "Thank you for the new book."
+                             dlg.Button1.PerformClick()
+                             Assert.Equal("", dlg.TextBox2.Text.Trim)
+                         End Sub)
+            ' The engine's server starts again where it was: the next request gets its answer. A "takes a
+            ' long time" asked again is given up at once by this test's timer, not kept trying.
+            Dim giveUp As New Windows.Forms.Timer With {.Interval = 100}
+            AddHandler giveUp.Tick, Sub()
+                                        For Each d As WfDialog In Application.OpenForms.OfType(Of WfDialog)().ToList()
+                                            d.ButtonNO.PerformClick()
+                                        Next
+                                    End Sub
+            Using back As New MtStandIn(deadPort)
+                UiThread.Run(Sub()
+                                 giveUp.Start()
+                                 dlg.Button1.PerformClick()
+                                 giveUp.Dispose()
+                                 Assert.Equal("Merci vous pour le nouveau livre.", dlg.TextBox2.Text.Trim)
+                                 dlg.Close()
+                             End Sub)
+            End Using
         Finally
             closeAndRestore()
         End Try

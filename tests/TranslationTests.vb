@@ -231,6 +231,40 @@ Public Class TranslationTests
     End Sub
 
     <Fact>
+    Public Sub TheOpenSegmentTakesItsKeysAndAClickedSuggestionThenTheGridHasThem()
+        Dim dir As String = NewDir()
+        Dim tm As String = MakeTM(dir, "A first unit of the memory.", "Une première unité.")
+        Dim docx As String = MakeDocx(dir, TwoSentences)
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup(tm, True)
+                             OpenFirstSegment(docx)
+                             ' The keys reach the segment through the browser control's own event, and stay in it.
+                             Dim down As New PreviewKeyDownEventArgs(Keys.Down)
+                             Raise(Main.WebBrowserTarget, "OnPreviewKeyDown", down)
+                             Assert.True(down.IsInputKey)
+                         End Sub)
+            UiThread.Pump(1500)   ' the MT reply comes into the list
+            UiThread.Run(Sub()
+                             ' The MT suggestion clicked in the list (no TM match, so no pre-fill) is the target.
+                             Assert.Contains("Bonjour monde.", Main.DataGridView1.Rows(0).Tag.ToString)
+                             Raise(Main.DataGridView1, "OnCellClick", New DataGridViewCellEventArgs(1, 0))
+                         End Sub)
+            UiThread.Pump(800)
+            UiThread.Run(Sub()
+                             Assert.False(Main.DataGridView1.Visible)
+                             Main.WebBrowserTarget.Focus()
+                             Raise(Main.WebBrowserTarget, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Alt Or Keys.End))
+                             Assert.Equal("Bonjour monde.", Targets(0))
+                             Assert.True(Main.MainGrid.Focused)
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ParagraphReSegmentsAndConcordanceAndGlossaryTermWork()
         Dim dir As String = NewDir()
         Dim tm As String = MakeTM(dir, "One two three four.", "Un deux trois quatre.")
