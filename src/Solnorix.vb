@@ -161,12 +161,13 @@ Partial Public Class Solnorix
             ' Same matching against "AS": "A" wires both views, "S" only the source, "T" only the
             ' target.
             If InStr("AS", whichOne) > 0 Then
+                ' The source view gets a key handler only, on the control as the target's; mouse-up is
+                ' wired on the target view alone.
+                RemoveHandler WebBrowserSource.PreviewKeyDown, AddressOf WebBrowserSource_PreviewKeyDown
+                AddHandler WebBrowserSource.PreviewKeyDown, AddressOf WebBrowserSource_PreviewKeyDown
                 If WebBrowserSource.Document IsNot Nothing Then
                     If WebBrowserSource.Document.Body IsNot Nothing Then
-                        ' The source view gets a key handler only; mouse-up is wired on the target
-                        ' view alone.
                         If ConcordanceState.isHandleSource = False Then
-                            AddHandler WebBrowserSource.PreviewKeyDown, AddressOf WebBrowserSource_PreviewKeyDown
                             If ConcordanceState.isReallyMac = False Then
                             End If
                             ConcordanceState.isHandleSource = True

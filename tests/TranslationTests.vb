@@ -254,8 +254,9 @@ Public Class TranslationTests
             UiThread.Pump(800)
             UiThread.Run(Sub()
                              Assert.False(Main.DataGridView1.Visible)
+                             ' Alt+End typed in the source pane (the caret was in the target) closes the segment.
                              Main.WebBrowserTarget.Focus()
-                             Raise(Main.WebBrowserTarget, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Alt Or Keys.End))
+                             Raise(Main.WebBrowserSource, "OnPreviewKeyDown", New PreviewKeyDownEventArgs(Keys.Alt Or Keys.End))
                              Assert.Equal("Bonjour monde.", Targets(0))
                              Assert.True(Main.MainGrid.Focused)
                          End Sub)
