@@ -22,11 +22,18 @@ Public Class MtStandIn
         Dim project As String = Path.Combine(dir.FullName, "stubs", "MtServer")
         Dim exe As String = Path.Combine(project, "bin", "Debug", "net48", "MtServer.exe")
         If Not File.Exists(exe) Then Process.Start(New ProcessStartInfo("dotnet", "build -v q """ & project & """") With {.UseShellExecute = False}).WaitForExit()
-        Dim probe As New TcpListener(IPAddress.Loopback, atPort)
-        probe.Start() : Port = CType(probe.LocalEndpoint, IPEndPoint).Port : probe.Stop()
+        Port = If(atPort = 0, FreePort(), atPort)
         server = Process.Start(New ProcessStartInfo("mono", """" & exe & """ " & Port) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         server.StandardOutput.ReadLine()
     End Sub
+
+    ''' <summary>A port of 127.0.0.1 that was just free: nothing listens there.</summary>
+    Public Shared Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     ''' <summary>An MT_Web definition that points the program at the stand-in.</summary>
     Public Function Definition(Optional ByVal port As Integer = 0) As String
@@ -102,11 +109,7 @@ Public Class MTTests
 
     <Fact>
     Public Sub EngineThatDoesNotAnswerGivesTheProgramsError()
-        ' A port that was just free: nothing listens there.
-        Dim dead As New TcpListener(IPAddress.Loopback, 0)
-        dead.Start()
-        Dim deadPort As Integer = CType(dead.LocalEndpoint, IPEndPoint).Port
-        dead.Stop()
+        Dim deadPort As Integer = MtStandIn.FreePort()
         startFresh()
         Try
             Dim took As Stopwatch = Stopwatch.StartNew()
@@ -147,10 +150,7 @@ Public Class MTTests
 
     <Fact>
     Public Sub ClipboardTranslationAnswersAgainOnceTheEngineIsBack()
-        Dim dead As New TcpListener(IPAddress.Loopback, 0)
-        dead.Start()
-        Dim deadPort As Integer = CType(dead.LocalEndpoint, IPEndPoint).Port
-        dead.Stop()
+        Dim deadPort As Integer = MtStandIn.FreePort()
         startFresh()
         Try
             UiThread.Answer("No")
