@@ -881,11 +881,12 @@ Partial Public Class Solnorix
                 newFn = n - 1
             End If
         Next
-        ' The emptied slots start afresh for the next file.
+        ' The emptied slots start afresh for the next file, their tabs hidden.
         For i As Integer = n To 4
             For j As Integer = 0 To 5 : fileName(i, j) = "" : Next
             For j As Integer = 0 To 11 : fnPtr(i, j) = 0 : Next
             With flObject(i) : .bBlockPointer = 0 : .bSourceLang = "" : .bTargetLang = "" : .bSrcLng = "" : .bTrgLng = "" : End With
+            Controls("tabLabel" & i).Visible = False
         Next
         nbrTabs = n
         If newFn > n - 1 Then newFn = n - 1

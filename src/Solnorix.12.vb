@@ -167,6 +167,10 @@ Partial Public Class Solnorix
                 End If
 
                 fnPtr(fnNb, 9) = posCR + 1
+                ' A blank line after that line end starts no entry: the start moves on over its line ends.
+                Do While InStr(vbCrLf, Mid(dataBlock, fnPtr(fnNb, 9), 1)) > 0 And fnPtr(fnNb, 9) < dataBlock.Length
+                    fnPtr(fnNb, 9) += 1
+                Loop
             End If
             If fnPtr(fnNb, 9) > dataBlock.Length Then fnPtr(fnNb, 9) = dataBlock.Length
             ' The end is one before the LF. Example: start 100 and LF at 150 give end 149, and

@@ -279,6 +279,7 @@ Partial Public Class Solnorix
             If theJob = 0 Or theJob = 6 Then      ' Create/update the modified file
                 resetsingleBlock()
                 runFilterOnFile()
+                getFilterNote()
                 saved = "  FileCharacters=" & CStr(flObject(fnNb).bFileLenChars) & "; Filter=" & findFilter(fnNb, 2)
                 saved = saved & "    (" + Format(linesInsingleBlock, "#,##0") + " lines);" + Chr(9) + "%S=00" + theEOL   ' Filter record in the file
                 If singleBlock.Length > 10 Then

@@ -29,6 +29,8 @@ Partial Public Class Solnorix
 
         If InStr(fileName(fnNb, 0), "://") > 0 Then
 
+            ' The server filters: no job runs on the file.
+            theJob = 0
             checkFilterConcordance()
             dataBlock = postCommandWFR(15, findConc(fnNb)) ' apply filter
 

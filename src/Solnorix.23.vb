@@ -619,7 +619,7 @@ paintThatCellsubBlock:
         ' A release over the right-hand area, as wide as tabX0, is handled as a click on the close
         ' mark.
         If e.X >= lb.Width - tabX0.Width Then
-            tabX_MouseUp(sender, e)
+            tabX_MouseUp(Controls("tabX" & Mid(lb.Name, 9)), e)
             Exit Sub
         End If
         If isFormMouseDown Then

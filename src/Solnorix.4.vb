@@ -91,6 +91,7 @@ Partial Public Class Solnorix
             If Len(theFile) < 2 Then Exit Sub
         Else
             theFile = applicationDir & "Clipboard.tmp"
+            My.Computer.FileSystem.WriteAllText(theFile, My.Computer.Clipboard.GetText, False, System.Text.Encoding.UTF8)
             title = "Copying data from clipboard"
         End If
         ' Only appending a file to itself is refused, compared case-insensitively; the same file

@@ -953,6 +953,7 @@ Partial Class Solnorix
         Me.DataGridView1.StandardTab = True
         Me.DataGridView1.TabIndex = 197
         Me.DataGridView1.TabStop = False
+        Me.DataGridView1.Visible = False
         '
         'DataGridViewTextBoxColumn4
         '

@@ -69,8 +69,18 @@ Public Module UiTools
             .BackgroundColor = gridBackColor
             .GridColor = selectedTabBackColor
             .ColumnHeadersDefaultCellStyle.Font = gridFont
+            ' A row is at least one line of the grid's font high, with the cell's padding and borders.
+            .RowTemplate.MinimumHeight = gridFont.Height + .DefaultCellStyle.Padding.Vertical + 4
             .EnableHeadersVisualStyles = False
         End With
+        RemoveHandler theGrid.RowHeightChanged, AddressOf keepRowOneLineHigh
+        AddHandler theGrid.RowHeightChanged, AddressOf keepRowOneLineHigh
+    End Sub
+
+    ' Mono's row auto-size measures the text alone, without the cell's padding and borders, and its
+    ' cell painter then draws no text in a row that low.
+    Private Sub keepRowOneLineHigh(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
+        If e.Row.Height < e.Row.MinimumHeight Then e.Row.Height = e.Row.MinimumHeight
     End Sub
 
     Public Sub selectTextBox(ByVal theBox As TextBox, ByVal caretAtEnd As Boolean)

@@ -101,8 +101,11 @@ Public Class EventsTests
                              Assert.Equal(2, nbrTabs)
                              Assert.Equal(tm1, fileName(0, 0))
                              Assert.Equal(tm2, fileName(1, 0))
-                             Raise(Main.tabX1, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             ' A release on the right end of the other tab's label closes that tab, and hides its label.
+                             Raise(Main.tabLabel1, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, Main.tabLabel1.Width - 2, 1, 0))
                              Assert.Equal(1, nbrTabs)
+                             Assert.Equal(tm1, fileName(0, 0))
+                             Assert.False(Main.tabLabel1.Visible)
                              Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
                              Assert.Equal("", fileName(0, 0))
                          End Sub)

@@ -291,18 +291,18 @@ Public Class PagingTests
                              Assert.Equal(0, FilterIsApplied(fnNb))
                              Assert.Equal("cat", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(0).Value).Trim)
                              CloseTab()
-                             ' Paste the program's clipboard file at the end of a TM.
+                             ' Paste the clipboard's lines at the end of a TM.
                              Dim clip As String = ""
                              For i As Integer = 97 To 99
                                  clip &= "20240106~120000" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Pasted source #" & i & "#" & vbTab & "fr-FR" & vbTab & "Cible collée #" & i & "#" & vbTab & vbTab & vbTab & vbCrLf
                              Next
                              OpenFile(tm)
                              ' Glossary lines are refused in a TM.
-                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), File.ReadAllText(MakeGlossary("refused.txt")), New System.Text.UTF8Encoding(True))
+                             My.Computer.Clipboard.SetText(File.ReadAllText(MakeGlossary("refused.txt")))
                              UiThread.Answer("OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
                              Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("TM content can only be added to a TM"))
-                             File.WriteAllText(Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), clip, New System.Text.UTF8Encoding(True))
+                             My.Computer.Clipboard.SetText(clip)
                              UiThread.Answer("OK", "OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
                              Dim after As String = File.ReadAllText(tm)
@@ -339,7 +339,7 @@ Public Class PagingTests
                              Assert.Equal("Bonne nuit", CStr(Main.MainGrid.Rows(fnPtr(fnNb, 0)).Cells(6).Value).Trim)
                              CloseTab()
                              ' The other way, TM lines pasted into a TMX go into its body, before its closing tags.
-                             File.Copy(tm, Path.Combine(UiThread.SettingsDir, "Clipboard.tmp"), True)
+                             My.Computer.Clipboard.SetText(File.ReadAllText(tm))
                              OpenFile(tmx)
                              UiThread.Answer("OK", "OK", "OK")
                              Key(Keys.Control Or Keys.V)
@@ -624,6 +624,8 @@ Public Class PagingTests
         Try
             UiThread.Run(Sub()
                              OpenFile(tm)
+                             FilterSourceContains("Repeated")
+                             Key(Keys.F8)
                              redSourceTarget = True : redCase = False : redNumbers = True : redYoungest = True
                              typeOfFilter(fnNb) = 3
                              Key(Keys.Control Or Keys.L)
@@ -640,6 +642,8 @@ Public Class PagingTests
                              Assert.Equal(1, Main.MainGrid.Rows.Count)
                              Assert.Contains("Unique source number 7", Main.MainGrid.Rows(0).Tag.ToString)
                              Assert.Contains("identical", Main.ToolStripStatusLabel1.Text)
+                             ' The filter record names the filter that ran, not the one before it.
+                             Assert.Contains("Filter=SUSPICIOUS TU FILTER", File.ReadAllLines(tm & ".flt")(0))
                              Key(Keys.F8)
                              CloseTab()
                          End Sub)
@@ -840,6 +844,83 @@ Public Class PagingTests
                              Assert.Equal("Appelez XXX XXX au 000 0000", CStr(Main.MainGrid.Rows(0).Cells(4).Value).Trim)
                              CloseTab()
                          End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    ' Whether the grid paints text in cell (c, r): a blank cell holds only its background color.
+    Private Shared Function CellShowsText(ByVal c As Integer, ByVal r As Integer) As Boolean
+        Dim rc As Rectangle = Main.MainGrid.GetCellDisplayRectangle(c, r, False)
+        Using bmp As New Bitmap(Main.MainGrid.Width, Main.MainGrid.Height)
+            Main.MainGrid.DrawToBitmap(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
+            Dim colors As New HashSet(Of Integer)
+            For x As Integer = rc.Left + 3 To rc.Right - 4
+                For y As Integer = rc.Top + 3 To rc.Bottom - 4
+                    colors.Add(bmp.GetPixel(x, y).ToArgb)
+                Next
+            Next
+            Return colors.Count > 2
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub EveryRowShowsItsTextInBothLayoutsAndNoSuggestionListAtStart()
+        Dim tmx As String = Path.Combine(NewDir(), "three.tmx")
+        File.WriteAllText(tmx, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<tmx version=""1.4"">" & vbCrLf &
+            "<header creationtool=""x"" datatype=""plaintext"" segtype=""sentence"" adminlang=""en-US"" srclang=""en-US"" o-tmf=""x""/>" & vbCrLf & "<body>" & vbCrLf &
+            String.Concat(Enumerable.Range(1, 3).Select(Function(i) "<tu creationdate=""2023010" & i & "T120000Z"" creationid=""joe"">" & vbCrLf & "  <tuv xml:lang=""en-US""><seg>Good night " & i & "</seg></tuv>" & vbCrLf & "  <tuv xml:lang=""fr-FR""><seg>Bonne nuit " & i & "</seg></tuv>" & vbCrLf & "</tu>" & vbCrLf)) &
+            "</body>" & vbCrLf & "</tmx>" & vbCrLf)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             Assert.False(Main.DataGridView1.Visible)
+                             OpenFile(tmx)
+                             For layout As Integer = 1 To 2
+                                 Dim c As Integer = Main.MainGrid.Columns.Cast(Of DataGridViewColumn).First(Function(col) col.HeaderText = "Target").Index
+                                 For r As Integer = 0 To 2
+                                     Assert.True(CellShowsText(c, r), "layout " & layout & ", row " & r)
+                                 Next
+                                 Key(Keys.F2)
+                             Next
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EntryAfterABlankLineIsKeptAndShown()
+        ' A blank line after a line with no trailing empty fields.
+        Dim tm As String = MakeTM("blank.txt", 2, 0, New System.Text.UTF8Encoding(True))
+        File.AppendAllText(tm, "20240105~100003" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "No empty fields #3#" & vbTab & "fr-FR" & vbTab & "Sans champs vides #3#" & vbCrLf & vbCrLf &
+                               "20240105~100004" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "After the blank line #4#" & vbTab & "fr-FR" & vbTab & "Après la ligne vide #4#" & vbCrLf)
+        ' Three entries: too few CRLF lines, so an insert writes bare line feeds, a blank one first.
+        Dim small As String = MakeTM("small.txt", 3, 0, New System.Text.UTF8Encoding(True))
+        Start()
+        Try
+            Dim shown As New List(Of String)
+            UiThread.Run(Sub()
+                             OpenFile(tm)
+                             anonymizeFile = False : reverseFile = False : reorganizeRemoveTags = False
+                             Menu("Reorganize")
+                             CloseTab()
+                             OpenFile(small)
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(1).Cells(4)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Main.insertNewLine("See you later.")
+                             For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : shown.Add(CStr(Main.MainGrid.Rows(r).Cells(4).Value).Trim) : Next
+                             CloseTab()
+                             OpenFile(small)
+                             For r As Integer = 0 To Main.MainGrid.Rows.Count - 1 : shown.Add(CStr(Main.MainGrid.Rows(r).Cells(4).Value).Trim) : Next
+                             CloseTab()
+                         End Sub)
+            Dim after() As String = File.ReadAllLines(tm)
+            Assert.Contains("%L=0000000004", after(0))
+            Assert.Equal({"Source sentence #1#", "Source sentence #2#", "No empty fields #3#", "After the blank line #4#"}, after.Skip(1).Select(Function(l) l.Split(ChrW(9))(4).Trim))
+            Dim rows() As String = {"Source sentence #1#", "See you later.", "Source sentence #2#", "Source sentence #3#"}
+            Assert.Equal(rows.Concat(rows), shown)
         Finally
             UiThread.CloseProgram()
         End Try
