@@ -70,7 +70,7 @@ Public Module UiTools
             .GridColor = selectedTabBackColor
             .ColumnHeadersDefaultCellStyle.Font = gridFont
             ' A row is at least one line of the grid's font high, with the cell's padding and borders.
-            .RowTemplate.MinimumHeight = gridFont.Height + .DefaultCellStyle.Padding.Vertical + 4
+            .RowTemplate.MinimumHeight = gridFont.Height + .DefaultCellStyle.Padding.Vertical + 5
             .EnableHeadersVisualStyles = False
         End With
         RemoveHandler theGrid.RowHeightChanged, AddressOf keepRowOneLineHigh

@@ -849,21 +849,6 @@ Public Class PagingTests
         End Try
     End Sub
 
-    ' Whether the grid paints text in cell (c, r): a blank cell holds only its background color.
-    Private Shared Function CellShowsText(ByVal c As Integer, ByVal r As Integer) As Boolean
-        Dim rc As Rectangle = Main.MainGrid.GetCellDisplayRectangle(c, r, False)
-        Using bmp As New Bitmap(Main.MainGrid.Width, Main.MainGrid.Height)
-            Main.MainGrid.DrawToBitmap(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
-            Dim colors As New HashSet(Of Integer)
-            For x As Integer = rc.Left + 3 To rc.Right - 4
-                For y As Integer = rc.Top + 3 To rc.Bottom - 4
-                    colors.Add(bmp.GetPixel(x, y).ToArgb)
-                Next
-            Next
-            Return colors.Count > 2
-        End Using
-    End Function
-
     <Fact>
     Public Sub EveryRowShowsItsTextInBothLayoutsAndNoSuggestionListAtStart()
         Dim tmx As String = Path.Combine(NewDir(), "three.tmx")

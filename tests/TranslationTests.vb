@@ -111,6 +111,10 @@ Public Class TranslationTests
                              Assert.Equal(5, fnPtr(fnNb, 3))
                              Dim sources = Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) removePlusToolsTags(Main.MainGrid.Rows(r).Cells(1).Value.ToString, False).Trim).ToArray
                              Assert.Equal({"Hello world.", "This is a test.", "Second bold paragraph."}, sources)
+                             ' Each row is high enough for its text to be painted, the first one too.
+                             For r As Integer = 0 To 2
+                                 Assert.True(CellShowsText(1, r), "row " & r)
+                             Next
                              Dim ali As String = Directory.GetFiles(dir, "*.ali").Concat(Directory.GetFiles(applicationDir, "letter_*.ali")).Single
                              Dim aligned As String = File.ReadAllText(ali)
                              Assert.StartsWith("PlusTools post-MT alignment.", aligned)

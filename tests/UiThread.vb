@@ -78,6 +78,21 @@ Public Module UiThread
         Application.DoEvents()
     End Sub
 
+    ''' <summary>Whether the main grid paints text in its cell (c, r): a blank cell holds only its background color.</summary>
+    Public Function CellShowsText(ByVal c As Integer, ByVal r As Integer) As Boolean
+        Dim rc As Rectangle = Main.MainGrid.GetCellDisplayRectangle(c, r, False)
+        Using bmp As New Bitmap(Main.MainGrid.Width, Main.MainGrid.Height)
+            Main.MainGrid.DrawToBitmap(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
+            Dim colors As New HashSet(Of Integer)
+            For x As Integer = rc.Left + 3 To rc.Right - 4
+                For y As Integer = rc.Top + 3 To rc.Bottom - 4
+                    colors.Add(bmp.GetPixel(x, y).ToArgb)
+                Next
+            Next
+            Return colors.Count > 2
+        End Using
+    End Function
+
     ''' <summary>A new empty folder for a test's own files.</summary>
     Public Function NewDir() As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-test-" & Guid.NewGuid().ToString("N"))
