@@ -19,8 +19,12 @@ Partial Public Class Solnorix
     Private Sub Solnorix_EnabledChanged(sender As Object, e As EventArgs) Handles Me.EnabledChanged
         ' Mono enables the form again when a modal dialog or message box closes, and without a
         ' window manager gives the focus to no control: once the dialog is gone, it goes back to
-        ' the form's active control, as on Windows.
-        If Enabled Then BeginInvoke(Sub() If Enabled And ActiveControl IsNot Nothing Then ActiveControl.Focus())
+        ' the form's active control, as on Windows. Mono leaves a control that was hidden (the
+        ' menu, after its command) as the active one; the program's own choice is taken then.
+        If Enabled Then BeginInvoke(Sub()
+                                        If Not Enabled Or ActiveControl Is Nothing Then Exit Sub
+                                        If ActiveControl.Visible Then ActiveControl.Focus() Else setActiveControl()
+                                    End Sub)
     End Sub
 
     Private Sub Control_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop, MainGrid.DragDrop, catLabelTestSize.DragDrop, ToolStripStatusLabel1.DragDrop, ToolStripStatusLabel2.DragDrop

@@ -3,10 +3,11 @@ Public Class StartTests
     Public Sub StartsWithEmptySettingsAndShowsTheWelcomePanel()
         Dim emptyDir = Path.Combine(Path.GetTempPath(), "pt-empty-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(emptyDir)
-        Dim keptDir As String = Nothing
+        Dim keptDir As String = Nothing, keptIni As String = Nothing
+        ' The settings folder and the ini found in it are the process's: the next tests get both back.
         UiThread.Run(Sub()
-                         keptDir = applicationDir
-                         applicationDir = emptyDir
+                         keptDir = applicationDir : keptIni = iniPathFile
+                         applicationDir = emptyDir : iniPathFile = ""
                      End Sub)
         Try
             UiThread.StartProgram()
@@ -17,7 +18,9 @@ Public Class StartTests
                          End Sub)
         Finally
             UiThread.CloseProgram()
-            UiThread.Run(Sub() applicationDir = keptDir)
+            UiThread.Run(Sub()
+                             applicationDir = keptDir : iniPathFile = keptIni
+                         End Sub)
         End Try
     End Sub
 End Class

@@ -406,9 +406,17 @@ Public Class TranslationTests
                              qa.Close()
                              UiThread.DialogTexts.Clear()
                              Drop(clean)
-                             Key(Keys.Control Or Keys.Alt Or Keys.Q)
+                             ' From the menu, which has the focus from its click and is hidden by the time the message closes.
+                             Raise(Main.iconHamburger, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             Main.DataGridView2.Focus()
+                             Dim menuRow As Integer = Main.DataGridView2.Rows.Cast(Of DataGridViewRow).First(Function(row) CStr(row.Cells(1).Value) = "Run a QA check").Index
+                             Main.DataGridView2.CurrentCell = Main.DataGridView2.Rows(menuRow).Cells(1)
+                             Raise(Main.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(1, menuRow))
                              Assert.Contains(UiThread.DialogTexts, Function(d) d.Contains("There were no QA errors."))
                          End Sub)
+            ' The grid has the keys again.
+            UiThread.Pump()
+            UiThread.Run(Sub() Assert.True(Main.MainGrid.Focused))
         Finally
             CloseAll()
         End Try
