@@ -69,18 +69,22 @@ Public Module UiTools
             .BackgroundColor = gridBackColor
             .GridColor = selectedTabBackColor
             .ColumnHeadersDefaultCellStyle.Font = gridFont
-            ' A row is at least one line of the grid's font high, with the cell's padding and borders.
-            .RowTemplate.MinimumHeight = gridFont.Height + .DefaultCellStyle.Padding.Vertical + 5
             .EnableHeadersVisualStyles = False
         End With
-        RemoveHandler theGrid.RowHeightChanged, AddressOf keepRowOneLineHigh
-        AddHandler theGrid.RowHeightChanged, AddressOf keepRowOneLineHigh
+        ' Mono's row auto-size measures the text alone, without the cell's padding and borders, and its
+        ' cell painter draws no line that does not fit whole: there, an auto-sized row gets them added.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then
+            RemoveHandler theGrid.RowHeightChanged, AddressOf addPaddingToAutoSizedRow
+            AddHandler theGrid.RowHeightChanged, AddressOf addPaddingToAutoSizedRow
+        End If
     End Sub
 
-    ' Mono's row auto-size measures the text alone, without the cell's padding and borders, and its
-    ' cell painter then draws no text in a row that low.
-    Private Sub keepRowOneLineHigh(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
-        If e.Row.Height < e.Row.MinimumHeight Then e.Row.Height = e.Row.MinimumHeight
+    Private Sub addPaddingToAutoSizedRow(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
+        Dim grid As DataGridView = e.Row.DataGridView
+        If grid Is Nothing OrElse grid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None Then Exit Sub
+        ' Borders and the painter's own margin take 3 pixels beyond the 2 the measure counts.
+        Dim needed As Integer = e.Row.GetPreferredHeight(e.Row.Index, DataGridViewAutoSizeRowMode.AllCells, True) + grid.DefaultCellStyle.Padding.Vertical + 3
+        If e.Row.Height < needed Then e.Row.Height = needed
     End Sub
 
     Public Sub selectTextBox(ByVal theBox As TextBox, ByVal caretAtEnd As Boolean)

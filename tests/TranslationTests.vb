@@ -403,6 +403,9 @@ Public Class TranslationTests
                              Assert.Contains("12", report)
                              Assert.Contains("punctuation", report)
                              Assert.DoesNotContain("Bonjour.", report)
+                             For r As Integer = 0 To qa.dgvGlo.Rows.Count - 1
+                                 Assert.True(CellShowsText(1, r, qa.dgvGlo), "report row " & r)
+                             Next
                              qa.Close()
                              UiThread.DialogTexts.Clear()
                              Drop(clean)

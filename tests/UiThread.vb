@@ -78,11 +78,12 @@ Public Module UiThread
         Application.DoEvents()
     End Sub
 
-    ''' <summary>Whether the main grid paints text in its cell (c, r): a blank cell holds only its background color.</summary>
-    Public Function CellShowsText(ByVal c As Integer, ByVal r As Integer) As Boolean
-        Dim rc As Rectangle = Main.MainGrid.GetCellDisplayRectangle(c, r, False)
-        Using bmp As New Bitmap(Main.MainGrid.Width, Main.MainGrid.Height)
-            Main.MainGrid.DrawToBitmap(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
+    ''' <summary>Whether a grid (the main grid by default) paints text in its cell (c, r): a blank cell holds only its background color.</summary>
+    Public Function CellShowsText(ByVal c As Integer, ByVal r As Integer, Optional ByVal grid As DataGridView = Nothing) As Boolean
+        If grid Is Nothing Then grid = Main.MainGrid
+        Dim rc As Rectangle = grid.GetCellDisplayRectangle(c, r, False)
+        Using bmp As New Bitmap(grid.Width, grid.Height)
+            grid.DrawToBitmap(bmp, New Rectangle(0, 0, bmp.Width, bmp.Height))
             Dim colors As New HashSet(Of Integer)
             For x As Integer = rc.Left + 3 To rc.Right - 4
                 For y As Integer = rc.Top + 3 To rc.Bottom - 4
