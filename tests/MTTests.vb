@@ -128,17 +128,22 @@ Public Class MTTests
         End Try
     End Sub
 
+    ' The clipboard dialog (F9) with this engine as the minimal setup's, translating a sentence with its button.
+    Private Sub clipTranslate(ByVal definition As String)
+        useEngine(definition)
+        catFreeMTidx = 0 : catMinimalUsesMT = True
+        filterDialog = "clipTranslate"
+        dlg.Show()
+        dlg.TextBox1.Text = "Thank you for the new book."
+        dlg.Button1.PerformClick()
+    End Sub
+
     <Fact>
     Public Sub ClipboardTranslationFillsTheRightHandBox()
         startFresh()
         Try
             UiThread.Run(Sub()
-                             useEngine(mt.Definition())
-                             catFreeMTidx = 0 : catMinimalUsesMT = True
-                             filterDialog = "clipTranslate"
-                             dlg.Show()
-                             dlg.TextBox1.Text = "Thank you for the new book."
-                             dlg.Button1.PerformClick()
+                             clipTranslate(mt.Definition())
                              Assert.Equal("Merci vous pour le nouveau livre.", dlg.TextBox2.Text.Trim)
                              Assert.Equal(-43, modelessFormRunning)
                              dlg.Close()
@@ -155,12 +160,7 @@ Public Class MTTests
         Try
             UiThread.Answer("No")
             UiThread.Run(Sub()
-                             useEngine(mt.Definition(deadPort))
-                             catFreeMTidx = 0 : catMinimalUsesMT = True
-                             filterDialog = "clipTranslate"
-                             dlg.Show()
-                             dlg.TextBox1.Text = "Thank you for the new book."
-                             dlg.Button1.PerformClick()
+                             clipTranslate(mt.Definition(deadPort))
                              Assert.Equal("", dlg.TextBox2.Text.Trim)
                          End Sub)
             ' The engine's server starts again where it was: the next request gets its answer. A "takes a

@@ -36,21 +36,6 @@ Public Class PagingTests
         Return CInt(t.Substring(a + 1, t.IndexOf("#"c, a + 1) - a - 1))
     End Function
 
-    ' The program's own menu: the hamburger icon, then the row that names the command.
-    Private Shared Sub Menu(ByVal command As String)
-        Raise(Main.iconHamburger, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
-        With Main.DataGridView2
-            For r As Integer = 0 To .Rows.Count - 1
-                If InStr(1, CStr(.Rows(r).Cells(1).Value), command, CompareMethod.Text) > 0 Then
-                    .CurrentCell = .Rows(r).Cells(1)
-                    Raise(Main.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(1, r))
-                    Exit Sub
-                End If
-            Next
-        End With
-        Throw New Exception("no menu row " & command)
-    End Sub
-
     Private Shared Sub CloseTab()
         Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
     End Sub

@@ -410,11 +410,7 @@ Public Class TranslationTests
                              UiThread.DialogTexts.Clear()
                              Drop(clean)
                              ' From the menu, which has the focus from its click and is hidden by the time the message closes.
-                             Raise(Main.iconHamburger, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
-                             Main.DataGridView2.Focus()
-                             Dim menuRow As Integer = Main.DataGridView2.Rows.Cast(Of DataGridViewRow).First(Function(row) CStr(row.Cells(1).Value) = "Run a QA check").Index
-                             Main.DataGridView2.CurrentCell = Main.DataGridView2.Rows(menuRow).Cells(1)
-                             Raise(Main.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(1, menuRow))
+                             Menu("Run a QA check")
                              Assert.Contains(UiThread.DialogTexts, Function(d) d.Contains("There were no QA errors."))
                          End Sub)
             ' The grid has the keys again.

@@ -78,6 +78,22 @@ Public Module UiThread
         Application.DoEvents()
     End Sub
 
+    ''' <summary>The program's own menu: the hamburger icon, then the row that names the command, which the click gives the focus.</summary>
+    Public Sub Menu(ByVal command As String)
+        Raise(Main.iconHamburger, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+        With Main.DataGridView2
+            For r As Integer = 0 To .Rows.Count - 1
+                If InStr(1, CStr(.Rows(r).Cells(1).Value), command, CompareMethod.Text) > 0 Then
+                    .Focus()
+                    .CurrentCell = .Rows(r).Cells(1)
+                    Raise(Main.DataGridView2, "OnCellClick", New DataGridViewCellEventArgs(1, r))
+                    Exit Sub
+                End If
+            Next
+        End With
+        Throw New Exception("no menu row " & command)
+    End Sub
+
     ''' <summary>Whether a grid (the main grid by default) paints text in its cell (c, r): a blank cell holds only its background color.</summary>
     Public Function CellShowsText(ByVal c As Integer, ByVal r As Integer, Optional ByVal grid As DataGridView = Nothing) As Boolean
         If grid Is Nothing Then grid = Main.MainGrid
