@@ -79,7 +79,7 @@ Public Module UiTools
         End If
     End Sub
 
-    Private Sub addPaddingToAutoSizedRow(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
+    Public Sub addPaddingToAutoSizedRow(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
         Dim grid As DataGridView = e.Row.DataGridView
         If grid Is Nothing OrElse grid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None Then Exit Sub
         ' Borders and the painter's own margin take 3 pixels beyond the 2 the measure counts.

@@ -551,4 +551,24 @@ Public Class TranslationTests
         End Try
     End Sub
 
+    ' A suggestion holding tag marks (drawn in a taller fallback font) shows its text in the list.
+    <Fact>
+    Public Sub ATaggedSuggestionShowsItsTextInTheList()
+        Dim docx As String = MakeDocx(NewDir(), BoldParagraph)
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup("", True)
+                             OpenFirstSegment(docx)
+                         End Sub)
+            UiThread.Pump(1500)   ' the MT reply comes into the list
+            UiThread.Run(Sub()
+                             Assert.Contains(lessThan, CStr(Main.DataGridView1.Rows(0).Cells(1).Value))
+                             Assert.True(CellShowsText(1, 0, Main.DataGridView1))
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
 End Class
