@@ -593,6 +593,8 @@ Partial Public Class Solnorix
         Else
             postCommandWFR(4, msg)
         End If
+        ' The server's file is sorted and shorter: it is read again, its counters too, as after a local reorganize.
+        OpenAnyFile()
 
     End Sub
 
