@@ -464,6 +464,7 @@ Partial Public Class Solnorix
                     If fnPtr(fnNb, 3) <> 5 Then editCellFreehand()
                     e.SuppressKeyPress = True
                     blockEvents = False
+                    isGridKeyDown = True   ' Mono's grid then takes Ctrl+Enter as Ctrl+Down: its move is put back
                 End If
             End If
 

@@ -654,7 +654,11 @@ paintThatCellsubBlock:
     End Sub
 
     Private Sub DataGridView1_SelectionChanged(sender As Object, e As EventArgs) Handles MainGrid.SelectionChanged
-        If isGridKeyDown Then Exit Sub
+        ' Under Mono the grid moves its own current cell after the key handler: its move is put back on fnPtr.
+        If isGridKeyDown Then
+            If MainGrid.SelectedCells.Count = 1 And MainGrid.CurrentCellAddress.Y <> fnPtr(fnNb, 0) Then selectCell()
+            Exit Sub
+        End If
         If isGridBusy Then Exit Sub
         ' A True blockEvents swallows exactly one selection event and is then cleared.
         If blockEvents Then

@@ -24,6 +24,8 @@ Partial Public Class Solnorix
             If fnPtr(fnNb, 0) < MainGrid.Rows.Count And fnPtr(fnNb, 1) < MainGrid.ColumnCount Then
                 If MainGrid.Columns(fnPtr(fnNb, 1)).Visible Then
                     MainGrid.Rows(fnPtr(fnNb, 0)).Cells(fnPtr(fnNb, 1)).Selected = True
+                    ' The grid's own current cell follows (Mono's keys move from it); it stays at (0,0) after a page display.
+                    If MainGrid.CurrentCell IsNot MainGrid.Rows(fnPtr(fnNb, 0)).Cells(fnPtr(fnNb, 1)) Then MainGrid.CurrentCell = MainGrid.Rows(fnPtr(fnNb, 0)).Cells(fnPtr(fnNb, 1))
                 End If
             End If
             blockEvents = False
