@@ -283,6 +283,7 @@ Partial Public Class Solnorix
                 myGridAux.Refresh()
             Next
             myGridAux.SendToBack()
+            setActiveControl()
             modelessFormRunning = 0
             isGridKeyDown = savisGridKeyDown
             Exit Sub

@@ -252,7 +252,9 @@ Partial Public Class Solnorix
             scrollSmallDown()
             If linePtr(fnPtr(fnNb, 0), 0) = rowPtr Or done > total + 1 Then Exit Do
         Loop
-        If busFormShown Then busForm.Close() : busFormShown = False
+        ' The closed progress window leaves the focus on no control (Mono): it goes back to the form,
+        ' so the segment opened below, or the grid, has the keys.
+        If busFormShown Then busForm.Close() : busFormShown = False : setActiveControl()
         If thisTMindex(1) IsNot Nothing AndAlso thisTMindex(1).Length > 2 Then updateTMIndex()
         If changed > 0 And mode <> 3 Then saveBlockIfneeded(False)
         autoMode = 0

@@ -166,4 +166,26 @@ Public Class EventsTests
             UiThread.CloseProgram()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub KeysGoBackToTheGridWhenThePropertiesPanelIsHidden()
+        Dim tm As String = MakeTM("panel.txt", 3)
+        StartWithoutTabs()
+        Try
+            UiThread.Run(Sub()
+                             TypeInAddressBar(tm)
+                             Main.MainGrid.Focus()
+                             ' The file-properties icon shows the panel, and a second click hides it.
+                             Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty)
+                             Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty)
+                         End Sub)
+            UiThread.Pump()
+            UiThread.Run(Sub()
+                             Assert.True(Main.MainGrid.Focused)
+                             CloseTabs()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
 End Class

@@ -571,4 +571,35 @@ Public Class TranslationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TheSegmentThatTranslateToFuzzyOpensHasTheKeys()
+        Dim dir As String = NewDir()
+        Dim tm As String = MakeTM(dir, "Hello world.", "Bonjour le monde.", "A first unit of the memory.", "Une première unité.")
+        Dim docx As String = MakeDocx(dir, TwoSentences)
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup(tm)
+                             Drop(docx)
+                             fnPtr(fnNb, 0) = 0
+                             Main.MainGrid.Focus()
+                             ' The run's progress window comes and goes, then the segment without an exact match opens.
+                             Key(Keys.Control Or Keys.Alt Or Keys.Down)
+                         End Sub)
+            UiThread.Pump()
+            UiThread.Run(Sub()
+                             Assert.True(Main.WebBrowserTarget.Visible)
+                             Assert.True(Main.WebBrowserTarget.Focused)
+                             EditorKey(Keys.Alt Or Keys.End)
+                             ' The same from the menu, on the first row.
+                             fnPtr(fnNb, 0) = 0
+                             Menu("Translate to fuzzy")
+                         End Sub)
+            UiThread.Pump()
+            UiThread.Run(Sub() Assert.True(Main.WebBrowserTarget.Focused))
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
 End Class
