@@ -172,6 +172,10 @@ Partial Public Class Solnorix
 
             Case 9 ' convert to ...
                 tbxEntryNbr = 0
+                ' The languages are asked before the output file is made: a Cancel converts nothing and leaves a file of that name as it was.
+                s = makeFileHeader()
+                If s.Length = 0 Then GoTo Bye
+                strBuild1 = New Text.StringBuilder(s + theEOL)
                 If fnPtr(fnNb, 6) Then s = ".tbx" Else s = ".tmx"
                 ' Types 1 and 2 are converted from tab text to TMX/TBX, and slot 9 is marked as
                 ' XML. Otherwise XML is converted to text.
@@ -189,17 +193,9 @@ Partial Public Class Solnorix
                 ' For example, ".TMX" becomes "Converting to TMX".
                 jobDescription = "Converting to " & Mid(s, 2).ToUpper
                 s = ""
-                s = makeFileHeader()
-                ' A cancelled language prompt gives no header: the new file is removed, nothing is converted.
-                If s.Length = 0 Then
-                    k = fnNb : fnNb = 9 : closeBinaryFile() : fnNb = k
-                    fileExists(fileName(9, 0), True)
-                    GoTo Bye
-                End If
 
                 writeBuilder = True
                 fnPtr(fnNb, 7) = 0
-                strBuild1 = New Text.StringBuilder(s + theEOL)
 
             Case 11 ' add lines to the end of file
 

@@ -262,4 +262,28 @@ Public Class ParsingTests
             UiThread.CloseProgram()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub CancelAtTheLanguagesOfAConversionLeavesTheFileOfThatNameAsItWas()
+        Dim dir As String = NewDir()
+        Dim tm As String = Path.Combine(dir, "conv.txt")
+        File.WriteAllText(tm, TmText())
+        Dim before As Byte() = File.ReadAllBytes(tm)
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             TypeInAddressBar(tm)
+                             UiThread.Answer("OK", "No")
+                             Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
+                             TypeInAddressBar(Path.Combine(dir, "conv.tmx"))
+                             ' Back to conv.txt: its overwrite is agreed (OK), the languages are cancelled.
+                             InBusForm(Sub(f) f.Button2.PerformClick())
+                             Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(Keys.Control Or Keys.T))
+                             CloseAllTabs()
+                         End Sub)
+            Assert.Equal(before, File.ReadAllBytes(tm))
+        Finally
+            UiThread.CloseProgram()
+        End Try
+    End Sub
 End Class
