@@ -20,6 +20,7 @@ Partial Public Module catTool
 		
 		Dim cbSrcText As String
         Dim cbTgtText As String
+        Dim padIdx As Integer = gridSourceIdx
 		
 		translationInProgress = True
         ' Guarantees at least two characters in thisTMindex(1) before it is used further on.
@@ -56,8 +57,8 @@ Partial Public Module catTool
                 cbSrcText = .Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value.ToString
                 cbTgtText = .Rows(fnPtr(fnNb, 0)).Cells(gridTargetIdx).Value.ToString
                 ' The longer of the two texts sizes the row, so whichever pane needs more room
-                ' fits.
-                If Len(cbTgtText) > Len(cbSrcText) Then cbSrcText = cbTgtText
+                ' fits; it is padded in its own cell, so the source cell keeps the source once the unit closes.
+                If Len(cbTgtText) > Len(cbSrcText) Then cbSrcText = cbTgtText : padIdx = gridTargetIdx
 			
                 If catMinimalSetup Then
                     If catMinimalQAinTape Then
@@ -87,7 +88,7 @@ Partial Public Module catTool
 
                 ' The blank lines make AutoResizeRows grow the row enough to hold the overlaid
                 ' browser panes.
-                .Rows(fnPtr(fnNb, 0)).Cells(gridSourceIdx).Value = cbSrcText & " " & vbCrLf & " " & vbCrLf & " " & vbCrLf
+                .Rows(fnPtr(fnNb, 0)).Cells(padIdx).Value = cbSrcText & " " & vbCrLf & " " & vbCrLf & " " & vbCrLf
 			
                 .AutoSizeRowsMode = System.Windows.Forms.DataGridViewAutoSizeRowsMode.AllCells
             .AutoResizeRows()

@@ -602,4 +602,22 @@ Public Class TranslationTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AUnitClosedUnchangedShowsItsSourceAndTargetInItsRow()
+        Dim xlf As String = MakeXliff(NewDir(), "tasks.xlf", "Yes.", "Oui.", "Open the book.", "")
+        UiThread.StartProgram()
+        Try
+            UiThread.Run(Sub()
+                             Setup("")
+                             OpenFirstSegment(xlf)
+                             ' Unit 1 closed unchanged by Alt+Down shows its own source again, while unit 2 is open.
+                             EditorKey(Keys.Alt Or Keys.Down)
+                             Assert.Equal("Yes.", Main.MainGrid.Rows(0).Cells(gridSourceIdx).Value.ToString.Trim)
+                             Assert.Equal("Oui.", Main.MainGrid.Rows(0).Cells(gridTargetIdx).Value.ToString.Trim)
+                         End Sub)
+        Finally
+            CloseAll()
+        End Try
+    End Sub
+
 End Class
