@@ -197,6 +197,7 @@ Partial Public Class Solnorix
         FilterIsApplied(fnNb) = 2     ' so the display will show < = vbcrlf and no Special characters
         theJob = 6
         processEntireFile("Fetching data")
+        fnPtr(fnNb, 7) = savedGridCntLines  ' job 6 counted the filtered lines there: the file keeps its own count
         theJob = 0
 
         flObject(fnNb).bBlockPointer = 0

@@ -210,7 +210,7 @@ Partial Public Class Solnorix
                 fnPtr(fnNb, 9) = 1  ' = indexSource
                 If fnPtr(fnNb, 6) > 0 Then m = 200 Else m = 600  ' compensation for the extra line of muli-line mode.
                 If fnPtr(fnNb, 5) > 0 Then m *= 4  ' multiline editor page is larger
-                flObject(fnNb).bBlockPointer -= m
+                flObject(fnNb).bBlockPointer = entryStartAfter(flObject(fnNb).bBlockPointer - m)  ' an entry's start, not inside the header line
 
             End If
             For m = 0 To 5

@@ -59,7 +59,7 @@ Public Class JobsTests
         Return Main.MainGrid.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible)
     End Function
 
-    Private Shared Function Panel(ByVal name As String) As String
+    Friend Shared Function Panel(ByVal name As String) As String
         For Each r As DataGridViewRow In Main.DataGridView2.Rows
             If CStr(r.Cells(1).Value).Trim = name Then Return CStr(r.Cells(2).Value)
         Next

@@ -926,4 +926,50 @@ Public Class PagingTests
             UiThread.CloseProgram()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub WholeTMComesBackFromItsRedundantViewAndTheFileStaysAsItWas()
+        ' A TM whose header has 16 fields, with entries 4/6 and 7/10 alike; entry 7, the redundant view's first row, starts
+        ' 622 characters in: 600 before it lies inside the header line.
+        Dim tm As String = Path.Combine(NewDir(), "redundant.txt")
+        Dim s As New System.Text.StringBuilder("%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & StrDup(8, vbTab) & vbCrLf)
+        For i As Integer = 1 To 12
+            Dim n As Integer = If(i = 6, 4, If(i = 10, 7, i))
+            s.Append("20240105~1000" & i.ToString("00") & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence " & ChrW(64 + n) & vbTab & "fr-FR" & vbTab & "Phrase cible " & ChrW(64 + n) & ", assez longue" & StrDup(5, vbTab) & vbCrLf)
+        Next
+        File.WriteAllText(tm, s.ToString, New System.Text.UTF8Encoding(True))
+        Dim before() As Byte = File.ReadAllBytes(tm)
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             ' The file's line count, as its properties show it (and the header gets it).
+                             Dim totalLines As Func(Of String) = Function()
+                                                                     Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty)
+                                                                     Dim t As String = JobsTests.Panel("Total lines")
+                                                                     Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty)
+                                                                     Return t
+                                                                 End Function
+                             OpenFile(tm)
+                             Dim ownCount As String = totalLines()
+                             redSourceTarget = False : redCase = False : redNumbers = False : redYoungest = False
+                             typeOfFilter(fnNb) = 3
+                             Key(Keys.Control Or Keys.L)
+                             Assert.Equal(4, Main.MainGrid.Rows.Count)
+                             ' F8 and the "Show unfiltered" button go back to the whole TM from its first entry, and back again.
+                             For k As Integer = 1 To 3
+                                 If k = 2 Then Raise(Main.Button1, "OnClick", EventArgs.Empty) Else Key(Keys.F8)
+                                 Assert.Equal(0, FilterIsApplied(fnNb))
+                                 Assert.Equal(ownCount, totalLines())
+                                 Assert.Equal(Enumerable.Range(1, 12).Select(Function(i) "20240105~1000" & i.ToString("00")), Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) Main.MainGrid.Rows(r).Tag.ToString.Substring(0, 15)))
+                                 Key(Keys.F8)
+                                 Assert.Equal(4, Main.MainGrid.Rows.Count)
+                             Next
+                             Key(Keys.F8)
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+        Assert.Equal(before, File.ReadAllBytes(tm))
+    End Sub
 End Class
