@@ -655,8 +655,9 @@ paintThatCellsubBlock:
 
     Private Sub DataGridView1_SelectionChanged(sender As Object, e As EventArgs) Handles MainGrid.SelectionChanged
         ' Under Mono the grid moves its own current cell after the key handler: its move is put back on fnPtr.
+        ' A click moves it too, also while a key's release went to a dialog: the click's cell stays.
         If isGridKeyDown Then
-            If MainGrid.SelectedCells.Count = 1 And MainGrid.CurrentCellAddress.Y <> fnPtr(fnNb, 0) Then selectCell()
+            If MainGrid.SelectedCells.Count = 1 And MainGrid.CurrentCellAddress.Y <> fnPtr(fnNb, 0) And Control.MouseButtons = MouseButtons.None Then selectCell()
             Exit Sub
         End If
         If isGridBusy Then Exit Sub

@@ -49,6 +49,7 @@ Public Module UiThread
                 isQuit = False   ' a new process starts without the last closing's flags
                 isEscape = False
                 applicationIsClosing = False
+                isGridKeyDown = False   ' nor a key held down in the last test's grid
                 Main.Show()
                 Application.DoEvents()
             End Sub)
