@@ -226,7 +226,7 @@ Partial Public Class Solnorix
         ' Shares the same Font instance as gridFont.
         DataGridView3.DefaultCellStyle.Font = gridFont  ' set the same as the main grid
         ' The suggestion list keeps its colors and font, but its auto-sized rows need the main grid's mend under Mono.
-        If Type.GetType("Mono.Runtime") IsNot Nothing Then RemoveHandler DataGridView1.RowHeightChanged, AddressOf addPaddingToAutoSizedRow : AddHandler DataGridView1.RowHeightChanged, AddressOf addPaddingToAutoSizedRow
+        padAutoSizedRows(DataGridView1)
 
         DataGridView2.DefaultCellStyle.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)
         DataGridView2.ColumnHeadersDefaultCellStyle.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)

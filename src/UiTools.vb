@@ -71,15 +71,19 @@ Public Module UiTools
             .ColumnHeadersDefaultCellStyle.Font = gridFont
             .EnableHeadersVisualStyles = False
         End With
-        ' Mono's row auto-size measures the text alone, without the cell's padding and borders, and its
-        ' cell painter draws no line that does not fit whole: there, an auto-sized row gets them added.
+        padAutoSizedRows(theGrid)
+    End Sub
+
+    ' Mono's row auto-size measures the text alone, without the cell's padding and borders, and its
+    ' cell painter draws no line that does not fit whole: there, an auto-sized row gets them added.
+    Public Sub padAutoSizedRows(ByVal theGrid As DataGridView)
         If Type.GetType("Mono.Runtime") IsNot Nothing Then
             RemoveHandler theGrid.RowHeightChanged, AddressOf addPaddingToAutoSizedRow
             AddHandler theGrid.RowHeightChanged, AddressOf addPaddingToAutoSizedRow
         End If
     End Sub
 
-    Public Sub addPaddingToAutoSizedRow(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
+    Private Sub addPaddingToAutoSizedRow(ByVal sender As Object, ByVal e As DataGridViewRowEventArgs)
         Dim grid As DataGridView = e.Row.DataGridView
         If grid Is Nothing OrElse grid.AutoSizeRowsMode = DataGridViewAutoSizeRowsMode.None Then Exit Sub
         ' Borders and the painter's own margin take 3 pixels beyond the 2 the measure counts.
