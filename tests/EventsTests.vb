@@ -6,7 +6,7 @@ Public Class EventsTests
 
     ' Raises an event on a control as Windows Forms does for the user's action.
     ' A WFC tab-text TM (the "%" header line, then the entries), in the test's own folder.
-    Private Shared Function MakeTM(ByVal name As String, ByVal entries As Integer) As String
+    Friend Shared Function MakeTM(ByVal name As String, ByVal entries As Integer) As String
         Dim dir As String = Path.Combine(Path.GetTempPath(), "pt-events-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Dim s As New System.Text.StringBuilder("%20240105~100000" & vbTab & "%JB" & vbTab & "%S=0000000000" & vbTab & "%en-US" & vbTab & "%L=0000000000" & vbTab & "%fr-FR" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & StrDup(8, vbTab) & vbCrLf)
@@ -31,7 +31,7 @@ Public Class EventsTests
         Next
     End Sub
 
-    Private Shared Sub TypeInAddressBar(ByVal thePath As String)
+    Friend Shared Sub TypeInAddressBar(ByVal thePath As String)
         Main.addressBox.Text = thePath
         Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
     End Sub

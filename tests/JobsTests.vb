@@ -4,7 +4,7 @@ Imports System.Reflection
 ' and a new empty TM or glossary, each run the way the user runs it.
 Public Class JobsTests
 
-    Private Shared Sub Key(ByVal c As Control, ByVal k As Keys)
+    Friend Shared Sub Key(ByVal c As Control, ByVal k As Keys)
         Raise(c, "OnKeyDown", New KeyEventArgs(k))
         Raise(c, "OnKeyUp", New KeyEventArgs(k))
     End Sub

@@ -89,18 +89,12 @@ Public Class UITests
 
     <Fact>
     Public Sub HighlightedRowStaysTheLineActedOnAfterTheRawEntryDialogAndAPageDisplay()
-        Dim tm As String = Path.Combine(UiThread.NewDir(), "sel.txt")
-        File.WriteAllText(tm, "%20240101~120000" & vbTab & "%tester" & vbTab & "%S=0000000000" & vbTab & "%en" & vbTab & "%L=0000000004" & vbTab & "%fr" & vbTab & "%M=0000000000" & vbTab & "Solnorix Classic TM" & vbCrLf &
-                         String.Join("", {"The cat sleeps.", "Good morning.", "Thank you very much.", "Call me at 555-1234."}.Select(Function(s, i) "2024010" & (i + 2) & "~101010" & vbTab & "tester" & vbTab & "1" & vbTab & "en" & vbTab & s & vbTab & "fr" & vbTab & "Texte " & i & vbTab & vbTab & vbCrLf)))
+        Dim tm As String = EventsTests.MakeTM("sel.txt", 4)
         UiThread.StartProgram()
-        ' Keys as the grid gets them: its own OnKeyDown (the program's handler, then Mono's grid) and OnKeyUp.
-        Dim key As Action(Of Keys) = Sub(k)
-                                         Raise(Main.MainGrid, "OnKeyDown", New KeyEventArgs(k))
-                                         Raise(Main.MainGrid, "OnKeyUp", New KeyEventArgs(k))
-                                     End Sub
         UiThread.Run(Sub()
-                         Main.addressBox.Text = tm
-                         Raise(Main.addressBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                         EventsTests.TypeInAddressBar(tm)
+                         ' Keys as the grid gets them: its own OnKeyDown (the program's handler, then Mono's grid) and OnKeyUp.
+                         Dim key As Action(Of Keys) = Sub(k) JobsTests.Key(Main.MainGrid, k)
                          key(Keys.Down) : key(Keys.Down)
                          ' Ctrl+Enter, then Escape and then OK (a page display) in the raw-entry dialog: row 3 stays.
                          For Each ok As Boolean In {False, True}
