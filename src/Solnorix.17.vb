@@ -817,7 +817,8 @@ Partial Public Class Solnorix
         suspendDisplay = True
         modelessFormRunning = 1
 
-        trimWhiteSpaces(thisEntry, "")
+        ' A segment is edited trimmed; a cell is written into its entry as the file has it, with the empty fields at its end.
+        If fnPtr(fnNb, 3) = 5 Then trimWhiteSpaces(thisEntry, "")
         thisEntryBeforeEdit = thisEntry
         ' The line pointers are captured before editing, from the row at fnPtr(fnNb, 0).
         fnPtr(fnNb, 9) = linePtr(fnPtr(fnNb, 0), 1)

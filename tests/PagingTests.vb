@@ -146,6 +146,8 @@ Public Class PagingTests
                              Key(Keys.Enter)
                              Main.gridEditBox.Text = "Src #6#"
                              Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             ' An empty field after the target: the line keeps its number of fields.
+                             EditCell(4, 8, "note")
                              Main.MainGrid.CurrentCell = Main.MainGrid.Rows(7).Cells(4)
                              Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
                              Key(Keys.Enter)
@@ -167,7 +169,7 @@ Public Class PagingTests
                              Assert.Contains(UiThread.DialogTexts, Function(t) t.Contains("Delete the current line") And t.Contains("#29#"))
                              CloseTab()
                          End Sub)
-            Dim expected() As String = Split(before.Replace("Phrase cible élevée #3#", "Cible corrigée, bien plus longue qu'avant #3#").Replace("Source sentence #6# ", "Src #6#").Replace("Phrase cible élevée #28#", "Fin #28#"), vbCrLf)
+            Dim expected() As String = Split(before.Replace("Phrase cible élevée #3#", "Cible corrigée, bien plus longue qu'avant #3#").Replace("Source sentence #6# ", "Src #6#").Replace("Phrase cible élevée #28#", "Fin #28#").Replace("#5#" & vbTab & vbTab, "#5#" & vbTab & vbTab & "note"), vbCrLf)
             Dim actual() As String = Split(File.ReadAllText(tm), vbCrLf)
             Dim gone As Integer = Array.FindIndex(expected, Function(l) l.Contains("#29#"))
             Assert.Equal("", actual(gone).Trim)
@@ -176,6 +178,7 @@ Public Class PagingTests
             UiThread.Run(Sub()
                              OpenFile(tm)
                              Assert.Equal("Cible corrigée, bien plus longue qu'avant #3#", CStr(Main.MainGrid.Rows(2).Cells(6).Value).TrimEnd())
+                             Assert.Equal("note", CStr(Main.MainGrid.Rows(4).Cells(8).Value).TrimEnd())
                              CloseTab()
                          End Sub)
         Finally
