@@ -516,7 +516,7 @@ Partial Public Class Solnorix
                                 ' so a caller that already set it keeps it.
                                 Dim xVal As Boolean = blockEvents
                                 blockEvents = True
-                                MainGrid.Rows(fnPtr(fnNb, 0)).Cells(fnPtr(fnNb, 1)).Selected = True
+                                MainGrid.CurrentCell = MainGrid.Rows(fnPtr(fnNb, 0)).Cells(fnPtr(fnNb, 1))
                                 blockEvents = xVal
                             End If
                         End If

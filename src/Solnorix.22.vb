@@ -283,7 +283,7 @@ Partial Public Class Solnorix
                 myGridAux.Refresh()
             Next
             myGridAux.SendToBack()
-            setActiveControl()
+            setActiveControl() : selectCell()
             modelessFormRunning = 0
             isGridKeyDown = savisGridKeyDown
             Exit Sub

@@ -909,7 +909,7 @@ Partial Public Class Solnorix
             If InStr(" 4 5 9 11 13 14 15 ", " " & theJob & " ") = 0 Then
                 If fnNb < 6 Then popFileVariables(5, False)
                 allowGoToLastLine = False
-                displayEditorPage(False, False)
+                displayEditorPage(True, False)
             End If
         End If
 ' Reached from every early exit, so the busy and event flags are always released.

@@ -114,4 +114,27 @@ Public Class UITests
                      End Sub)
         UiThread.CloseProgram()
     End Sub
+
+    <Fact>
+    Public Sub HighlightedRowStaysTheLineActedOnAfterTheCountAndThePropertiesPanel()
+        Dim tm As String = EventsTests.MakeTM("count.txt", 6)
+        UiThread.StartProgram()
+        UiThread.Run(Sub()
+                         EventsTests.TypeInAddressBar(tm)
+                         Dim key As Action(Of Keys) = Sub(k) JobsTests.Key(Main.MainGrid, k)
+                         key(Keys.Down) : key(Keys.Down)
+                         ' F5 (the count shows the page again), then the properties panel shown and hidden: row 3 stays, and Down moves it.
+                         For Each panel As Boolean In {False, True}
+                             If panel Then Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty) : Raise(Main.iconFileProperties, "OnClick", EventArgs.Empty) Else key(Keys.F5)
+                             Assert.Equal(2, fnPtr(fnNb, 0))
+                             Assert.Equal(2, Main.MainGrid.CurrentCellAddress.Y)
+                             key(Keys.Down)
+                             Assert.Equal(3, fnPtr(fnNb, 0))
+                             Assert.Equal(3, Main.MainGrid.CurrentCellAddress.Y)
+                             key(Keys.Up)
+                         Next
+                         Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                     End Sub)
+        UiThread.CloseProgram()
+    End Sub
 End Class
