@@ -260,7 +260,7 @@ exit1:
         isPcom = True
         cmdStatus = ""
 
-        If Len(fileURL) < 7 Then fileURL = makeURL("")
+        If Len(fileURL) < 7 Then makeURL("")
         ' The session id is computed once and kept while fileSessionId is non-empty. It multiplies
         ' (character code - 31), never below 1, over the first four name characters, the first
         ' three of the current folder and the last three of a name mix. It reduces modulo 12351 or
@@ -452,10 +452,11 @@ exit1:
         Dim ux As Integer = InStr(ix + 1, theURL, "&")
 
         If ix > 2 And ux > ix Then theURL = Mid(theURL, 1, ix - 2) & "?" & Mid(theURL, ux + 1)
+        Dim isExempt As Boolean = (InStr(theURL, "cmd=43") + InStr(theURL, "cmd=25")) > 0
         theURL = Mid(theURL, 1, 60) & "~~returned an error."
 
         ' Failures of commands 43 and 25 never show a dialog or drop the client.
-        If InStr(theURL, "cmd=43") + InStr(theURL, "cmd=25") = 0 Then
+        If Not isExempt Then
 
             If flObject(theChannel).bStatus > -3 Then
                 ix = showHelp(-1, "HTTP error on URL", theURL, MsgBoxStyle.OkOnly, "https://docs.example/PlusTools/PlusTools_Documentation.html#WFStm")
