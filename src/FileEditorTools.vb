@@ -92,6 +92,7 @@ Partial Public Module FileEditorTools
                 Exit Sub
             End If
         Catch ex As Exception
+            WfMessageBox("There was an error creating the translated file!~~" & translatedFile, vbOKOnly, "PlusTools")
             Exit Sub
         End Try
 
@@ -206,6 +207,11 @@ Partial Public Module FileEditorTools
                 Next zipChunk
             End Using
         Catch ex As Exception
+            If fnNb = 9 Then
+                closeBinaryFile()
+                fnNb = chunkEnd
+            End If
+            processFailedOrCancelled = True
             MsgBox("There was an error accessing " & originalFile)
         End Try
 
@@ -510,6 +516,7 @@ Partial Public Module FileEditorTools
                     xRead.Dispose()    ' kill it when done
                 End Using
             Catch ex As Exception
+                theString = ""
                 If isDebugger Then alertException("closeBinaryFile", ex.ToString) ' VERBOSE
             End Try
 
@@ -523,7 +530,10 @@ Partial Public Module FileEditorTools
             chunkPointer = 0
             While CRLFcount > 0 And chunkPointer < 4
                 chunkPointer = chunkPointer + 1
-                If Mid(theString, CRLFcount - 1, 1) = vbCr Then Continue While
+                If Mid(theString, CRLFcount - 1, 1) = vbCr Then
+                    CRLFcount = InStr(CRLFcount + 1, theString, vbLf, vbBinaryCompare)
+                    Continue While
+                End If
 
                 ' invalid file, try to fix it
                 theString = Replace(theString, vbLf, vbCrLf)
@@ -714,7 +724,7 @@ tryDownload:
                     End If
 
                     For chunkPointer = 0 To 6
-                        nCol(mtChannel, 0) = ""
+                        nCol(mtChannel, chunkPointer) = ""
                     Next chunkPointer
                 End If
             End If
