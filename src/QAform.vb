@@ -25,8 +25,9 @@ Public Class QAform
         If isFormMouseDown Then
             Left = Cursor.Position.X - mouseOffset.X
             Top = Cursor.Position.Y - mouseOffset.Y
-            ' Only horizontal travel is measured, as the largest distance from the press point.
+            ' Horizontal and vertical travel are measured, as the largest distance from the press point.
             If Math.Abs(Cursor.Position.X - originalMouseOffset.X) > mouseMoved Then mouseMoved = Math.Abs(Cursor.Position.X - originalMouseOffset.X)
+            If Math.Abs(Cursor.Position.Y - originalMouseOffset.Y) > mouseMoved Then mouseMoved = Math.Abs(Cursor.Position.Y - originalMouseOffset.Y)
         End If
 
     End Sub
@@ -34,7 +35,7 @@ Public Class QAform
     Private Sub dgvGlo_MouseUp(sender As Object, e As MouseEventArgs) Handles dgvGlo.MouseUp
 
         If isFormMouseDown Then
-            ' The position is saved only after more than 5 pixels of horizontal travel, so a plain
+            ' The position is saved only after more than 5 pixels of travel, so a plain
             ' click keeps the stored position.
             If originalMouseOffset.X <> -9999 AndAlso mouseMoved > 5 Then
                 originalMouseOffset.X = -9999
