@@ -52,8 +52,8 @@ Partial Public Class Solnorix
         If iniSourceAbbreviations.Length < 2 Then Call langResources(flObject(fnNb).bSourceLang, "", iniSourceAbbreviations)
         If iniTargetStopWords.Length < 2 Then Call langResources(flObject(fnNb).bTargetLang, iniTargetStopWords, "")
         If iniTargetAbbreviations.Length < 2 Then Call langResources(flObject(fnNb).bTargetLang, "", iniTargetAbbreviations)
-        actingSourceAbbreviations = iniSourceStopWords
-        actingTargetAbbreviations = iniTargetStopWords
+        actingSourceAbbreviations = iniSourceAbbreviations
+        actingTargetAbbreviations = iniTargetAbbreviations
         ' This adds an entry for each character code from 65 to 92, and a numeral for the first
         ' twenty. The first pass appends ",A.," and ",0.,", and the pass at 84 appends ",T.," and
         ' ",19.,".
@@ -86,7 +86,7 @@ Partial Public Class Solnorix
 
         If fnPtr(fnNb, 3) = 1 Or fnPtr(fnNb, 3) = 2 Then        ' txt
             For chrNr = 0 To 6
-                nCol(fnNb, 0) = ""
+                nCol(fnNb, chrNr) = ""
             Next
         End If
 
@@ -163,14 +163,14 @@ Partial Public Class Solnorix
         SourceLanguageFamily = 2        ' fuzzifier langauge family code for source language
         li = InStr(langList, "," & flObject(fnNb).bSrcLng)
         If li > 0 Then
-            fo = InStr(li, langList, ",")
-            If fo > 2 Then SourceLanguageFamily = safeIntVal(Mid(langList, fo, 1))
+            fo = InStr(li + 1, langList, ",")
+            If fo > 2 Then SourceLanguageFamily = safeIntVal(Mid(langList, fo - 1, 1))
         End If
         li = InStr(langList, "," & flObject(fnNb).bTrgLng)
         targetLanguageFamily = 2         ' fuzzifier langauge family code for target language
         If li > 0 Then
-            fo = InStr(li, langList, ",")
-            If fo > 2 Then targetLanguageFamily = safeIntVal(Mid(langList, fo, 1))
+            fo = InStr(li + 1, langList, ",")
+            If fo > 2 Then targetLanguageFamily = safeIntVal(Mid(langList, fo - 1, 1))
         End If
 
         isAgglutinative = False
@@ -340,7 +340,7 @@ Partial Public Class Solnorix
                     If InStr(1, zg(chrNr), "target", CompareMethod.Text) > 0 Then gridTargetIdx = chrNr
                 Next
             End If
-            If gridSourceIdx = 0 And tuTargetIdx = 0 Then       ' choose first or second col
+            If gridSourceIdx = 0 And gridTargetIdx = 0 Then       ' choose first or second col
                 gridSourceIdx = 0
                 gridTargetIdx = 1
             End If

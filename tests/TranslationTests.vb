@@ -109,8 +109,8 @@ Public Class TranslationTests
                              Assert.Contains("<!--WFN" & docx & "NFW-->", x)
                              Assert.Contains("<!--WFDdocumentDFW-->", x)
                              Assert.Equal(5, fnPtr(fnNb, 3))
-                             Dim sources = Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) removePlusToolsTags(Main.MainGrid.Rows(r).Cells(1).Value.ToString, False).Trim).ToArray
-                             Assert.Equal({"Hello world.", "This is a test.", "Second bold paragraph."}, sources)
+                             Dim sources = Function() Enumerable.Range(0, Main.MainGrid.Rows.Count).Select(Function(r) removePlusToolsTags(Main.MainGrid.Rows(r).Cells(1).Value.ToString, False).Trim).ToArray
+                             Assert.Equal({"Hello world.", "This is a test.", "Second bold paragraph."}, sources())
                              ' Each row is high enough for its text to be painted, the first one too.
                              For r As Integer = 0 To 2
                                  Assert.True(CellShowsText(1, r), "row " & r)
@@ -120,6 +120,10 @@ Public Class TranslationTests
                              Assert.StartsWith("PlusTools post-MT alignment.", aligned)
                              Assert.Contains("Hello world." & vbTab, aligned)
                              Assert.Contains("monde", aligned)
+                             ' In the next document, the dot of an abbreviation of the source language does not end its sentence.
+                             catPretranslateOnOpen = False
+                             Drop(MakeDocx(NewDir(), "<w:r><w:t>We met Dr. Smith. He left.</w:t></w:r>"))
+                             Assert.Equal({"We met Dr. Smith.", "He left."}, sources())
                          End Sub)
         Finally
             CloseAll()
