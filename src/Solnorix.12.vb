@@ -655,7 +655,7 @@ Partial Public Class Solnorix
         MainGrid.Rows.Remove(MainGrid.Rows(iIdx))
         ' linePtr has one slot more than the grid has rows, holding where the entry after the last
         ' row starts; that slot moves up too.
-        For i As Integer = iIdx To MainGrid.Rows.Count - 1
+        For i As Integer = iIdx To MainGrid.Rows.Count
             linePtr(i, 0) = linePtr(i + 1, 0)
             linePtr(i, 1) = linePtr(i + 1, 1)
         Next
