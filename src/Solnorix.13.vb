@@ -131,6 +131,7 @@ Partial Public Class Solnorix
     Sub addOneBlock()
 
         Dim nextPtr As Long
+        Dim startPtr As Long
         Dim bidx As Integer
         Dim saved As String = ""
 
@@ -146,17 +147,18 @@ Partial Public Class Solnorix
             dataBlock = Mid(dataBlock, 1, bidx + endEntryTag.Length)
         End If
 
-        ' utf8Delta is added to the character count only once and then cleared.
+        ' utf8Delta holds the UTF-8 surplus of the block up to its cut, so it gives the next
+        ' block's byte offset here and stays for the offsets of the rows after the join.
         nextPtr = flObject(fnNb).bBlockPointer + dataBlock.Length + utf8Delta
-        utf8Delta = 0
 
         ' The current block is kept aside and put in front of whatever readBinaryText leaves in
         ' dataBlock.
         saved = dataBlock
         If InStr(fileName(fnNb, 0), "://") > 0 Then MainGrid.Refresh()
+        startPtr = flObject(fnNb).bBlockPointer
         readBinaryText(nextPtr, True)
 
-        flObject(fnNb).bBlockPointer = bidx
+        flObject(fnNb).bBlockPointer = startPtr
         dataBlock = saved + dataBlock
     End Sub
 
@@ -225,7 +227,7 @@ Partial Public Class Solnorix
             For idx = 1 To zh.Length - 1
                 i = Len(zh(idx))
                 If i > 4 Then strBuildFilter.Append(Mid(zh(idx), i - 2, 3))
-                If j > 1010 Then strBuildFilter.Append(vbCrLf)
+                If j > 1010 Then strBuildFilter.Append(vbCrLf) : j = 0
                 j += 3
             Next
             strBuildFilter.Append(vbCrLf)

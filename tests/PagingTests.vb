@@ -112,6 +112,19 @@ Public Class PagingTests
                              myScrollPercent = 100
                              Raise(Main.myScrollCursor, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 2, 2, 0))
                              Assert.Equal(150, SelectedNb())
+                             ' Found near the end of the first block, the page runs on into the next: a target edited there goes into its entry.
+                             Key(Keys.Control Or Keys.Home)
+                             Key(Keys.Control Or Keys.F)
+                             Main.searchBox.Text = "sentence #128#"
+                             Raise(Main.searchBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             Raise(Main.searchBox, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+                             Assert.Equal(128, SelectedNb())
+                             Main.MainGrid.CurrentCell = Main.MainGrid.Rows(fnPtr(fnNb, 0) + 4).Cells(6)
+                             Raise(Main.MainGrid, "OnClick", EventArgs.Empty)
+                             Key(Keys.Enter)
+                             Main.gridEditBox.Text = "Fin #132#"
+                             Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+                             Assert.Equal("Fin #132#", File.ReadAllLines(tm, enc)(132).Split(ChrW(9))(6))
                              ' Reorganized block by block, the file keeps each entry once.
                              anonymizeFile = False : reverseFile = False : reorganizeRemoveTags = False
                              Menu("Reorganize")
