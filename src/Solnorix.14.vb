@@ -116,6 +116,7 @@ Partial Public Class Solnorix
             Else : s &= pfx & "PathName=" & fileName(fnNb, 0)
             End If
             s &= pfx & "FileType=" & fnPtr(fnNb, 3)
+            b = 0
             If b = 0 Then
                 b = flObject(fnNb).bFileLenChars
                 If flObject(fnNb).bUnicode Mod 2 = 0 Then b = b / 2
@@ -246,7 +247,7 @@ Partial Public Class Solnorix
         svUsr = "" : addBooleanToString(svUsr, suspiciousLength) : svUsr &= suspiciousMinimax
         s &= svUsr
         s &= vbCrLf & "SuspiciousLengthRatio,Value="
-        svUsr = "" : addBooleanToString(svUsr, suspiciousLengthRatio) : svUsr &= suspiciousLengthRatioValue & suspiciousLengthRatio
+        svUsr = "" : addBooleanToString(svUsr, suspiciousLengthRatio) : svUsr &= suspiciousLengthRatioValue
         s &= svUsr
         s &= vbCrLf & "SuspiciousStopWords,Ratio="
         svUsr = "" : addBooleanToString(svUsr, suspiciousStopWords) : svUsr &= suspiciousStopWordRatio
