@@ -401,6 +401,7 @@ Partial Class Solnorix
         If suspiciousMaximum <= suspiciousMinimum Or suspiciousMaximum < 10 Then
             suspiciousMinimum = 2
             suspiciousMaximum = 2000
+            suspiciousMinimax = suspiciousMinimum & "," & suspiciousMaximum
         End If
         xx = 0
         jj = 0
@@ -601,9 +602,8 @@ Partial Class Solnorix
                 If fileExists(rtfParam, False) Then
                     catGlossaryFile(whichGlo) = rtfParam
                 End If
-                ' The slice runs from "MT_Web1=" up to the start of the highest-numbered MT_Web
-                ' entry found, searching 9 down to 1. That last entry is outside the slice. If
-                ' only MT_Web1 exists, xx equals limit and nothing is taken.
+                ' The slice runs from "MT_Web1=" to the end of the line of the highest-numbered
+                ' MT_Web entry found, searching 9 down to 1. That last entry is inside the slice.
                 limit = InStr(configItem, "MT_Web1=")
                 xx = 0
                 If limit > 0 Then
@@ -612,8 +612,10 @@ Partial Class Solnorix
                         If xx > 0 Then Exit For
                     Next jj
                 End If
-                If limit > 0 And xx > limit Then
-                    configItem = Mid(configItem, limit, xx - limit)
+                If limit > 0 And xx >= limit Then
+                    jj = InStr(xx, configItem, ControlChars.Lf)
+                    If jj = 0 Then jj = Len(configItem) + 1
+                    configItem = Mid(configItem, limit, jj - limit)
                 Else
                     configItem = ""
                 End If
