@@ -949,7 +949,7 @@ Partial Public Class Solnorix
         ' A search text holding a tab is looked for forward, without the offset, whole-word or
         ' line checks, and its first occurrence is returned.
         If InStr(findText(fnNb), vbTab) > 0 Then
-            iOffset = InStr(theText, findText(fnNb))
+            iOffset = InStr(1, theText, findText(fnNb), findCase(fnNb))
             If iOffset > 1 Then
                 If InStr(iOffset - 1, theText, findText(fnNb), findCase(fnNb)) < iOffset - 1 Then
                     iOffset = 0 ' be sure that our iOffset is the most to the left of the strings' occurrences

@@ -10,7 +10,7 @@ Partial Public Class Solnorix
         ' A search text holding a tab skips the loop. Whole-word and line-at-pointer checks do not
         ' apply, and the search restarts from position 1 whatever iOffset was passed.
         If InStr(findText(fnNb), vbTab) > 0 Then
-            iOffset = InStr(theText, findText(fnNb))
+            iOffset = InStr(1, theText, findText(fnNb), findCase(fnNb))
             If iOffset > 1 Then
                 If InStr(iOffset - 1, theText, findText(fnNb), findCase(fnNb)) < iOffset - 1 Then iOffset = 0
                 If InStr(iOffset - 1, theText, findText(fnNb), findCase(fnNb)) = 0 Then iOffset = 0

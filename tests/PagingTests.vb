@@ -396,6 +396,12 @@ Public Class PagingTests
                              Key(Keys.Control Or Keys.H)
                              Assert.Contains("Source sentence [7] ", File.ReadAllText(tm))
                              Assert.Contains("haute [7]", File.ReadAllText(tm))
+                             ' Plain text holding tabs, case not matched: the target language of each entry.
+                             FR_FindText(fnNb) = vbTab & "FR-FR" & vbTab & "phrase" : FR_ReplaceText(fnNb) = vbTab & "fr-CA" & vbTab & "Phrase"
+                             replaceRegex(fnNb) = False : findCase(fnNb) = CompareMethod.Text
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Contains("Source sentence [7] " & vbTab & "fr-CA" & vbTab & "Phrase cible haute [7]" & vbTab, File.ReadAllText(tm))
+                             Assert.DoesNotContain(vbTab & "fr-FR" & vbTab, File.ReadAllText(tm))
                              CloseTab()
                          End Sub)
         Finally
