@@ -117,7 +117,7 @@ Partial Public Class Solnorix
                             AClistCnt += 1  'First word matching the root word has been saved.
                             'Let's look at the following words to see if a longer expression exists.
                             For wordsAfterIdx As Integer = srcWordsIdx + 1 To srcWordsIdx + 6
-                                If wordsAfterIdx > srcWords.Length - 1 Then Exit For
+                                If wordsAfterIdx > srcWords.Length - 1 OrElse AClistCnt > zh.Length - 1 Then Exit For
                                 wordHasUpperCase = False
                                 If Len(srcWords(wordsAfterIdx)) > 0 Then
                                     If srcWords(wordsAfterIdx).Substring(0, 1).ToUpper = srcWords(wordsAfterIdx).Substring(0, 1) Then
@@ -150,7 +150,7 @@ Partial Public Class Solnorix
                     End If
                 Next
                 If AClistCnt > 0 Then
-                    Array.Sort(zh, 0, 5)
+                    Array.Sort(zh, 0, AClistCnt)
                     For i As Integer = 0 To 5
                         If Not zh(i) Is Nothing Then
                             If zh(i).Length > 0 Then
