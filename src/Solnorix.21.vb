@@ -295,8 +295,6 @@ Partial Public Class Solnorix
             Exit Sub
         End If
 
-        fnNb = nbrTabs
-        nbrTabs += 1
         localDocument = Trim(dataBlock)
         ' The length is measured after Trim, so 100 characters or more pass. A refusal is reported
         ' as Cancel through busformReturn.
@@ -305,6 +303,8 @@ Partial Public Class Solnorix
             busformReturn = DialogResult.Cancel
             Exit Sub
         End If
+        fnNb = nbrTabs
+        nbrTabs += 1
         StripMultipleSpaces(localDocument)
         trimWhiteSpaces(localDocument, "")
 
@@ -312,7 +312,7 @@ Partial Public Class Solnorix
         ' CRLF. Without this, each existing pair would be expanded again by the CR and LF
         ' replacements. For example, "a\r\nb\nc" becomes "a<ETX>b\r\nc".
         ReplaceIfFound(localDocument, vbCrLf, ChrW(3), vbBinaryCompare) ' temporary translate CRLF into ETX
-        ReplaceIfFound(localDocument, vbCr, vbCrLf, vbBinaryCompare)  ' CR alone in CRLF
+        ReplaceIfFound(localDocument, vbCr, vbLf, vbBinaryCompare)  ' CR alone in LF, then CRLF below
         ReplaceIfFound(localDocument, vbLf, vbCrLf, vbBinaryCompare)  ' LF alone in CRLF
         ' Blank-line removal here only affects breaks made from a lone CR or LF, because the
         ' original CRLF pairs are still parked as ETX. Those are cleaned by the passes at 306
