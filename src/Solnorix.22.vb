@@ -294,7 +294,7 @@ Partial Public Class Solnorix
             Exit Sub
         End If
         HideModeless()
-        If flObject(fnNb).bStatus = 0 Then Exit Sub 'start new
+        If flObject(fnNb).bStatus = 0 Then isGridKeyDown = savisGridKeyDown : Exit Sub 'start new
         If InStr(fileName(fnNb, 0), "://") = 0 Then
             ' Entries are "name=value" separated by ";". Names without a double space, such as
             ' "Header", are drawn bold for local files.
@@ -341,6 +341,11 @@ Partial Public Class Solnorix
         i = 0  'the rows count
         myGridAux.RowTemplate.Height = reZoom(23)
         myGridAux.AllowUserToResizeRows = False
+        Static boldFont As Font
+        If boldFont Is Nothing OrElse boldFont.Name <> uiFontName OrElse boldFont.Size <> uiFontSize Then
+            If boldFont IsNot Nothing Then boldFont.Dispose()
+            boldFont = New Font(uiFontName, uiFontSize, FontStyle.Bold)
+        End If
         For j = 0 To UBound(zh) - 1
             ' The split is at the first "=" only, so a value may itself contain "=".
             k = InStr(zh(j), "=")
@@ -351,7 +356,7 @@ Partial Public Class Solnorix
                 myGridAux.Rows.Add(tuFields(0), tuFields(1), tuFields(2))
                 If InStr(tuFields(1), "  ") = 0 _
                     And InStr(fileName(fnNb, 0), "://") = 0 Then _
-                    myGridAux.Rows(i).DefaultCellStyle.Font = New Font(uiFontName, uiFontSize, FontStyle.Bold)
+                    myGridAux.Rows(i).DefaultCellStyle.Font = boldFont
                 i += 1
             End If
         Next j
@@ -548,7 +553,8 @@ Partial Public Class Solnorix
             ' Moves under 3 px are ignored to limit the number of repaints.
             If Math.Abs(newTopOfCursor - oldTopOfCursor) < 3 Then Exit Sub
             oldTopOfCursor = newTopOfCursor
-            ' Clamps the mouse so the cursor stays 2 px inside both ends of the track.
+            ' Clamps the mouse so the cursor stays 2 px inside the track's top and ends at most 2 px
+            ' past its bottom, where setScroll puts it at the file's end.
             If theMouseY - mouseCursorOffset < myScrollTop + 2 Then theMouseY = myScrollTop + mouseCursorOffset + 2
             If theMouseY + myScrollCursor.Height - mouseCursorOffset > myScrollTop + myScrollHeight + 2 Then theMouseY = myScrollTop + myScrollHeight + mouseCursorOffset - myScrollCursor.Height + 2
             myScrollCursor.Top = theMouseY - mouseCursorOffset
