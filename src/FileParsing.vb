@@ -74,7 +74,7 @@ Public Module FileParsing
         If thePath Is Nothing Then thePath = ""
         thePath = Trim(thePath)
         fileName(fnNb, 2) = "" : fileName(fnNb, 3) = "" : fileName(fnNb, 4) = ""
-        If InStr(thePath, "://") > 0 Or InStr(thePath, "@") > 0 Then Return thePath
+        If InStr(thePath, "://") > 0 Then Return thePath
         Dim cut As Integer = Math.Max(InStrRev(thePath, "\"), InStrRev(thePath, "/"))
         Dim dot As Integer = InStrRev(thePath, ".")
         If dot <= cut + 1 Then dot = 0

@@ -200,9 +200,9 @@ Partial Public Class Solnorix
 
         If zh.Length < 10 Then ReDim zh(10)
         If nbrTabs < 1 Then nbrTabs = 1
-        ' fnNb is checked against nbrTabs before nbrTabs is capped at 5.
-        If fnNb > nbrTabs Then fnNb = 1
+        ' fnNb is checked against nbrTabs after nbrTabs is capped at 5.
         If nbrTabs > 5 Then nbrTabs = 5
+        If fnNb >= nbrTabs Then fnNb = 0
         For z = 0 To MainGrid.Columns.Count - 1
             MainGrid.Columns(z).HeaderText = " "
         Next
@@ -250,9 +250,8 @@ Partial Public Class Solnorix
             mtext = tuFields(10 + z)
 
             zk = InStr(fileName(z, 0), "@")
-            ' The search starts at the "@" already found, so zk stays nonzero. Any "@" in the name
-            ' sends it to the server branch, whether or not it contains "://".
-            If zk > 0 Then zk = InStr(zk, fileName(z, 0), "@")
+            ' As above, a name goes to the server branch only when it holds both "@" and "://".
+            If zk > 0 Then zk = InStr(fileName(z, 0), "://")
             If zk = 0 Then
 
                 zk = InStrRev(fileName(z, 0), ".")
@@ -566,7 +565,7 @@ Partial Public Class Solnorix
         iconBrowse.Visible = (nbrTabs > 0)
         baseline = reZoom(21)
         ' z is the width reserved for the five search icons at the right.
-        z = reZoom(5 * reZoom(21) + reZoom(8))
+        z = 5 * reZoom(21) + reZoom(8)
         mSpace = ClientSize.Width - zs - z
         ' The address box takes 55% of the free width, and the search box gets the rest less
         ' reZoom(32).
