@@ -16,7 +16,7 @@ Partial Public Class Solnorix
         ' this change.
         savedBlockEvents = blockEvents
         blockEvents = True
-        If Not dgvVerifySelectedLineColumn(False) Then Exit Sub
+        If Not dgvVerifySelectedLineColumn(False) Then blockEvents = savedBlockEvents : Exit Sub
 
         Try
             ' Only upper bounds are checked here; any other bad fnPtr value falls into the Catch
@@ -240,7 +240,7 @@ Partial Public Class Solnorix
             If InStr(1, theStr, searchWhat + vbLf, theCase) = 0 Then Exit Sub
             locEOL = InStr(theOffset, theStr, vbLf, CompareMethod.Binary)
             Do While locEOL > 0
-                If InStr(vbCr, Mid(theStr, locEOL - 1, 1), CompareMethod.Binary) = 0 Then
+                If locEOL = 1 OrElse InStr(vbCr, Mid(theStr, locEOL - 1, 1), CompareMethod.Binary) = 0 Then
                     Mid(theStr, locEOL, 1) = Chr(6)
                 End If
                 locEOL = InStr(locEOL + 1, theStr, vbLf, CompareMethod.Binary)
