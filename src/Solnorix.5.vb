@@ -119,10 +119,10 @@ Partial Public Class Solnorix
         ' 1, so ChrW(34). The +33 keeps both above the ChrW(4) marker.
         j = CInt(lnPtr Mod 65501 + 33)
         i = singleBlockPtr.IndexOf(ChrW(j))
-        While i > 2
+        While i > 1
             j = CInt((lnPtr \ 65501) + 33)
-            If strBuildFilter(i - 1) = ChrW(j) Then
-                If strBuildFilter(i - 2) = ChrW(4) Then
+            If singleBlockPtr(i - 1) = ChrW(j) Then
+                If singleBlockPtr(i - 2) = ChrW(4) Then
                     ' Returns the index of the low character; 0 means no match.
                     Return i
                 End If
