@@ -493,7 +493,7 @@ Partial Public Class Solnorix
 
                                     If tuFields(0) Like "*[=~]*" Or InStr(tuFields(0), "x0", CompareMethod.Binary) + InStr(tuFields(0), "xx", CompareMethod.Binary) > 0 Then
                                         m = 1
-                                    ElseIf InStr(tuFields(0), "19", CompareMethod.Binary) + InStr(tuFields(0), "20", CompareMethod.Binary) = 1 Then
+                                    ElseIf InStr(tuFields(0), "19", CompareMethod.Binary) = 1 Or InStr(tuFields(0), "20", CompareMethod.Binary) = 1 Then
                                         m = 1
                                     End If
 

@@ -74,6 +74,9 @@ Public Class ParsingTests
         ini.AppendLine("File#3PathName=" & tmx).AppendLine("File#3Languages=en-US,fr-FR")
         ini.AppendLine("File#4PathName=" & tbx).AppendLine("File#4Languages=en,de").AppendLine("CurrentTab=0")
         File.WriteAllText(iniFile, ini.ToString)
+        ' A TM of 2019 with "-" in its dates and language codes too long to be checked.
+        Dim tm2019 As String = Path.Combine(dir, "tm2019.txt")
+        File.WriteAllText(tm2019, TmText().Replace("2024010", "2019031").Replace("~", "-").Replace("en-US", "sr-Latn-RS"))
 
         UiThread.StartProgram()
         Try
@@ -112,6 +115,11 @@ Public Class ParsingTests
                              Assert.Equal("Drucker", Cell(0, 1))
                              Assert.Equal("office chair", Cell(1, 0))
                              Assert.Equal("Bürostuhl", Cell(1, 1))
+                             ' Its dates make it a TM all the same: its entries show in the TM's columns.
+                             TypeInAddressBar(tm2019)
+                             Assert.Equal(1, fnPtr(fnNb, 3))
+                             Assert.Equal("sr-Latn-RS", Cell(0, 3))
+                             Assert.Equal("Hello world", Cell(0, 4))
                              CloseAllTabs()
                          End Sub)
         Finally
