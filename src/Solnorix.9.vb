@@ -194,6 +194,7 @@ Partial Public Class Solnorix
         End Select
 
         ' Below is a composite hex code for stylesheets: background color concatenated with font color
+        editorHTMLforecolor = htmlColor(editorTextForeColor)
         webSourceTerminology1 = String.Format("#{0:X2}{1:X2}{2:X2}", sourceTerminologyColor1.R, sourceTerminologyColor1.G, sourceTerminologyColor1.B) + "; color:" + editorHTMLforecolor
         webSourceTerminology2 = String.Format("#{0:X2}{1:X2}{2:X2}", sourceTerminologyColor2.R, sourceTerminologyColor2.G, sourceTerminologyColor2.B) + "; color:" + editorHTMLforecolor
 
@@ -265,6 +266,9 @@ Partial Public Class Solnorix
                 If Mid(theText, theText.Length, 1) = " " Then Mid(theText, theText.Length, 1) = "."
                 .Text = theText
                 .Visible = False
+                ' thisControl is left hidden, with its Text and MaximumSize changed. The size returned
+                ' may exceed MaximumSize only by the width adjustment below.
+                result = thisControl.Size
                 ' Ensure no cropping of text due to excess carriage return at end of string
                 If InStr(theText, vbCrLf) > 0 Then
                     If InStrRev(theText, vbCrLf) > theText.Length - 3 Then
@@ -272,9 +276,6 @@ Partial Public Class Solnorix
                     End If
                 End If
             End With
-            ' thisControl is left hidden, with its Text and MaximumSize changed. The size returned
-            ' never exceeds MaximumSize.
-            result = thisControl.Size
         End If
         Return result
     End Function
@@ -425,7 +426,7 @@ trkGrid:
 
             ' Note: tButton1 is never made visible as a group
             nextPos = -16
-            For n = 2 To 13
+            For n = 2 To 14
                 Controls("tButton" + CStr(n)).Visible = False
             Next
             Exit Sub

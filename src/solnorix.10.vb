@@ -436,7 +436,7 @@ Partial Public Class Solnorix
         MainGrid.Visible = False
         ProgressBar1.Visible = False
         LabelProgress.Visible = False
-        For k = 1 To 13    ' for xliff mode only
+        For k = 1 To 14    ' for xliff mode only
             Me.Controls("tButton" & k).Visible = False
         Next
 
