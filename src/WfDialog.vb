@@ -151,7 +151,7 @@ Public Class WfDialog
             isMouseDown = True
         End If
 
-        isMouseDown = True
+        isMouseDown = (e.Button = MouseButtons.Left)
 
 
     End Sub
