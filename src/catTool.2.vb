@@ -242,7 +242,7 @@ Partial Public Module catTool
 
         If autoMode <> 0 Then
             blockEvents = False
-            mtChannel = savedChannel
+            i = savedChannel
             mtChannel = i
         Else
             Call showTUsinPopup(False)
@@ -272,7 +272,7 @@ Partial Public Module catTool
             End If
 
             blockEvents = False
-            mtChannel = savedChannel
+            i = savedChannel
             mtChannel = i
         End If
     End Sub
@@ -345,8 +345,8 @@ Partial Public Module catTool
 
                 If InStr(1, mtProperties(jj).mtDef, freeMTname, vbTextCompare) > 0 And Len(freeMTname) > 0 Then
 
-                    If InStr(mtProperties(iChannel).mtDef, "id=XX:") +
-                        InStr(mtProperties(iChannel).mtUrl, "Please provide the URL") = 0 Then
+                    If InStr(mtProperties(jj).mtDef, "id=XX:") +
+                        InStr(mtProperties(jj).mtUrl, "Please provide the URL") = 0 Then
                         iChannel = jj
                         mtChannel = iChannel
                         mtProperties(mtChannel).mtName = freeMTid
@@ -844,7 +844,7 @@ Partial Public Module catTool
 
         If SLen > 16 Then
             If (autoMode <> 6) Then
-                If TLen / SLen < 0.5 Or TLen / SLen > 2 Then
+                If TLen / SLen >= 0.5 And TLen / SLen <= 2 Then
                     Return False
                 End If
             End If
