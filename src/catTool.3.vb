@@ -237,7 +237,7 @@ Partial Public Module catTool
                 Do While InstrWholeTerm > 1 And InStr(theWordBorder, Mid(theSegment, InstrWholeTerm, 1)) = 0
                     InstrWholeTerm = InstrWholeTerm - 1
                 Loop
-                If k <> InstrWholeTerm And InstrWholeTerm > 0 Then InstrWholeTerm = InstrWholeTerm + 1
+                If k <> InstrWholeTerm And InStr(theWordBorder, Mid(theSegment, InstrWholeTerm, 1)) > 0 Then InstrWholeTerm = InstrWholeTerm + 1
             End If
         End If
 
@@ -456,9 +456,9 @@ Partial Public Module catTool
         j = 1
         m = 1
         Do
-            ' Only the m = 1 pass swaps, so both passes take tokens from the target and look them
-            ' up as whole words in the space-padded source.
-            If m = 1 Then 'do it once, swapping the target and source 04/03
+            ' Each pass swaps, so the first pass takes tokens from the target and looks them up as
+            ' whole words in the space-padded source, and the second does the reverse.
+            If m < 3 Then 'swapping the target and source on each pass 04/03
                 s2 = targetSeg
                 targetSeg = sourceSeg
                 sourceSeg = s2

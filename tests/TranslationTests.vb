@@ -392,7 +392,7 @@ Public Class TranslationTests
     <Fact>
     Public Sub QACheckListsEachSegmentsProblemsOrSaysThereAreNone()
         Dim dir As String = NewDir()
-        Dim faulty As String = MakeXliff(dir, "faulty.xlf", "See the report.", "Voir la page 12 du rapport", "Good morning.", "Bonjour.")
+        Dim faulty As String = MakeXliff(dir, "faulty.xlf", "See the report.", "Voir la page 12 du rapport", "Good morning.", "Bonjour.", "See page 34.", "Voir la page.")
         Dim clean As String = MakeXliff(dir, "clean.xlf", "Good morning.", "Bonjour.")
         UiThread.StartProgram()
         Try
@@ -406,6 +406,8 @@ Public Class TranslationTests
                              Dim report As String = String.Join(vbLf, qa.dgvGlo.Rows.Cast(Of DataGridViewRow).Select(Function(r) r.Cells(1).Value & ""))
                              Assert.Contains("12", report)
                              Assert.Contains("punctuation", report)
+                             ' A number of the source that the target lacks is reported too.
+                             Assert.Matches("Untranslatable +34 ", report)
                              Assert.DoesNotContain("Bonjour.", report)
                              For r As Integer = 0 To qa.dgvGlo.Rows.Count - 1
                                  Assert.True(CellShowsText(1, r, qa.dgvGlo), "report row " & r)
