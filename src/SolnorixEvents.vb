@@ -126,7 +126,7 @@ Partial Public Class Solnorix
                 mtChannel = ch
                 If dropReply Then autoMode = -2
                 getMTafterSend(False)
-                ' doMachineTranslate leaves its busy flags raised when it drops a reply.
+                ' The drop mode (-2) is undone here; doMachineTranslate restores its own flags.
                 autoMode = savedMode : vbBusy = savedBusy : blockEvents = savedBlock
                 If MTstatus(ch) = 2 And MTfetches(ch) <= 90 Then waiting = True
             End If

@@ -17,7 +17,7 @@ Partial Public Module catTool
                 mtChannel = oldMTchannel : vbBusy = oldVBbusy : blockEvents = oldblockEvents : dgvKeyPressed = oldKeyPressed : Exit Sub
             End If
             translatedSegment = getMachineTranslate()
-            If autoMode = -2 Then autoMode = 0 : Exit Sub
+            If autoMode = -2 Then autoMode = 0 : mtChannel = oldMTchannel : vbBusy = oldVBbusy : blockEvents = oldblockEvents : dgvKeyPressed = oldKeyPressed : Exit Sub
             If translatedSegment.Length > 1 Then
                 If autoMode = 5 Then
                     targetDocAfterMT = targetDocAfterMT & translatedSegment & " " & vbNewLine
@@ -478,6 +478,7 @@ skipThis:
         Else
             theDiv = grabTagWithAttribute(theText, "<div", " id=""seg""", False, 1)
             startMark = InStr(theText, theDiv)
+            If Len(theDiv) < 1 Then startMark = 0
             If startMark > 0 Then startMark = InStr(startMark, theText, ">") + 1
             If startMark > 1 Then endMark = InStr(startMark, theText, "</div>", CompareMethod.Text)
             If startMark > 1 And endMark > startMark Then
