@@ -146,7 +146,7 @@ Partial Public Module catTool
             theJob = 7 : Solnorix.processEntireFile("Indexing the TM") : If strBuild1 Is Nothing Then thisTMindex(0) = "" Else thisTMindex(0) = strBuild1.ToString
             ' After a full rebuild, the pending additions are already included, so they are
             ' cleared.
-            updateTMIndex() : thisTMindex(1) = SOH & SOH : RefreshLenOfFile()
+            thisTMindex(1) = SOH & SOH : updateTMIndex() : RefreshLenOfFile()
 
         Catch ex As Exception
         End Try
@@ -167,7 +167,7 @@ Partial Public Module catTool
         fnwas = fnNb : fnNb = mtFnnb : RefreshLenOfFile()
         ' The SOH & SOH placeholder has length 2, so only entries added since the last write
         ' are appended to the main index.
-        If thisTMindex(1).Length > 2 Then thisTMindex(0) = thisTMindex(0) & thisTMindex(1)
+        If thisTMindex(1).Length > 2 Then thisTMindex(0) = thisTMindex(0) & thisTMindex(1) : thisTMindex(1) = SOH & SOH
 
         'BUILD THE IDX FILE from the raw TMindex
         fnNb = 7 : If InStr(1, TMpath, ".txt", CompareMethod.Text) > 0 Then fileName(7, 0) = Replace(TMpath, ".txt", ".ltx", 1, -1, CompareMethod.Text) Else fileName(7, 0) = TMpath
@@ -323,6 +323,7 @@ catRetain:
                     If InStr(1, docSourceRawNoTags, Mid(CurSource, 1, pos), CompareMethod.Text) > 0 Then curScore += 1
                     If InStr(1, docSourceRawNoTags, Mid(CurSource, pos, pos), CompareMethod.Text) > 0 Then curScore += 1
                     If InStr(1, docSourceRawNoTags, Mid(CurSource, pos * 2, pos), CompareMethod.Text) > 0 Then curScore += 1
+                    catScore = curScore
                 End If
             End If
         End If

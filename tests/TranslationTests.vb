@@ -229,7 +229,14 @@ Public Class TranslationTests
                              Key(Keys.Control Or Keys.Home)
                              Assert.Equal({"Bonjour le monde.", "This is a test."}, Targets)
                              Assert.Equal("Bonjour le monde.", Main.MainGrid.Rows(0).Cells(gridTargetIdx).Value.ToString.Trim)
+                             ' It opens and closes again, unchanged.
+                             Key(Keys.Alt Or Keys.Down)
+                             Assert.True(Main.WebBrowserTarget.Visible)
+                             EditorKey(Keys.Alt Or Keys.End)
                          End Sub)
+            ' The TM's index holds each of its three units once.
+            Dim index As String = File.ReadAllText(Path.ChangeExtension(tm, ".ltx"))
+            Assert.Equal(3, index.Split(ChrW(2)).Length - 1)
             Dim memory As String = File.ReadAllText(tm)
             Assert.Contains(vbTab & "This is a test." & vbTab & "fr-FR" & vbTab & "This is a test." & vbTab, memory)
             Assert.Equal(1, Text.RegularExpressions.Regex.Matches(memory, "Bonjour le monde").Count)
