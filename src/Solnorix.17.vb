@@ -763,7 +763,7 @@ Partial Public Class Solnorix
             zh(6) = catTool.getTargetFromMtedTU(theSeg)
         End If
 
-        If zh.Length < 6 Then Return ""
+        If zh.Length < 7 Then Return ""
         If zh(6) Is Nothing Then zh(6) = ""
         ' A target shorter than 2 characters counts as no target.
         If zh(6).Length < 2 Then Return ""

@@ -305,7 +305,7 @@ Partial Public Module catTool
             zg = Split(Mid(zh(j), 4), vbTab)
             If catRemoteInitialTU.Length < 1 Then catRemoteInitialTU = Mid(zh(j), 4)
 
-            If zg.Length > 5 Then
+            If zg.Length > 6 Then
                 tmTUs(k) = "RT " & Mid(zh(j), 1, 3) & convertWFCtagsToXLIFF(zg(6)) & Chr(3) & Mid(zh(j), 4)
                 k += 1
                 ' The list starts and ends with a tab, so each target can be found as tab, target,
