@@ -265,7 +265,7 @@ Partial Public Module catTool
                         End If
 
                         If catSourceTailTag.Length > 0 Then
-                            tailTag = vbCrLf & catSourceTailTag
+                            tailTag = tailTag & vbCrLf & catSourceTailTag
                         End If
                     Else
                         translatableSegment = True
@@ -359,7 +359,7 @@ Partial Public Module catTool
             If xPos + 5 > thePar.Length - 1 Then lastTag = Mid(thePar, startLoc, xPos - startLoc + 5)
         End If
         If firstTag.Length > 0 Then strT = Mid(strT, firstTag.Length + 1)
-        If lastTag.Length > 0 Then strT = Mid(strT, startLoc - 1)
+        If lastTag.Length > 0 Then strT = Left(strT, Math.Max(0, startLoc - 1 - firstTag.Length))
     End Sub
 
     Public Sub preserveSpacesInRuns(ByRef thePar As String)
@@ -475,6 +475,7 @@ Partial Public Module catTool
         ' tU is still empty here, so a blob starting with "start" in any case returns before
         ' anything changes.
         If InStr(theBlob, "start", CompareMethod.Text) = 1 And Len(tU) < 7 Then Exit Sub
+        If theBlob.Trim.Length < 2 Then Exit Sub
         Solnorix.Timer1.Stop()
         timerIsStarted = False
         catMinimalSetup = True
@@ -483,7 +484,6 @@ Partial Public Module catTool
         nextUsableMT(w)
         autoMode = 0
         mtChannel = w
-        If theBlob.Trim.Length < 2 Then Exit Sub
         sourceChunkToMT = theBlob
         originalDocToMT = sourceChunkToMT
         originalDocPtTags = sourceChunkToMT
