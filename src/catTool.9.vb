@@ -293,8 +293,10 @@ Partial Public Module catTool
             ' Undoes the red bold tag highlight left by the previous refresh before new rows are
             ' written.
             If qaLastRedCell > -1 And .Rows.Count > qaLastRedCell Then
-                .Rows(qaLastRedCell).Cells(1).Style.ForeColor = .Rows(1).Cells(0).Style.ForeColor
-                .Rows(qaLastRedCell).Cells(1).Style.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)
+                For qaLines = 0 To .Rows.Count - 1
+                    .Rows(qaLines).Cells(1).Style.ForeColor = .Rows(1).Cells(0).Style.ForeColor
+                    .Rows(qaLines).Cells(1).Style.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)
+                Next
                 qaLastRedCell = -1
 
             End If
@@ -435,8 +437,8 @@ Partial Public Module catTool
 
         End If
 
-        ' In mode 7, marks tag errors in red bold. Only the last marked row is remembered, for the
-        ' reset on the next refresh.
+        ' In mode 7, marks tag errors in red bold. The last marked row is remembered, so the next
+        ' refresh knows to reset the marks.
         If InStr(zh(1), "Tag ") > 0 And autoMode = 7 Then
             QAform.dgvGlo.Rows(rowID).Cells(1).Style.ForeColor = Color.Red
             QAform.dgvGlo.Rows(rowID).Cells(1).Style.Font = New Font(uiFontName, uiFontSize, FontStyle.Bold)
