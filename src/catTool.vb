@@ -89,7 +89,7 @@ Partial Public Module catTool
 
 
 		' zh is shared and replaced by Split results elsewhere, so it is regrown before reuse.
-		If zh.Length < 900 Then ReDim zh(999)
+		If zh.Length < 1000 Then ReDim zh(999)
 		oneWord = srcWords(totalWordsx).ToLower
 		' Words under 5 letters must match a whole index word; longer ones match on their first 4
 		' letters.
@@ -128,7 +128,7 @@ Partial Public Module catTool
 					' A star after the second character marks a prefix term, matched against the
 					' start of the source word.
 					foundFirstComma = intWord.IndexOf("*")
-					twoWordsInc = (oneWord.IndexOf(intWord.Substring(0, foundFirstComma - 1), StringComparison.OrdinalIgnoreCase) = 0)
+					twoWordsInc = (oneWord.IndexOf(intWord.Substring(0, foundFirstComma), StringComparison.OrdinalIgnoreCase) = 0)
 				Else
 					twoWordsInc = (InStr(intWord, " ") > 0)
 					If twoWordsInc Then
@@ -146,7 +146,7 @@ Partial Public Module catTool
 					zh(subTotal) = (103 - intWord.Length) & intWord & ChrW(7) & Mid(CatGloContent(whichGlo), p + 1, (j - p - 1))
 					subTotal += 1
 				End If
-				If subTotal > 998 Then Exit Do
+				If subTotal > 997 Then Exit Do
 			End If
 			If faster Then
 				p = nextWholeWord(p + 1)
@@ -161,8 +161,8 @@ Partial Public Module catTool
 		zh(subTotal + 1) = ""
 		subTotal -= 1
 		If subTotal < 0 Then Exit Sub
-		If subTotal > 0 Then Array.Sort(zh, 0, subTotal)
-		If zg.Length < 900 Then ReDim zg(999)
+		If subTotal > 0 Then Array.Sort(zh, 0, subTotal + 1)
+		If zg.Length < 1000 Then ReDim zg(999)
 		subTotal = 0
 
 		p = 0
@@ -172,7 +172,7 @@ Partial Public Module catTool
 			j = zh(p).IndexOf(ChrW(7))
 			If j = 0 Then j = zh(p).Length - 1
 			intWord = rankCandidate(totalWordsx, zh(p).Substring(2))
-			If Len(zh(p)) > 0 Then
+			If Len(intWord) > 0 Then
 				zg(subTotal) = intWord
 				subTotal += 1
 			End If
@@ -223,7 +223,7 @@ Partial Public Module catTool
 		Next p
 
 		subTotal -= 1
-		If subTotal > 0 Then Array.Sort(zg, 0, subTotal)
+		If subTotal > 0 Then Array.Sort(zg, 0, subTotal + 1)
 
 		j = 0
 		l = 0

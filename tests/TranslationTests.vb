@@ -368,8 +368,9 @@ Public Class TranslationTests
     Public Sub GlossaryTermsOfFourLettersOrLessAreFoundInTheSegment()
         Dim dir As String = NewDir()
         Dim glossary As String = Path.Combine(dir, "client.txt")
-        File.WriteAllText(glossary, "!Solnorix Glossary" & vbTab & "!JB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000002" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & vbCrLf & "team" & vbTab & "équipe" & StrDup(4, vbTab) & vbCrLf & "meets" & vbTab & "se réunit" & StrDup(4, vbTab) & vbCrLf)
-        Dim docx As String = MakeDocx(dir, "<w:r><w:t>Our team meets today.</w:t></w:r>")
+        File.WriteAllText(glossary, "!Solnorix Glossary" & vbTab & "!JB" & vbTab & "!S=0000000000" & vbTab & "!en-US" & vbTab & "!L=0000000002" & vbTab & "!fr-FR" & vbTab & "!M=0000000000" & vbCrLf & "team" & vbTab & "équipe" & StrDup(4, vbTab) & vbCrLf & "meets" & vbTab & "se réunit" & StrDup(4, vbTab) & vbCrLf &
+                          "tran*" & vbTab & "transp." & StrDup(4, vbTab) & vbCrLf & "trans" & vbTab & "trad." & StrDup(4, vbTab) & vbCrLf)
+        Dim docx As String = MakeDocx(dir, "<w:r><w:t>Our team meets today about the translation.</w:t></w:r>")
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
@@ -378,6 +379,8 @@ Public Class TranslationTests
                              OpenFirstSegment(docx)
                              Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("équipe"))
                              Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("se réunit"))
+                             ' A term that fits the word is kept after one sorted before it that does not ("tran*" for "translation").
+                             Assert.Contains(foundEntries, Function(f) f IsNot Nothing AndAlso f.Contains("trad."))
                              EditorKey(Keys.Alt Or Keys.End)
                          End Sub)
         Finally
