@@ -84,6 +84,7 @@ Partial Public Module catTool
         If InStr(1, theSeg, "&lt;A", vbTextCompare) > 0 Then theSeg = Replace(theSeg, "&lt;A", "<A", , , vbTextCompare) : e1 = 1
         If InStr(1, theSeg, "&lt;B", vbTextCompare) > 0 Then theSeg = Replace(theSeg, "&lt;B", "<B", , , vbTextCompare) : e1 = 1
         If InStr(1, theSeg, "&lt;C", vbTextCompare) > 0 Then theSeg = Replace(theSeg, "&lt;C", "<C", , , vbTextCompare) : e1 = 1
+        If InStr(1, theSeg, "&lt;D", vbTextCompare) > 0 Then theSeg = Replace(theSeg, "&lt;D", "<D", , , vbTextCompare) : e1 = 1
         If e1 = 1 Then theSeg = Replace(theSeg, "&gt;", ">", , , vbTextCompare)
 
         If InStr(1, theSeg, "&nbsp;", vbTextCompare) > 0 Then
