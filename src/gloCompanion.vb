@@ -70,9 +70,8 @@ Public Class gloCompanion
                 Exit For
             End If
         Next i
-        ' gloItems holds only the last entry read, so an empty scan or a short last entry shows
-        ' the hint.
-        If Len(gloItems) < 4 Then
+        ' i stays 0 only when no entry was read, so only an empty scan shows the hint.
+        If i = 0 Then
             gloItems = "No matching terminology to display, or no opened segment to look up."
             c = c & "<tr><td STYLE=""background-color:" & ConcordanceState.htmlColor(ConcordanceState.gridBackColor) & ";"">" & gloItems & "</td></tr>"
         End If
@@ -87,6 +86,14 @@ Public Class gloCompanion
 
     Private Sub gloCompanion_ResizeEnd(sender As Object, e As EventArgs) Handles Me.ResizeEnd
         resizeBrowser()
+    End Sub
+
+    Private lastWindowState As FormWindowState = FormWindowState.Normal
+
+    Private Sub gloCompanion_Resize(sender As Object, e As EventArgs) Handles Me.Resize
+        If Me.WindowState = lastWindowState Then Exit Sub
+        lastWindowState = Me.WindowState
+        If Me.WindowState <> FormWindowState.Minimized Then resizeBrowser()
     End Sub
 
     Private Sub gloCompanion_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing

@@ -134,6 +134,14 @@ Public Class tmCompanion
     Private Sub tmCompanion_ResizeEnd(sender As Object, e As EventArgs) Handles MyBase.ResizeEnd
         resizeBrowser()
     End Sub
+
+    Private lastWindowState As FormWindowState = FormWindowState.Normal
+
+    Private Sub tmCompanion_Resize(sender As Object, e As EventArgs) Handles MyBase.Resize
+        If Me.WindowState = lastWindowState Then Exit Sub
+        lastWindowState = Me.WindowState
+        If Me.WindowState <> FormWindowState.Minimized Then resizeBrowser()
+    End Sub
     Private Sub tmCompanion_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
         ' Closing while events are blocked leaves catShowTMcompanion unchanged.
         If blockEvents Then Exit Sub
