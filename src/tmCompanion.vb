@@ -47,7 +47,7 @@ Public Class tmCompanion
         tmp1 = "" : tmp2 = "" : tmp3 = "" : tmp_old = ""
         blockEvents = True
         tmp2 = htmlHeader + bodyHTML
-        Me.Left = 10 : Me.Top = 10
+        If busFormDialogName <> "TmCompanion" Then Me.Left = 10 : Me.Top = 10
         With WebBrowserTM
             .Height = Me.ClientSize.Height - 4
             .Width = Me.ClientSize.Width : .Left = 0 : .Top = 0
@@ -130,6 +130,9 @@ Public Class tmCompanion
     Private Sub mtCompanion_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Me.Icon = Drawing.Icon.FromHandle(gloCompanion.Icon.Handle)
         resetControls(Me)
+        ' Under Mono, Shown runs inside Show() while the caller still holds blockEvents, and exits:
+        ' the saved place is applied here.
+        If busFormDialogName = "TmCompanion" And companionsPos(2) > 0 Then Me.Left = Math.Min(Math.Max(companionsPos(0), 0), 2000) : Me.Top = Math.Min(Math.Max(companionsPos(1), 0), 2000)
     End Sub
     Private Sub tmCompanion_ResizeEnd(sender As Object, e As EventArgs) Handles MyBase.ResizeEnd
         resizeBrowser()
