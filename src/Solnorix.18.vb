@@ -511,7 +511,7 @@ Partial Public Class Solnorix
         End If
         blockEvents = False
     End Sub
-    Private Sub dataGridView1_ColumnWidthChanged(sender As Object, e As DataGridViewColumnEventArgs) Handles MainGrid.ColumnWidthChanged
+    Private Sub DGV_ColumnWidthChanged(sender As Object, e As DataGridViewColumnEventArgs) Handles MainGrid.ColumnWidthChanged
         ' Resizing cells! message
         If blockEvents = True Or MainGrid.Visible = False Then Exit Sub
         showHelp(2, "Column resizing", "To reset column widths, right-click a column header.", MsgBoxStyle.OkOnly, "")

@@ -162,7 +162,7 @@ Partial Public Class Solnorix
         displayEditorPage(True, False)
     End Sub
 
-    Private Sub dataGridView1_ColumnHeaderMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles MainGrid.ColumnHeaderMouseClick
+    Private Sub DGV_ColumnHeaderMouseClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles MainGrid.ColumnHeaderMouseClick
         If vbBusy And blockEvents And isPcom Then Exit Sub
         HideModeless()
         'equalize or reset columns

@@ -239,7 +239,7 @@ Partial Public Class Solnorix
         redrawEditor()
     End Sub
 
-    Private Sub DataGridView1_Cell(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles MainGrid.CellPainting
+    Private Sub DGV_CellPainting(sender As Object, e As DataGridViewCellPaintingEventArgs) Handles MainGrid.CellPainting
         Dim fnd As Integer
         Dim curText As String
         Dim j As Integer
@@ -653,7 +653,7 @@ paintThatCellsubBlock:
         enterCellEdit()
     End Sub
 
-    Private Sub DataGridView1_SelectionChanged(sender As Object, e As EventArgs) Handles MainGrid.SelectionChanged
+    Private Sub DGV_SelectionChanged(sender As Object, e As EventArgs) Handles MainGrid.SelectionChanged
         ' Under Mono the grid moves its own current cell after the key handler: its move is put back on fnPtr.
         ' A click moves it too, also while a key's release went to a dialog: the click's cell stays.
         If isGridKeyDown Then
