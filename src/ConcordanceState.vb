@@ -337,7 +337,7 @@ Public Module ConcordanceState
     Public userInformed As Boolean
     Public editHadUnicodeArrows As Boolean
     Public highlightedTextBackground As Color
-    Public dg2IDX As Integer
+    Public suggestionRowIdx As Integer
     Public filterField(32) As Integer
     Public filterOperator(32) As Integer
     Public wasMeasuredText As String = ""

@@ -230,7 +230,7 @@ Partial Public Class Solnorix
             If IDX > .Rows.Count - 1 Then IDX = 0
             If IDX < .Rows.Count Then
                 .Rows(IDX).Selected = True
-                dg2IDX = IDX
+                suggestionRowIdx = IDX
             End If
         End With
     End Sub

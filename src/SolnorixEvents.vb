@@ -292,7 +292,7 @@ Partial Public Class Solnorix
         Dim s As String = ""
         If DataGridView1.Rows(rowIdx).Tag IsNot Nothing Then s = DataGridView1.Rows(rowIdx).Tag.ToString
         If InStr(s, Chr(3)) > 0 Then s = Mid(s, InStr(s, Chr(3)) + 1)
-        dg2IDX = rowIdx
+        suggestionRowIdx = rowIdx
         ' A TM or MT suggestion now fills the target, as a pre-fill does.
         If acListType = 1 Then catWasPrefilled = True
         catTool.pasteTextAtCursor(s)

@@ -32,7 +32,7 @@ Partial Public Class Solnorix
                         If i >= 0 And i < DataGridView1.Rows.Count Then
                             DataGridView1.ClearSelection()
                             DataGridView1.Rows(i).Selected = True
-                            dg2IDX = i
+                            suggestionRowIdx = i
                         End If
                         Exit Try
                     Case Keys.Enter

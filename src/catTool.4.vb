@@ -298,7 +298,7 @@ skipThis:
         Dim txCounter As Integer = 0
         ' A hidden grid starts empty, while a visible one is updated in place.
         If Not Solnorix.DataGridView1.Visible Then Solnorix.DataGridView1.Rows.Clear()
-        dg2IDX = Solnorix.getSelectedCellRowIndex(Solnorix.DataGridView1)
+        suggestionRowIdx = Solnorix.getSelectedCellRowIndex(Solnorix.DataGridView1)
         If Not onlyMT Then
             For myCounter = 0 To 19
                 ' Memory entries are packed from index 0, and the first one under ten characters
@@ -320,7 +320,7 @@ skipThis:
                 txCounter += 1
             End If
         Next
-        If txCounter > 0 Then acListType = 1 : showPopup(dg2IDX)
+        If txCounter > 0 Then acListType = 1 : showPopup(suggestionRowIdx)
     End Sub
     Public Sub getWordsFromString(theString As String)
         ' remove all PlusTools tags to define Clean Words
