@@ -17,7 +17,7 @@ Partial Public Class Solnorix
         Dim lengthSofar, testcontent As Long
         Dim msg As String = ""
         Dim msgSuffix As String = ""
-        Dim msgInfection As String = ""
+        Dim filterKeysHint As String = ""
         If fnPtr(fnNb, 0) < 0 Then fnPtr(fnNb, 0) = 0
 
         ' Values above 1 freeze the status bar. A value of 1 restores the normal color once and
@@ -76,18 +76,18 @@ Partial Public Class Solnorix
 
         ToolStripStatusLabel1.Tag = ""
         If FilterIsApplied(fnNb) = 1 Then
-            msgInfection = "     Ctrl+C: Copy selected    Ctrl+Del: Delete selected."
+            filterKeysHint = "     Ctrl+C: Copy selected    Ctrl+Del: Delete selected."
             Select Case typeOfFilter(fnNb)
                 Case 1, 2  ' segment as a tab
-                    msg = Replace(getFilterNote(), vbCrLf, Space(3)) & msgInfection
+                    msg = Replace(getFilterNote(), vbCrLf, Space(3)) & filterKeysHint
                 Case 3
-                    msg = "Redundant filter" & msgInfection
+                    msg = "Redundant filter" & filterKeysHint
                 Case 7  ' list suspect TU
                     lineStatusAndSplit(MainGrid.Rows(fnPtr(fnNb, 0)).Tag.ToString, True)
                     msg = " "
                     msgSuffix = " "
                     isSuspiciousTU(MainGrid.Rows(fnPtr(fnNb, 0)).Tag.ToString, msg, msgSuffix)
-                    msg = msg & "  " & msgSuffix & msgInfection
+                    msg = msg & "  " & msgSuffix & filterKeysHint
             End Select
         Else
             If fnPtr(fnNb, 3) = 5 Then  ' we showing the concordance file
