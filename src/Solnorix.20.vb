@@ -487,7 +487,7 @@ Partial Public Class Solnorix
     Public Sub userOpensFile(ByVal theFileName As String)
         Dim p As Integer
         Dim p1 As Integer
-        Dim wfsx As String = ""
+        Dim xliffFileName As String = ""
 
         ' A URL returns here without removing the tab slot, unlike the other rejections.
         If InStr(theFileName, "://", CompareMethod.Binary) > 0 Then
@@ -579,9 +579,9 @@ Partial Public Class Solnorix
             setCatMinimalMT()
             showHelp(12, "Opening a file for translation", "Do not rename or move~~   " & shortPathFile(theFileName, 60) & "~~" & "during the translation process!" & "~Opening it only for viewing is fine.~~It will be needed when translation is done.~~", MsgBoxStyle.OkOnly, "")
             fileName(fnNb, 0) = theFileName
-            extractZipped(theFileName, wfsx)
-            ' The tab name is built from wfsx after extractZipped, not from the DOCX path.
-            fileName(fnNb, 0) = makeFileName(wfsx)
+            extractZipped(theFileName, xliffFileName)
+            ' The tab name is built from xliffFileName after extractZipped, not from the DOCX path.
+            fileName(fnNb, 0) = makeFileName(xliffFileName)
             If catPretranslateOnOpen Then
                 ' A value of 2 selects the in-progress message; any other value reports the
                 ' document as fully pre-translated.
