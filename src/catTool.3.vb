@@ -449,10 +449,10 @@ Partial Public Module catTool
         k = 1
         If InStr(sourceSeg, lessThan) > 0 Then sourceSeg = removePlusToolsTags(sourceSeg, False)
         If InStr(targetSeg, lessThan) > 0 Then targetSeg = removePlusToolsTags(targetSeg, False)
-        ' anodizeSegmentPlaceables refills the shared zh array, so both calls must run before the
+        ' reduceNumberTokensToDigits refills the shared zh array, so both calls must run before the
         ' Split below that this loop reads.
-        anodizeSegmentPlaceables(sourceSeg)
-        anodizeSegmentPlaceables(targetSeg)
+        reduceNumberTokensToDigits(sourceSeg)
+        reduceNumberTokensToDigits(targetSeg)
         j = 1
         m = 1
         Do
@@ -683,7 +683,7 @@ Partial Public Module catTool
     ''' that token text throughout theSeg. Example: "$1,250.00" becomes "125000" and "v2" becomes
     ''' "2". Tokens with no digit are left as they are.
     ''' </summary>
-    Public Sub anodizeSegmentPlaceables(ByRef theSeg As String)
+    Public Sub reduceNumberTokensToDigits(ByRef theSeg As String)
         Dim j As Integer
         Dim k As Integer
         Dim m As Integer
