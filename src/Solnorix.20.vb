@@ -214,7 +214,7 @@ Partial Public Class Solnorix
         End If
     End Sub
 
-    Public Sub setFunkyIcon(ByVal myLabel As Label, ByVal localFileType As Integer)
+    Public Sub setTabIcon(ByVal myLabel As Label, ByVal localFileType As Integer)
         If noIconsOnTabs Then
             myLabel.Image = Nothing
             Exit Sub

@@ -477,15 +477,15 @@ Partial Public Class Solnorix
                 ' Only tabs 0 to 4 exist, matching the cap of five tabs.
                 Select Case z
                     Case 0
-                        setFunkyIcon(Me.tabLabel0, fnPtr(z, 3))
+                        setTabIcon(Me.tabLabel0, fnPtr(z, 3))
                     Case 1
-                        setFunkyIcon(Me.tabLabel1, fnPtr(z, 3))
+                        setTabIcon(Me.tabLabel1, fnPtr(z, 3))
                     Case 2
-                        setFunkyIcon(Me.tabLabel2, fnPtr(z, 3))
+                        setTabIcon(Me.tabLabel2, fnPtr(z, 3))
                     Case 3
-                        setFunkyIcon(Me.tabLabel3, fnPtr(z, 3))
+                        setTabIcon(Me.tabLabel3, fnPtr(z, 3))
                     Case 4
-                        setFunkyIcon(Me.tabLabel4, fnPtr(z, 3))
+                        setTabIcon(Me.tabLabel4, fnPtr(z, 3))
                 End Select
                 ToolTip1.SetToolTip(Controls(.Name), tuFields(30 + z))
                 ' After the loop this holds the right edge of the last tab, which tabSeps uses.
