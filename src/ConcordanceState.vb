@@ -437,7 +437,7 @@ Public Module ConcordanceState
     Public buttonDefaultBackColor As Color
     Public buttonDefaultForeColor As Color
     Public busFormDialogTab As Integer
-    Public Untick As Boolean
+    Public skipNextTick As Boolean
     Public needsFocusToTarget As Boolean
     Public boxXY As Size
     Public findSelected(22) As Boolean

@@ -870,7 +870,7 @@ Partial Public Class Solnorix
                 ' The target is pre-filled only when the browser target is still empty.
                 If Len(targetAsSeenInBrowser) < 1 Then preFillTarget(targetAsSeenInBrowser)
 
-                Untick = True
+                skipNextTick = True
                 If Not userInformed Then informUser()
 
                 If isFirstSegment > 0 Then

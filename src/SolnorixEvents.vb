@@ -49,8 +49,8 @@ Partial Public Class Solnorix
             Dim mtTime As Boolean = (Now - lastTick).TotalMilliseconds >= 250
             If mtTime Then lastTick = Now
             If WebBrowserTarget.Visible And autoMode = 0 Then
-                If Untick Then
-                    Untick = False          ' the segment's page settles during the first tick
+                If skipNextTick Then
+                    skipNextTick = False          ' the segment's page settles during the first tick
                 ElseIf needsFocusToTarget Then
                     needsFocusToTarget = False
                     setActiveControl()
