@@ -884,14 +884,14 @@ Public Class filterTest
     Private Sub TextBox_TextChanged(ByVal sender As Object, ByVal e As EventArgs) _
     Handles TextBox2.TextChanged, TextBox1.TextChanged
         If blockEvents Then Exit Sub
-        Dim foo1, foo2 As Integer
+        Dim sourceChars, targetChars As Integer
         Dim temp As String = TextBox1.Text
 
         If filterDialog = "align" Then
             ' While the prompt is still shown, a box counts as 0 characters.
-            If InStr(temp, "maximum of 500,000 characters (approximately") > 0 Then foo1 = 0 Else foo1 = TextBox1.TextLength
-            If InStr(TextBox2.Text, "maximum of 500,000 characters (approximately") > 0 Then foo2 = 0 Else foo2 = TextBox2.TextLength
-            Me.Text = "PlusTools Aligner   (" & CStr(foo1) & " source characters ~" & Str(foo2) & " target characters)"
+            If InStr(temp, "maximum of 500,000 characters (approximately") > 0 Then sourceChars = 0 Else sourceChars = TextBox1.TextLength
+            If InStr(TextBox2.Text, "maximum of 500,000 characters (approximately") > 0 Then targetChars = 0 Else targetChars = TextBox2.TextLength
+            Me.Text = "PlusTools Aligner   (" & CStr(sourceChars) & " source characters ~" & Str(targetChars) & " target characters)"
         End If
 
         If filterDialog = "clipTranslate" Then        'toggle mode on/off with commands start/stop
