@@ -678,8 +678,8 @@ Partial Class Solnorix
         '@@ =================== ADDRESS BOX INIT ==================
         blockEvents = False
         If isMacMode = False And isReallyMac = False Then
-            Dim xStrCol As System.Windows.Forms.AutoCompleteStringCollection
-            xStrCol = New System.Windows.Forms.AutoCompleteStringCollection
+            Dim addressCompletions As System.Windows.Forms.AutoCompleteStringCollection
+            addressCompletions = New System.Windows.Forms.AutoCompleteStringCollection
             addressBox.AutoCompleteSource = AutoCompleteSource.None
             addressBox.AutoCompleteSource = AutoCompleteSource.CustomSource
             addressBox.AutoCompleteCustomSource.Clear()
@@ -693,7 +693,7 @@ Partial Class Solnorix
                 Do
                     If xx < recentFiles.Length Then
                         If Len(recentFiles(xx)) > 0 Then
-                            xStrCol.Add(recentFiles(xx))
+                            addressCompletions.Add(recentFiles(xx))
                             jj += 1
                             configItem &= recentFiles(xx) & vbTab
                         End If
@@ -714,7 +714,7 @@ Partial Class Solnorix
             End If
             If Len(rtfParam) < 1 Then rtfParam = applicationDir
             If Len(rtfParam) < 1 Then rtfParam = CurDir()
-            xStrCol.Add("xx")
+            addressCompletions.Add("xx")
             Try
                 ' An unreadable folder falls back to listing the application folder.
                 zh = System.IO.Directory.GetFiles(rtfParam)
@@ -739,21 +739,21 @@ Partial Class Solnorix
                         If InStr(xx, xList, "_") = xx Then xList = ""
                     End If
                     If Len(xList) > 0 And InStr(1, configItem, xList & vbTab, CompareMethod.Text) = 0 Then
-                        xStrCol.Add(xList)
+                        addressCompletions.Add(xList)
                         jj += 1
                     End If
                 End If
             Next xList
 
-            If xStrCol.Count > 0 Then xStrCol(0).Remove(0, 1)
-            If xStrCol.Count > 0 Then
+            If addressCompletions.Count > 0 Then addressCompletions(0).Remove(0, 1)
+            If addressCompletions.Count > 0 Then
                 Try
-                    addressBox.AutoCompleteCustomSource = xStrCol
+                    addressBox.AutoCompleteCustomSource = addressCompletions
                 Catch ex As Exception
                     If isDebugger = True Then MsgBox("Error in AddresBox AutoComplete")
                 End Try
             End If
-            xStrCol = Nothing
+            addressCompletions = Nothing
         End If
 
         ' This runs last, so a user name containing "MaC!" (case-sensitive) forces Mac mode over
