@@ -219,7 +219,7 @@ Public Module FileEngine
             If parts.Length <= fieldIdx Then
                 ' Trailing fields cut off by a trim come back empty; a line end stays at the end.
                 Dim eol As String = ""
-                p = endOfText(parts(parts.Length - 1))
+                p = fieldTextEnd(parts(parts.Length - 1))
                 If p > 0 Then eol = Mid(parts(parts.Length - 1), p) : parts(parts.Length - 1) = Mid(parts(parts.Length - 1), 1, p - 1)
                 ReDim Preserve parts(fieldIdx)
                 For p = 0 To fieldIdx
@@ -228,7 +228,7 @@ Public Module FileEngine
                 parts(fieldIdx) = newValue & eol
             Else
                 ' The last field keeps the line end that follows its text.
-                p = endOfText(parts(fieldIdx))
+                p = fieldTextEnd(parts(fieldIdx))
                 If p > 0 And fieldIdx = parts.Length - 1 Then newValue &= Mid(parts(fieldIdx), p)
                 parts(fieldIdx) = newValue
             End If
@@ -269,9 +269,9 @@ Public Module FileEngine
     End Function
 
     ' Where the text of a last field ends: at a filter marker Chr(3) or at the line end (0: none).
-    Private Function endOfText(ByVal theField As String) As Integer
+    Private Function fieldTextEnd(ByVal theField As String) As Integer
         Dim p As Integer = 0
-        For Each c As String In New String() {ChrW(3), vbCr, vbLf}
+        For Each c As String In New String() {EndOfText, vbCr, vbLf}
             Dim q As Integer = InStr(theField, c)
             If q > 0 And (p = 0 Or q < p) Then p = q
         Next
