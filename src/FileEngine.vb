@@ -427,7 +427,7 @@ Public Module FileEngine
         End If
         If anonymousEmails Then theText = Regex.Replace(theText, "[\w.+-]+@[\w-]+(\.[\w-]+)+", "xxx@xxx.xx")
         ' Digits inside tags and entities are left, so the markup stays valid.
-        If anonymousFigures Then theText = Regex.Replace(theText, "<[^>]*>|&[#\w]+;|\d", Function(m As Match) IIf(m.Value.Length = 1, "0", m.Value).ToString)
+        If anonymousFigures Then theText = Regex.Replace(theText, "<[^>]*>|&[#\w]+;|\d", Function(m As Match) If(m.Value.Length = 1, "0", m.Value))
     End Sub
 
     Private fixUnescaped As Boolean

@@ -366,13 +366,13 @@ Public Module FileParsing
     ''' anything was replaced.</summary>
     Public Function encodeUnprintables(ByRef theText As String) As Boolean
         If theText Is Nothing Then Return False
-        If InStr(theText, vbCr) + InStr(theText, vbLf) + InStr(theText, Chr(11)) = 0 Then Return False
+        If InStr(theText, vbCr) + InStr(theText, vbLf) + InStr(theText, vbVerticalTab) = 0 Then Return False
         Dim arrowCR As String = Char.ConvertFromUtf32(&H1F844), arrowLF As String = Char.ConvertFromUtf32(&H1F847), arrowVT As String = ChrW(&H2BA8)
         If theText.Contains(arrowCR) Or theText.Contains(arrowLF) Or theText.Contains(arrowVT) Then
             editHadUnicodeArrows = True
-            theText = theText.Replace(vbCrLf, "&t#CR;").Replace(vbCr, "&t#13;").Replace(vbLf, "&t#10;").Replace(Chr(11), "&t#11;")
+            theText = theText.Replace(vbCrLf, "&t#CR;").Replace(vbCr, "&t#13;").Replace(vbLf, "&t#10;").Replace(vbVerticalTab, "&t#11;")
         Else
-            theText = theText.Replace(vbCr, arrowCR).Replace(vbLf, arrowLF).Replace(Chr(11), arrowVT)
+            theText = theText.Replace(vbCr, arrowCR).Replace(vbLf, arrowLF).Replace(vbVerticalTab, arrowVT)
         End If
         Return True
     End Function

@@ -196,9 +196,9 @@ Partial Public Class Solnorix
     ''' </summary>
     Function decodeUnprintables(ByVal theText As String) As String
         If editHadUnicodeArrows Then
-            Return theText.Replace("&t#CR;", vbCrLf).Replace("&t#13;", vbCr).Replace("&t#10;", vbLf).Replace("&t#11;", Chr(11))
+            Return theText.Replace("&t#CR;", vbCrLf).Replace("&t#13;", vbCr).Replace("&t#10;", vbLf).Replace("&t#11;", vbVerticalTab)
         End If
-        Return theText.Replace("🡄", vbCr).Replace("🡇", vbLf).Replace("⮨", Chr(11))
+        Return theText.Replace("🡄", vbCr).Replace("🡇", vbLf).Replace("⮨", vbVerticalTab)
     End Function
 
     ''' <summary>
