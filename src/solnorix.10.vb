@@ -533,7 +533,7 @@ Partial Public Class Solnorix
         tmp = Mid(singleBlock, 1, 200)  ' we search for 2 parameters
         filt = findIniParam(tmp, "FileCharacters=", ";")
         If filt.Length > 0 Then filterPstn = SafeVal(filt)  ' CORRECT 120318b Safeval used to be CInt...
-        filt = findIniParam(tmp, "Filter=", ";")  ' mends #49
+        filt = findIniParam(tmp, "Filter=", ";")
 
         If InStr(fileName(fnNb, 0), "://") = 0 Then
             If filterPstn < savedEOF - 1 Or filterPstn > savedEOF + 1 Then
