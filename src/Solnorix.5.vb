@@ -114,7 +114,7 @@ Partial Public Class Solnorix
     End Sub
     Public Function isSelectedPtr(lnPtr As Long) As Integer
         Dim i, j As Integer
-        ' The pointer is stored as two characters, low part then high part, after ChrW(4).
+        ' The pointer is stored as two characters, high part then low part, after ChrW(4).
         ' Example: 70000 gives low 70000 Mod 65501 = 4499, so ChrW(4532), and high 70000 \ 65501 =
         ' 1, so ChrW(34). The +33 keeps both above the ChrW(4) marker.
         j = CInt(lnPtr Mod 65501 + 33)
