@@ -168,7 +168,7 @@ Partial Public Class Solnorix
                         End If
 
                         ' Jump direct
-                        If fnPtr(fnNb, 6) = 1 And (aKeyCode > 64 And aKeyCode <= 90) Then
+                        If fnPtr(fnNb, 6) = 1 And (aKeyCode >= Keys.A And aKeyCode <= Keys.Z) Then
                             If fnPtr(fnNb, 3) = 2 Or fnPtr(fnNb, 3) = 4 Then
                                 sString = LCase(Chr(aKeyCode))
                                 fnPtr(fnNb, 0) = 0
