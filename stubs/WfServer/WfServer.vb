@@ -1,5 +1,5 @@
 ' Stand-in for the remote TM/glossary server (WFS), which cannot be had here. It answers the
-' program's HTTP GET requests (postCommandWFR in src/FileEditorTools.7.vb) on 127.0.0.1 from two
+' program's HTTP GET requests (postCommandWFR in src/FileEditorTools.RemoteServer.vb) on 127.0.0.1 from two
 ' WFC tab-text files in a folder, <account>.tm.txt and <account>.glossary.txt; an address whose
 ' path holds "glossary" (wf://tm:pw@127.0.0.1:PORT/glossary) opens the glossary. Offsets are
 ' bytes of the UTF-8 text, as in a local UTF-8 file.
