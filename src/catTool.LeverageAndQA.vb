@@ -5,7 +5,7 @@ Partial Public Module catTool
     ''' cursor the helpers read, so it is set before each channel-bound call.
     ''' </summary>
     Public Sub leverageUnit()
-        Dim i As Integer, ii2 As Integer, j As Integer, h As Integer
+        Dim ii2 As Integer, j As Integer, h As Integer
         Dim savedChannel As Integer = mtChannel
         h = 0
 
@@ -242,8 +242,7 @@ Partial Public Module catTool
 
         If autoMode <> 0 Then
             blockEvents = False
-            i = savedChannel
-            mtChannel = i
+            mtChannel = savedChannel
         Else
             Call showTUsinPopup(False)
             ' blockEvents stays True while the companion forms are shown and refreshed, then it is
@@ -272,8 +271,7 @@ Partial Public Module catTool
             End If
 
             blockEvents = False
-            i = savedChannel
-            mtChannel = i
+            mtChannel = savedChannel
         End If
     End Sub
 
