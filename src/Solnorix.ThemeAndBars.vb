@@ -194,7 +194,7 @@ Partial Public Class Solnorix
         End Select
 
         ' Below is a composite hex code for stylesheets: background color concatenated with font color
-        editorHTMLforecolor = htmlColor(editorTextForeColor)
+        editorHTMLforecolor = htmlColor(editorTextForeColor)    ' e.g. for the WebBrowserTarget
         webSourceTerminology1 = String.Format("#{0:X2}{1:X2}{2:X2}", sourceTerminologyColor1.R, sourceTerminologyColor1.G, sourceTerminologyColor1.B) + "; color:" + editorHTMLforecolor
         webSourceTerminology2 = String.Format("#{0:X2}{1:X2}{2:X2}", sourceTerminologyColor2.R, sourceTerminologyColor2.G, sourceTerminologyColor2.B) + "; color:" + editorHTMLforecolor
 
@@ -233,7 +233,6 @@ Partial Public Class Solnorix
         DataGridView2.ColumnHeadersDefaultCellStyle.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)
 
         ' Hex codes for HTML markup
-        editorHTMLforecolor = htmlColor(editorTextForeColor)    ' e.g. for the WebBrowserTarget
     End Sub
 
     ' ======================================================================================
