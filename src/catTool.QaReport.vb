@@ -293,9 +293,10 @@ Partial Public Module catTool
             ' Undoes the red bold tag highlight left by the previous refresh before new rows are
             ' written.
             If qaLastRedCell > -1 And .Rows.Count > qaLastRedCell Then
+                Dim regularFont As New Font(uiFontName, uiFontSize, FontStyle.Regular)
                 For qaLines = 0 To .Rows.Count - 1
                     .Rows(qaLines).Cells(1).Style.ForeColor = .Rows(1).Cells(0).Style.ForeColor
-                    .Rows(qaLines).Cells(1).Style.Font = New Font(uiFontName, uiFontSize, FontStyle.Regular)
+                    .Rows(qaLines).Cells(1).Style.Font = regularFont
                 Next
                 qaLastRedCell = -1
 
