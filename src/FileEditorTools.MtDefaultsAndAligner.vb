@@ -391,7 +391,7 @@ Partial Public Module FileEditorTools
                         End If
                     Next
                     If asynchronousMode Then
-                        Using AsyncResponse = Await flObject(mtOper).bHttpClient.PostAsync(TargetUri, RequestContent)
+                        Using AsyncResponse = Await flObject(mtOper).bHttpClient.SendAsync(HttpRequest)
                             ' Asynchronous calls return an empty string and clear bDataReturn on
                             ' any non-success status.
                             If AsyncResponse.IsSuccessStatusCode Then
@@ -403,7 +403,7 @@ Partial Public Module FileEditorTools
                         End Using
                         '---synchronous :
                     Else
-                        Using SyncResponse = (flObject(mtOper).bHttpClient.PostAsync(TargetUri, RequestContent)).Result
+                        Using SyncResponse = (flObject(mtOper).bHttpClient.SendAsync(HttpRequest)).Result
                             ' The synchronous path returns the response body whatever the status
                             ' code.
                             Result = SyncResponse.Content.ReadAsStringAsync.Result

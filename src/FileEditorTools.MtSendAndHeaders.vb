@@ -358,7 +358,7 @@ Partial Module FileEditorTools
         ' is 0, headerEnd turns negative and the sub exits.
         If fnPtr(fnNb, 3) = 1 Then
             pos = InStr(pos, dataBlock, vbLf & "20")
-            If pos > 0 Then i = InStr(pos, dataBlock, vbLf & "19")
+            If pos > 0 Then i = InStr(dataBlock, vbLf & "19")
             If i > 0 And i < pos Then pos = i
             If pos < 1000 Then headerEnd = pos - theEOL.Length
         End If

@@ -220,20 +220,22 @@ Partial Public Module FileEditorTools
                     ' Without a BOM, zero bytes at odd indexes count up and zero bytes at even
                     ' indexes count down, so the sign shows which byte of each pair is usually
                     ' empty.
-                    For i = 2 To fileLen - 1 Step 2
+                    ' A pair counts when both its bytes are in the sample, and more than half of the
+                    ' pairs must agree.
+                    For i = 2 To fileLen - 2 Step 2
                         If byteArray1(i) = 0 Then textHit -= 1
                         If byteArray1(i + 1) = 0 Then textHit += 1
                     Next
-                    If textHit > fileLen / 2 Then
+                    If textHit > fileLen / 4 Then
                         flObject(fnNb).bUnicode = 2
-                        flObject(fnNb).bBomSize = 2
+                        flObject(fnNb).bBomSize = 0
                     End If
                     ' fileLen is negated so that the second test checks for a mostly-negative
                     ' count, which signals big-endian.
                     fileLen = fileLen * -1
-                    If textHit < fileLen / 2 Then
+                    If textHit < fileLen / 4 Then
                         flObject(fnNb).bUnicode = -2
-                        flObject(fnNb).bBomSize = 2
+                        flObject(fnNb).bBomSize = 0
                     End If
 
 
@@ -266,10 +268,10 @@ Partial Public Module FileEditorTools
 
             savedEOF = flObject(fnNb).bFileLenChars
 
-            ' A UTF-16 file under 8 characters is overwritten from offset 0 with 16 bytes: a LE
-            ' BOM, five spaces and CR LF. That is 8 characters, so later block reads have data to
-            ' work on.
-            If flObject(fnNb).bFileLenChars < 8 And flObject(fnNb).bUnicode Mod 2 = 0 Then
+            ' A UTF-16 file that holds no more than its BOM, as a new one does, is written from
+            ' offset 0 with 16 bytes: a LE BOM, five spaces and CR LF. That is 8 characters, so
+            ' later block reads have data to work on.
+            If flObject(fnNb).bFileLenChars <= flObject(fnNb).bBomSize / 2 And flObject(fnNb).bUnicode Mod 2 = 0 Then
                 Dim faultyBuffer(15) As Byte
                 For x = 2 To 11 Step 2
                     faultyBuffer(x) = &H20
@@ -287,8 +289,9 @@ Partial Public Module FileEditorTools
                 flObject(fnNb).bBomSize = 2
             End If
 
-            ' The UTF-8 equivalent: BOM, five spaces and CR LF make 10 bytes.
-            If flObject(fnNb).bFileLenChars < 8 And flObject(fnNb).bBomSize = 3 Then
+            ' The UTF-8 equivalent, for a file of its BOM alone: BOM, five spaces and CR LF make 10
+            ' bytes.
+            If flObject(fnNb).bFileLenChars <= 3 And flObject(fnNb).bBomSize = 3 Then
                 Dim faultyBuffer(9) As Byte
 
                 faultyBuffer(0) = &HEF
@@ -351,7 +354,7 @@ Partial Public Module FileEditorTools
 
         flObject(fnNb).bRead.BaseStream.Seek(theOffset, SeekOrigin.Begin)
         If flObject(fnNb).bUnicode Mod 2 = 0 Then
-            theResult = System.Text.Encoding.Unicode.GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
+            theResult = If(flObject(fnNb).bUnicode = -2, System.Text.Encoding.BigEndianUnicode, System.Text.Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
         Else
             theResult = System.Text.Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
         End If
@@ -378,7 +381,9 @@ Partial Public Module FileEditorTools
         Dim hexaString As String = ""
         Dim asciiString As String = ""
         lineOffset = linePtr(fnPtr(fnNb, 0), 0) - 16
-        readBinaryTextRaw(lineOffset, howManyCharacters, tempStr2)
+        ' For a line in the first 16 characters, the places before the file's start are spaces.
+        readBinaryTextRaw(Math.Max(lineOffset, 0), howManyCharacters + Math.Min(lineOffset, 0), tempStr2)
+        If lineOffset < 0 Then tempStr2 = Space(-lineOffset) & tempStr2
         ' Only complete 16-character rows are shown; a shorter tail is dropped.
         For x = 1 To tempStr2.Length - 16 Step 16
             y1 = 0

@@ -142,10 +142,11 @@ Partial Public Module FileEditorTools
             End If
 
             ' An even bUnicode means two bytes per character, so the block size is doubled into
-            ' bytes. startingAt 500 seeks to byte 1002, one character past startingAt * 2.
+            ' bytes. startingAt 500 seeks to byte 1002 past a 2-byte BOM, or to byte 1000 without
+            ' one.
             If flObject(fnNb).bUnicode Mod 2 = 0 Then 'modulo division by 2
                 initialFileBlockSize = initialFileBlockSize * 2
-                filePos = startingAt + 1
+                filePos = startingAt + flObject(fnNb).bBomSize \ 2
                 flObject(fnNb).bRead.BaseStream.Seek(filePos * 2, SeekOrigin.Begin)
             Else
                 If Not flObject(fnNb).bUnicode = 3 Then 'UTF-8 read by byte in next line
@@ -185,7 +186,7 @@ Partial Public Module FileEditorTools
 
             If readBuilder Then
                 If flObject(fnNb).bUnicode Mod 2 = 0 Then
-                    strBuild0 = New StringBuilder(Encoding.Unicode.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
+                    strBuild0 = New StringBuilder(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
 
                 Else
                     strBuild0 = New StringBuilder(Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
@@ -197,7 +198,7 @@ Partial Public Module FileEditorTools
                 dataBlock = strBuild0.ToString
             Else
                 If flObject(fnNb).bUnicode Mod 2 = 0 Then
-                    dataBlock = Encoding.Unicode.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
+                    dataBlock = If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
                 Else
                     If Not flObject(fnNb).bUnicode = 3 Then
                         dataBlock = Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
@@ -239,8 +240,6 @@ Partial Public Module FileEditorTools
 
 
         End If
-        ' Only file numbers 0 to 7, and blocks over 1000 characters, are cached.
-        If Not noCache And dataBlock.Length > 1000 And fnNb < 8 Then recordCache() 'cached and ready for next request
 
 
         If InStr(fileName(fnNb, 0), "://") > 0 And dataBlock.Length > 8 Then 'remote text
@@ -262,6 +261,9 @@ Partial Public Module FileEditorTools
                 End If
             End If
         End If
+        ' Only file numbers 0 to 7, and blocks over 1000 characters, are cached, a remote block
+        ' once it is cut at its position number and placed.
+        If Not noCache And dataBlock.Length > 1000 And fnNb < 8 Then recordCache() 'cached and ready for next request
 
         If fnPtr(fnNb, 3) = 5 Then 'xliff
             If Not singleBlock.Length = dataBlock.Length Then singleBlock = dataBlock
@@ -410,7 +412,7 @@ Partial Public Module FileEditorTools
         End If
         Dim fwdSum As Integer, chunkSize As Integer = 10
         ' chunkSize is 52 when fnPtr(9, 3) is 7, otherwise 10.
-        If theJob = 11 And strBuild1.Length > 10 And fnPtr(9, 3) >= 6 Then ' only one unit with readwrite strings, send string now
+        If theJob = 11 And Len(If(writeBuilder, strBuild1.ToString, theString)) > 10 And fnPtr(9, 3) >= 6 Then ' only one unit with readwrite strings, send string now
             If fnPtr(9, 3) = 7 Then
                 chunkSize = 52
             Else
@@ -479,12 +481,12 @@ Partial Public Module FileEditorTools
                 flObject(fnNb).bWrite.BaseStream.Seek(fwdSum, SeekOrigin.Begin)
                 If writeBuilder Then
                     If strBuild1 Is Nothing Then strBuild1 = New StringBuilder("")
-                    flObject(fnNb).bWrite.Write(Encoding.Unicode.GetBytes(strBuild1.ToString))
+                    flObject(fnNb).bWrite.Write(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetBytes(strBuild1.ToString))
                     If updateOffsetToEnd Then theOffset = theOffset + strBuild1.Length
                 Else
                     If theString = Nothing Then theString = ""
                     If theString.Length < 1 Then Exit Sub
-                    flObject(fnNb).bWrite.Write(Encoding.Unicode.GetBytes(theString))
+                    flObject(fnNb).bWrite.Write(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetBytes(theString))
                     If updateOffsetToEnd Then theOffset = theOffset + theString.Length
                 End If
 
@@ -505,7 +507,7 @@ Partial Public Module FileEditorTools
             flObject(fnNb).bWrite.BaseStream.Flush()
             flObject(fnNb).bWrite.Flush()
         Catch ex As Exception
-            If isDebugger Then alertException("writeBinaryText", ex.ToString)
+            alertException("writeBinaryText", ex.ToString)
             flObject(fnNb).bStatus = 0
         End Try
         If updateFileLen Then

@@ -21,7 +21,7 @@ Partial Public Module FileEditorTools
 			End If
 			If endLine = 0 Then endLine = InStr(cut, theText, vbCr)
 			If endLine = 0 Then endLine = InStr(cut, theText, vbLf)
-			If endLine < cut Then endLine = Len(theText)
+			If endLine < cut Then endLine = Len(theText) + 1
 			If endLine > Len(theParam) Then
 				val = Mid$(theText, cut + Len(theParam), endLine - cut - Len(theParam))
 				If Len(closingChars) > 0 Then   ' remove closing chars when length>0
@@ -267,9 +267,9 @@ Partial Public Module FileEditorTools
 	Public Sub unEscapeXML_HTML(ByRef theSeg As String)
 		' turn XML water into wine
 		If theSeg.IndexOf("&amp;amp;") > -1 Then theSeg = Replace(theSeg, "&amp;amp;", "&amp;") ' replace  &amp;amp; "by wrong programs" with &amp;
-		If InStr(theSeg, "&amp;") > 0 Then theSeg = theSeg.Replace("&amp;", "&")
 		If InStr(theSeg, "&lt;") > 0 Then theSeg = theSeg.Replace("&lt;", "<")
 		If InStr(theSeg, "&gt;") > 0 Then theSeg = theSeg.Replace("&gt;", ">")
+		If InStr(theSeg, "&amp;") > 0 Then theSeg = theSeg.Replace("&amp;", "&")
 	End Sub
 	Public Sub debugReport(strT As String, Optional theURL As String = "")
 		If Not isDebugger Then Exit Sub

@@ -206,7 +206,7 @@ Partial Public Class Solnorix
 
     End Sub
 
-    Sub replaceEOL(ByVal theStr As String, ByVal searchWhat As String, ByVal replaceWith As String _
+    Sub replaceEOL(ByRef theStr As String, ByVal searchWhat As String, ByVal replaceWith As String _
                    , Optional theCase As CompareMethod = CompareMethod.Binary _
                    , Optional theOffset As Integer = 1 _
                    , Optional isAfter As Boolean = False)

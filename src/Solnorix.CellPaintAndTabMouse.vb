@@ -81,7 +81,7 @@ Partial Public Class Solnorix
         ' Built in slot 22, in the user's languages; tabNb is the tab it is asked from.
         Dim tabNb As Integer = fnNb
         fnNb = 22 : flObject(22).bSourceLang = userSourceLang : flObject(22).bTargetLang = userTargetLang
-        flObject(22).bUnicode = If(fnPtr(22, 5) = 1, 3, -2) : flObject(22).bBomSize = 0
+        flObject(22).bUnicode = If(fnPtr(22, 5) = 1, 3, 2) : flObject(22).bBomSize = 0
 
         ' Slot 22 holds the new file. fnPtr(22, 5) 0 means TXT, otherwise TMX/TBX. fnPtr(22, 6) 1
         ' means glossary. fnPtr(22, 3) becomes 1 TXT TM, 2 TXT glossary, 3 TMX, 4 TBX.
@@ -191,7 +191,7 @@ Partial Public Class Solnorix
         If fnPtr(22, 5) = 1 Then
             flObject(22).bUnicode = 3
         Else
-            flObject(22).bUnicode = -2
+            flObject(22).bUnicode = 2
         End If
         flObject(22).bFileLenChars = newFileText.Length
         openBinaryFile(True)
@@ -547,6 +547,8 @@ paintThatCellsubBlock:
                         Exit Sub
                     End If
                 End If
+            Else
+                Exit Sub
             End If
         End If
 
@@ -700,9 +702,9 @@ paintThatCellsubBlock:
             End If
         End If
 
-        ' The parameter is passed as the InnerHtml of element "Arg" in WebBrowserTarget's
-        ' document. InvokeScript gets no arguments.
-        WebBrowserTarget.Document.GetElementById("Arg").InnerHtml = theParam
+        ' The parameter is passed as the InnerHtml of element "Arg" in theBrowser's document.
+        ' InvokeScript gets no arguments.
+        theBrowser.Document.GetElementById("Arg").InnerHtml = theParam
         If theBrowser Is Nothing Then
             If isDebugger Then MsgBox("WebBrowserTarget object is nothing")
             Return ""

@@ -150,7 +150,7 @@ Partial Public Class Solnorix
                 ' fnNb is switched to 9 so that createTMPfile works on the output slot. It is
                 ' restored below.
                 k = fnNb : fnNb = 9
-                If Not createTMPfile(fileName(fnNb, 4), ".clip") Then GoTo Bye
+                If Not createTMPfile(fileName(fnNb, 4), ".clip") Then fnNb = k : GoTo Bye
                 flObject(9).bSourceLang = flObject(fnNb).bSourceLang
                 flObject(9).bTargetLang = flObject(fnNb).bTargetLang
                 totalLinesProcessed = 0
@@ -481,7 +481,7 @@ Partial Public Class Solnorix
                         If reverseFile AndAlso fnPtr(fnNb, 5) = 0 Then
                             ' The array is grown so that fields 3 to 6 can be swapped. TBX swaps
                             ' fields 0 and 1; other text swaps 4 with 6 and 3 with 5.
-                            If tuFields.Length < 6 Then ReDim Preserve tuFields(6)
+                            If tuFields.Length < 7 Then ReDim Preserve tuFields(6)
                             If fnPtr(fnNb, 3) = 2 Then ' is tbx
                                 s = tuFields(0)
                                 tuFields(0) = tuFields(1)

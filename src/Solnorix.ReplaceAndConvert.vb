@@ -247,10 +247,6 @@ skipDoRepNextLine:
 
             'Set IP to following the FR_ReplaceText
             offset = offset + FR_ReplaceText(fnNb).Length
-            'happens when FR_ReplaceText is empty - to avoid infinite loop
-            If FR_ReplaceText(fnNb).Length < 1 Then
-                offset = offset + 1
-            End If
             iCnt += 1
             offset = FoundText(theText, offset, False)
         End While

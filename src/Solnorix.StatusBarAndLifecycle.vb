@@ -179,6 +179,11 @@ Partial Public Class Solnorix
                     End If
                 End If
                 If curStrLen > 0 Then
+                    ' catCntLines sums the source lengths of all units, and catCntDone adds the
+                    ' same length when a target element holds text before its closing tag. For
+                    ' example, units of 40 and 60 characters, only the first translated, give 100
+                    ' and 40.
+                    catCntLines += curStrLen
                     targetTagPtr = InStr(ptr + 1, dataBlock, "<target", CompareMethod.Binary)
                     If targetTagPtr > 0 And targetTagPtr < endOfSegmentPtr Then
                         tagPointer = InStr(targetTagPtr, dataBlock, ">", CompareMethod.Binary)
@@ -189,11 +194,6 @@ Partial Public Class Solnorix
                         End If
                         If targetTagPtr > 0 Then
                             endOfTargetTagPtr = InStr(ptr + 1, dataBlock, "</target>", CompareMethod.Binary)
-                            ' catCntLines sums source lengths of units that have a target element,
-                            ' and catCntDone adds the same length when a closing target follows.
-                            ' For example, units of 40 and 60 characters that both have targets
-                            ' give 100 in each.
-                            catCntLines += curStrLen
                         Else
                             targetTagPtr = 0
                         End If

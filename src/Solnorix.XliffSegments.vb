@@ -158,6 +158,7 @@ Partial Public Class Solnorix
             Call XLIFF_to_XML(docSourceRawNoTags) ' must come back to XML for further loading the grid
             docSourceRawNoTags = Replace(docSourceRawNoTags, "{pAr}", userSegmentBreak)
 
+            bTemp = segmentAtSoftBreaks
             segmentAtSoftBreaks = True
             ' loopToCollectAllSegments writes into strBuild0, so it is reset first and afterTag is
             ' read from it.
@@ -171,7 +172,6 @@ Partial Public Class Solnorix
             catMinimalSetup = False
             If mtIsActive = True Then openTagLocation = 1 Else openTagLocation = 0
             mtIsActive = False
-            bTemp = segmentAtSoftBreaks
             Call loopToCollectAllSegments(docSourceRawNoTags, 1) '        Tags will be addressed individually 1-2014
             afterTag = strBuild0.ToString
             catMTOneByOne = (iTemp = 1)
@@ -238,7 +238,7 @@ Partial Public Class Solnorix
         ' Turns the match position into an absolute pointer, taking dataBlock to start at
         ' fnPtr(fnNb, 2): 1000 with a match at 50 gives 1049.
         startPos = fnPtr(fnNb, 2) + InStr(dataBlock, findWhat) - 1
-        If startPos > 0 Then
+        If InStr(dataBlock, findWhat) > 0 Then
             dataBlock = Replace(dataBlock, findWhat, replaceWith)
             For rowNb = 0 To MainGrid.Rows.Count - 1
                 ' Finds the first row starting at or after the edit, with four characters of
