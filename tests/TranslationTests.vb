@@ -136,6 +136,9 @@ Public Class TranslationTests
         File.WriteAllText(xlf, "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & "<xliff version=""1.2""><file source-language=""en-US"" target-language=""fr-FR"" datatype=""plaintext"" original=""job.txt""><body>" & vbCrLf &
             "<trans-unit id=""1""><source>Good morning.</source><target>Bonjour.</target></trans-unit>" & vbCrLf &
             "<trans-unit id=""2""><source>Press <g id=""1"">Save</g> now.</source><target></target></trans-unit>" & vbCrLf & "</body></file></xliff>")
+        ' A second one, its untranslated unit without any <target>.
+        Dim half As String = MakeXliff(NewDir(), "half.xlf", "Good morning.", "Bonjour.", "Good evening.", "")
+        File.WriteAllText(half, File.ReadAllText(half).Replace("<target></target>", ""))
         UiThread.StartProgram()
         Try
             UiThread.Run(Sub()
@@ -147,6 +150,9 @@ Public Class TranslationTests
                              Assert.Equal("Good morning.", Main.MainGrid.Rows(0).Cells(gridSourceIdx).Value.ToString.Trim)
                              Assert.Equal("Bonjour.", Main.MainGrid.Rows(0).Cells(gridTargetIdx).Value.ToString.Trim)
                              Assert.Equal("Press Save now.", removePlusToolsTags(Main.MainGrid.Rows(1).Cells(gridSourceIdx).Value.ToString, False).Trim)
+                             ' Half of its text translated is 50% done: the unit without a target counts in the whole.
+                             Drop(half)
+                             Assert.Equal(50, Main.ProgressBar1.Value)
                          End Sub)
         Finally
             CloseAll()
@@ -299,7 +305,9 @@ Public Class TranslationTests
                                                              docSourceRawNoTags = seg.Replace("{pAr}", "</p><p>").Replace("two ", "two</p><p>")
                                                              companion.Close()
                                                          End Sub
+                             segmentAtSoftBreaks = False   ' the user's setting, which the re-segmenting forces only while it runs
                              EditorKey(Keys.Alt Or Keys.PageUp)
+                             Assert.False(segmentAtSoftBreaks)
                              Assert.Equal(2, Main.MainGrid.Rows.Count)
                              Assert.Equal({"One two", "three four."}, Text.RegularExpressions.Regex.Matches(dataBlock, "<source>(.*?)</source>").Cast(Of Text.RegularExpressions.Match).Select(Function(m) m.Groups(1).Value).ToArray)
                              Assert.Contains("<trans-unit id=""2"">", dataBlock)
@@ -630,6 +638,12 @@ Public Class TranslationTests
                              EditorKey(Keys.Alt Or Keys.Down)
                              Assert.Equal("Yes.", Main.MainGrid.Rows(0).Cells(gridSourceIdx).Value.ToString.Trim)
                              Assert.Equal("Oui.", Main.MainGrid.Rows(0).Cells(gridTargetIdx).Value.ToString.Trim)
+                             ' The tab's close mark, while unit 2 is open, only says so: the document stays open.
+                             UiThread.DialogTexts.Clear()
+                             Raise(Main.tabX0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             Assert.Contains(UiThread.DialogTexts, Function(d) d.Contains("A segment is opened"))
+                             Assert.Equal(xlf, fileName(fnNb, 0))
+                             Assert.Equal(2, Main.MainGrid.Rows.Count)
                          End Sub)
         Finally
             CloseAll()
