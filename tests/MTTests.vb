@@ -212,6 +212,45 @@ Public Class MTTests
         End Try
     End Sub
 
+    ' A POST engine whose request header holds the source text: each request brings its own header, the second
+    ' one too (its client, made for the first, keeps that one's header). A listener of the test's own answers.
+    <Fact>
+    Public Sub EachRequestCarriesTheHeaderMadeForIt()
+        Dim port As Integer = MtStandIn.FreePort()
+        Dim seen As New List(Of String)
+        Dim listener As New HttpListener
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim serving As New Thread(Sub()
+                                      Try
+                                          Do
+                                              Dim c As HttpListenerContext = listener.GetContext()
+                                              seen.Add(c.Request.Headers("X-Source"))
+                                              Dim reply() As Byte = Text.Encoding.UTF8.GetBytes("{""translatedText"":""Bonjour.""}")
+                                              c.Response.OutputStream.Write(reply, 0, reply.Length) : c.Response.Close()
+                                          Loop
+                                      Catch ex As Exception   ' the listener is closed
+                                      End Try
+                                  End Sub) With {.IsBackground = True}
+        serving.Start()
+        startFresh()
+        Try
+            UiThread.Run(Sub()
+                             useEngine("[id=HK:Header MT][active=yes][url=http://127.0.0.1:" & port & "/][json=translatedText][header=X-Source: {ss}][post={""q"":""{ss}""}][key=]")
+                             For Each sentence As String In {"Hello.", "Good night."}
+                                 sourceAsSeenInBrowser = sentence : mtTUs(0) = "" : mtSourcePreppedForMT = "" : MTstatus(0) = 1 : MTfetches(0) = 0
+                                 catTool.doMachineTranslate(False, False)
+                                 catTool.waitForMT(0, 0)
+                                 Assert.Equal("MT HK Bonjour.", Split(mtTUs(0), vbTab)(0))
+                             Next
+                         End Sub)
+            Assert.Equal({"Hello.", "Good night."}, seen)
+        Finally
+            listener.Close()
+            closeAndRestore()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AlignerWritesTheTwoTextsAsATm()
         Dim tmName As String = "ALIGN_test_" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".txt"
