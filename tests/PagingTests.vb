@@ -377,6 +377,7 @@ Public Class PagingTests
     <Fact>
     Public Sub FindAndReplaceRewritesTheFileWithABackup()
         Dim tm As String = MakeTM("replace.txt", 10, 0, New System.Text.UTF8Encoding(True))
+        File.AppendAllText(tm, "20240105~100011" & vbTab & "JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "A **bold** word" & vbTab & "fr-FR" & vbTab & "Phrase au mot **gras**" & vbTab & vbCrLf)
         Dim before As String = File.ReadAllText(tm)
         Start()
         Try
@@ -402,6 +403,11 @@ Public Class PagingTests
                              Key(Keys.Control Or Keys.H)
                              Assert.Contains("Source sentence [7] " & vbTab & "fr-CA" & vbTab & "Phrase cible haute [7]" & vbTab, File.ReadAllText(tm))
                              Assert.DoesNotContain(vbTab & "fr-FR" & vbTab, File.ReadAllText(tm))
+                             ' An empty replacement: each of two adjacent matches goes.
+                             FR_FindText(fnNb) = "*" : FR_ReplaceText(fnNb) = ""
+                             doReplaceIdx(fnNb) = 6
+                             Key(Keys.Control Or Keys.H)
+                             Assert.Contains("A **bold** word" & vbTab & "fr-CA" & vbTab & "Phrase au mot gras" & vbTab, File.ReadAllText(tm))
                              CloseTab()
                          End Sub)
         Finally
