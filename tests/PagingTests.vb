@@ -48,10 +48,14 @@ Public Class PagingTests
     <InlineData(0)>
     <InlineData(1)>
     <InlineData(2)>
+    <InlineData(3)>
+    <InlineData(4)>
     Public Sub PagesThroughAFileLargerThanOneBlock(ByVal encNb As Integer)
         Dim enc As System.Text.Encoding = New System.Text.UTF8Encoding(True)
         If encNb = 1 Then enc = New System.Text.UTF8Encoding(False)
         If encNb = 2 Then enc = System.Text.Encoding.Unicode
+        If encNb = 3 Then enc = System.Text.Encoding.BigEndianUnicode
+        If encNb = 4 Then enc = New System.Text.UnicodeEncoding(False, False)
         Dim tm As String = MakeTM("big.txt", 150, 1300, enc)
         Start()
         Try
@@ -125,6 +129,8 @@ Public Class PagingTests
                              Main.gridEditBox.Text = "Fin #132#"
                              Raise(Main.gridEditBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
                              Assert.Equal("Fin #132#", File.ReadAllLines(tm, enc)(132).Split(ChrW(9))(6))
+                             ' The edited file keeps its byte order and its BOM, or its lack of one.
+                             Assert.Equal(enc.GetPreamble().Concat(enc.GetBytes("%2")), File.ReadAllBytes(tm).Take(enc.GetPreamble().Length + enc.GetByteCount("%2")))
                              ' Reorganized block by block, the file keeps each entry once.
                              anonymizeFile = False : reverseFile = False : reorganizeRemoveTags = False
                              Menu("Reorganize")
@@ -205,7 +211,7 @@ Public Class PagingTests
         Dim before As String = File.ReadAllText(tm)
         Start()
         Try
-            Dim shown As String = "", hex As String = ""
+            Dim shown As String = "", hex As String = "", hexFirst As String = ""
             UiThread.Run(Sub()
                              OpenFile(tm)
                              Key(Keys.Down) : Key(Keys.Down)
@@ -221,7 +227,17 @@ Public Class PagingTests
                                        End Sub)
                              Key(Keys.Control Or Keys.F3)
                              CloseTab()
+                             ' The first line of a file without header: the places before the file's start are blank.
+                             OpenFile(MakeGlossary("hex.txt"))
+                             InBusForm(Sub(f)
+                                           hexFirst = f.TextBox1.Text
+                                           f.Button2.PerformClick()
+                                       End Sub)
+                             Key(Keys.Control Or Keys.F3)
+                             CloseTab()
                          End Sub)
+            Assert.Contains("HEXA VIEW OF LINE AT OFFSET 0:", hexFirst)
+            Assert.Contains("61000 70000 70000 6C000 65000 09000 ", hexFirst) ' apple and a tab
             Assert.StartsWith("20240105~100003" & vbTab & "JB" & vbTab, shown)
             Assert.Equal(before.Replace("JB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#", "AB" & vbTab & "0" & vbTab & "en-US" & vbTab & "Source sentence #3#").Replace("Phrase cible élevée #3#", "Cible revue #3#"), File.ReadAllText(tm))
             Assert.Contains("HEXA VIEW OF LINE AT OFFSET", hex)
@@ -999,5 +1015,45 @@ Public Class PagingTests
             UiThread.CloseProgram()
         End Try
         Assert.Equal(before, File.ReadAllBytes(tm))
+    End Sub
+
+    <Fact>
+    Public Sub ShortFilesAndA1999TMAreKeptWhenOpenedAndClosed()
+        ' One short line in UTF-16 and in UTF-8, each after its BOM: too short to show, they are left as they are.
+        Dim short16 As String = Path.Combine(NewDir(), "hi.txt"), short8 As String = Path.Combine(NewDir(), "ab.txt")
+        File.WriteAllText(short16, "Hi" & vbCrLf, System.Text.Encoding.Unicode)
+        File.WriteAllText(short8, "ab" & vbCrLf, New System.Text.UTF8Encoding(True))
+        ' Two terms in 17 bytes without a BOM.
+        Dim odd As String = Path.Combine(NewDir(), "odd.txt")
+        File.WriteAllText(odd, "abc" & vbTab & "de" & vbCrLf & "fgh" & vbTab & "ijk" & vbCrLf, New System.Text.UTF8Encoding(False))
+        ' A TM whose first entries are from 1999, the later ones from 2024: its header is rewritten when the user leaves its tab.
+        Dim tm As String = MakeTM("old.txt", 6, 0, New System.Text.UTF8Encoding(True))
+        File.WriteAllText(tm, File.ReadAllText(tm).Replace("20240105~100001", "19990105~100001").Replace("20240105~100002", "19990105~100002"), New System.Text.UTF8Encoding(True))
+        Dim tmLines() As String = File.ReadAllLines(tm)
+        Dim files() As String = {short16, short8, odd, tm}
+        Dim before = files.Select(Function(f) File.ReadAllBytes(f)).ToList
+        Dim shown As New List(Of String), seen As Integer = UiThread.DialogTexts.Count
+        Start()
+        Try
+            UiThread.Run(Sub()
+                             For Each f As String In files
+                                 OpenFile(f)
+                                 If Main.MainGrid.Rows.Count > 0 Then shown.Add(CStr(Main.MainGrid.Rows(0).Cells(0).Value).Trim)
+                                 If f = short16 Or f = short8 Then CloseTab()
+                             Next
+                             ' The TM is in the second tab, next to the 17 bytes: the first tab is clicked.
+                             Raise(Main.tabLabel0, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0))
+                             CloseTab()
+                             CloseTab()
+                         End Sub)
+        Finally
+            UiThread.CloseProgram()
+        End Try
+        Assert.DoesNotContain(UiThread.DialogTexts.Skip(seen), Function(t) t.Contains("An error occurred in openBinaryFile"))
+        Assert.Equal({"abc", "19990105~100001"}, shown)
+        For i As Integer = 0 To 2
+            Assert.Equal(before(i), File.ReadAllBytes(files(i)))
+        Next
+        Assert.Equal(tmLines.Skip(1), File.ReadAllLines(tm).Skip(1))
     End Sub
 End Class
