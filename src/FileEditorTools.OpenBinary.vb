@@ -354,7 +354,7 @@ Partial Public Module FileEditorTools
 
         flObject(fnNb).bRead.BaseStream.Seek(theOffset, SeekOrigin.Begin)
         If flObject(fnNb).bUnicode Mod 2 = 0 Then
-            theResult = If(flObject(fnNb).bUnicode = -2, System.Text.Encoding.BigEndianUnicode, System.Text.Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
+            theResult = utf16Encoding().GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
         Else
             theResult = System.Text.Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(howManyCharacters))
         End If

@@ -186,7 +186,7 @@ Partial Public Module FileEditorTools
 
             If readBuilder Then
                 If flObject(fnNb).bUnicode Mod 2 = 0 Then
-                    strBuild0 = New StringBuilder(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
+                    strBuild0 = New StringBuilder(utf16Encoding().GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
 
                 Else
                     strBuild0 = New StringBuilder(Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize)))
@@ -198,7 +198,7 @@ Partial Public Module FileEditorTools
                 dataBlock = strBuild0.ToString
             Else
                 If flObject(fnNb).bUnicode Mod 2 = 0 Then
-                    dataBlock = If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
+                    dataBlock = utf16Encoding().GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
                 Else
                     If Not flObject(fnNb).bUnicode = 3 Then
                         dataBlock = Encoding.Default.GetString(flObject(fnNb).bRead.ReadBytes(initialFileBlockSize))
@@ -385,6 +385,14 @@ Partial Public Module FileEditorTools
     ''' end), and one middle block. Each data slot is followed by a key made of the pointer and the
     ''' file number. Every middle block overwrites the previous one.
     ''' </summary>
+    ''' <summary>
+    ''' The encoding of a two-byte file (even bUnicode): big-endian for -2, else little-endian.
+    ''' </summary>
+    Public Function utf16Encoding() As Encoding
+        If flObject(fnNb).bUnicode = -2 Then Return Encoding.BigEndianUnicode
+        Return Encoding.Unicode
+    End Function
+
     Public Sub recordCache() '2023-03
         If fnNb > 7 Then Exit Sub
         If flObject(fnNb).bBlockPointer = 0 Then 'file beginning, vital
@@ -412,7 +420,7 @@ Partial Public Module FileEditorTools
         End If
         Dim fwdSum As Integer, chunkSize As Integer = 10
         ' chunkSize is 52 when fnPtr(9, 3) is 7, otherwise 10.
-        If theJob = 11 And Len(If(writeBuilder, strBuild1.ToString, theString)) > 10 And fnPtr(9, 3) >= 6 Then ' only one unit with readwrite strings, send string now
+        If theJob = 11 And If(writeBuilder, strBuild1.Length, Len(theString)) > 10 And fnPtr(9, 3) >= 6 Then ' only one unit with readwrite strings, send string now
             If fnPtr(9, 3) = 7 Then
                 chunkSize = 52
             Else
@@ -481,12 +489,12 @@ Partial Public Module FileEditorTools
                 flObject(fnNb).bWrite.BaseStream.Seek(fwdSum, SeekOrigin.Begin)
                 If writeBuilder Then
                     If strBuild1 Is Nothing Then strBuild1 = New StringBuilder("")
-                    flObject(fnNb).bWrite.Write(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetBytes(strBuild1.ToString))
+                    flObject(fnNb).bWrite.Write(utf16Encoding().GetBytes(strBuild1.ToString))
                     If updateOffsetToEnd Then theOffset = theOffset + strBuild1.Length
                 Else
                     If theString = Nothing Then theString = ""
                     If theString.Length < 1 Then Exit Sub
-                    flObject(fnNb).bWrite.Write(If(flObject(fnNb).bUnicode = -2, Encoding.BigEndianUnicode, Encoding.Unicode).GetBytes(theString))
+                    flObject(fnNb).bWrite.Write(utf16Encoding().GetBytes(theString))
                     If updateOffsetToEnd Then theOffset = theOffset + theString.Length
                 End If
 

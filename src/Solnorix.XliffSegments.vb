@@ -230,6 +230,7 @@ Partial Public Class Solnorix
         ' This function is a good one, despite what you think. 171215
         Dim replaceLength As Integer
         Dim startPos As Integer
+        Dim matchAt As Integer
         Dim offset As Integer
         Dim rowNb As Integer
 
@@ -237,8 +238,9 @@ Partial Public Class Solnorix
         replaceLength = replaceWith.Length - findWhat.Length
         ' Turns the match position into an absolute pointer, taking dataBlock to start at
         ' fnPtr(fnNb, 2): 1000 with a match at 50 gives 1049.
-        startPos = fnPtr(fnNb, 2) + InStr(dataBlock, findWhat) - 1
-        If InStr(dataBlock, findWhat) > 0 Then
+        matchAt = InStr(dataBlock, findWhat)
+        startPos = fnPtr(fnNb, 2) + matchAt - 1
+        If matchAt > 0 Then
             dataBlock = Replace(dataBlock, findWhat, replaceWith)
             For rowNb = 0 To MainGrid.Rows.Count - 1
                 ' Finds the first row starting at or after the edit, with four characters of
